@@ -1,0 +1,17 @@
+Namespace MyControls
+    Public Class YWinForm
+        Inherits System.Windows.Forms.Form
+        Dim color1 As Color
+        Dim color2 As Color
+        Dim fillRec As Rectangle
+        Dim LG As Drawing2D.LinearGradientBrush
+        Protected Overrides Sub OnPaintBackground(ByVal e As System.Windows.Forms.PaintEventArgs)
+            MyBase.OnPaintBackground(e)
+            ' With ResizeRedraw set, the whole form repaints on resize, so the gradient is redrawn
+            ' across the new size.
+            Me.ResizeRedraw = True
+            ' The gradient is painted over the base background and fills fillRec.
+            e.Graphics.FillRectangle(LG, fillRec)
+        End Sub
+    End Class
+End Namespace
