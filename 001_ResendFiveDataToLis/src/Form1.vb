@@ -294,11 +294,11 @@ Public Class Form1
             Dim jsonbByteArray As Byte() = Encoding.UTF8.GetBytes(json)
 
             Try
-                Dim url As String = "http://10.1.248.89:8082/logi/fiveData_transit/"
+                Dim url As String = My.Settings.lisUrl
                 ' isTest is read on the pool thread at send time, so toggling the checkbox after
                 ' clicking can still change the target.
                 If isTest Then
-                    url = "http://10.1.248.86:8082/logi/fiveData_transit/"
+                    url = My.Settings.lisTestUrl
                 End If
 
 

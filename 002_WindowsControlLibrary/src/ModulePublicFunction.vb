@@ -39,11 +39,11 @@ Public Module ModulePublicFunction
    Public Function GetMacAddress() As String
       ' Returns the MAC of the last IP-enabled adapter WMI lists, or "" when there is none.
       Dim strMac As String = ""
-      Dim mc As Management.ManagementClass
+      Dim mc As System.Management.ManagementClass
       '获取网卡硬件地址
-      mc = New Management.ManagementClass("Win32_NetworkAdapterConfiguration")
-      Dim moc As Management.ManagementObjectCollection = mc.GetInstances()
-      For Each mo As Management.ManagementObject In moc
+      mc = New System.Management.ManagementClass("Win32_NetworkAdapterConfiguration")
+      Dim moc As System.Management.ManagementObjectCollection = mc.GetInstances()
+      For Each mo As System.Management.ManagementObject In moc
          If mo("IPEnabled") = True Then
             strMac = mo("MacAddress").ToString()
          End If

@@ -99,5 +99,45 @@ Namespace My
                 Me("appDataBasePass") = value
             End Set
         End Property
+        
+        <Global.System.Configuration.UserScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("http://10.1.248.89:8082/logi/fiveData_transit/")>  _
+        Public Property lisUrl() As String
+            Get
+                Return CType(Me("lisUrl"),String)
+            End Get
+            Set
+                Me("lisUrl") = value
+            End Set
+        End Property
+        
+        <Global.System.Configuration.UserScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("http://10.1.248.86:8082/logi/fiveData_transit/")>  _
+        Public Property lisTestUrl() As String
+            Get
+                Return CType(Me("lisTestUrl"),String)
+            End Get
+            Set
+                Me("lisTestUrl") = value
+            End Set
+        End Property
     End Class
+End Namespace
+
+Namespace My
+    
+    <Global.Microsoft.VisualBasic.HideModuleNameAttribute(),  _
+     Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+     Global.System.Runtime.CompilerServices.CompilerGeneratedAttribute()>  _
+    Friend Module MySettingsProperty
+        
+        <Global.System.ComponentModel.Design.HelpKeywordAttribute("My.Settings")>  _
+        Friend ReadOnly Property Settings() As Global.ResendFiveDataToLis.My.MySettings
+            Get
+                Return Global.ResendFiveDataToLis.My.MySettings.Default
+            End Get
+        End Property
+    End Module
 End Namespace

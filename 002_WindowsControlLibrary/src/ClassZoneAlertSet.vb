@@ -1,0 +1,3 @@
+<Serializable()>
+Public Class ClassZoneAlertSet
+End Class

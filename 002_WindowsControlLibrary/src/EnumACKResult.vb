@@ -1,0 +1,5 @@
+Public Enum EnumACKResult As Byte
+    成功_确认 = 0
+    失败 = 1
+    消息有误 = 2
+End Enum

@@ -1,0 +1,3 @@
+Public Enum EnumCarTypeCn
+    通用车 = 0
+End Enum

@@ -1,0 +1,3 @@
+Public Enum EnumCursorType
+    Arrow = 0
+End Enum

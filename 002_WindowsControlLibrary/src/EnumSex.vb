@@ -1,0 +1,3 @@
+Public Enum EnumSex
+    男 = 0
+End Enum

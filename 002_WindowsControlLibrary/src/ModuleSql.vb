@@ -1,0 +1,85 @@
+Imports System.Data.SqlClient
+
+Public Module ModuleSql
+
+    Public Function SqlGetReader(ByVal sqlConn As SqlConnection, ByVal sqlStr As String, ByVal funcName As String) As SqlDataReader
+        Try
+            Using cmd As New SqlCommand(sqlStr, sqlConn)
+                Return cmd.ExecuteReader
+            End Using
+        Catch ex As Exception
+            My.Application.Log.WriteException(ex, TraceEventType.Critical, funcName)
+        End Try
+        Return Nothing
+    End Function
+
+    Public Function SqlExecuteNonQuery(ByVal sqlConn As SqlConnection, ByVal sqlStr As String) As Integer
+        Try
+            Using cmd As New SqlCommand(sqlStr, sqlConn)
+                Return cmd.ExecuteNonQuery
+            End Using
+        Catch ex As Exception
+            My.Application.Log.WriteException(ex, TraceEventType.Critical, "SqlExecuteNonQuery")
+        End Try
+        Return -1
+    End Function
+
+    Private Function GetDbValue(ByVal record As Object, ByVal name As String) As Object
+        Dim v As Object = record(name)
+        If v Is Nothing OrElse IsDBNull(v) Then Return Nothing
+        Return v
+    End Function
+
+    Public Function isStrDbNull(ByVal record As Object, ByVal name As String) As String
+        Dim v As Object = GetDbValue(record, name)
+        If v Is Nothing Then Return ""
+        Return CStr(v)
+    End Function
+
+    Public Function isIntDbNull(ByVal record As Object, ByVal name As String) As Integer
+        Dim v As Object = GetDbValue(record, name)
+        If v Is Nothing Then Return 0
+        Return CInt(v)
+    End Function
+
+    Public Function isDecimalDbNull(ByVal record As Object, ByVal name As String) As Decimal
+        Dim v As Object = GetDbValue(record, name)
+        If v Is Nothing Then Return 0
+        Return CDec(v)
+    End Function
+
+    Public Function isSingleDbNull(ByVal record As Object, ByVal name As String) As Single
+        Dim v As Object = GetDbValue(record, name)
+        If v Is Nothing Then Return 0
+        Return CSng(v)
+    End Function
+
+    Public Function isByteDbNull(ByVal record As Object, ByVal name As String) As Byte
+        Dim v As Object = GetDbValue(record, name)
+        If v Is Nothing Then Return 0
+        Return CByte(v)
+    End Function
+
+    Public Function isUshortDbNull(ByVal record As Object, ByVal name As String) As UShort
+        Dim v As Object = GetDbValue(record, name)
+        If v Is Nothing Then Return 0
+        Return CUShort(v)
+    End Function
+
+    Public Function isBooleanDbNull(ByVal record As Object, ByVal name As String) As Boolean
+        Dim v As Object = GetDbValue(record, name)
+        If v Is Nothing Then Return False
+        Return CBool(v)
+    End Function
+
+    Public Function isDateDbNull(ByVal record As Object, ByVal name As String) As Date
+        Dim v As Object = GetDbValue(record, name)
+        If v Is Nothing Then Return Nothing
+        Return CDate(v)
+    End Function
+
+    Public Function isVtypeDbNull(ByVal record As Object) As Integer
+        Return isIntDbNull(record, "VehicleType")
+    End Function
+
+End Module

@@ -1,0 +1,4 @@
+Namespace Sogou
+    Public Class SogouStru
+    End Class
+End Namespace
