@@ -6,8 +6,7 @@ Module ModuleGB
 
     ''' <summary>
     ''' Reads the clock from length bytes starting at startPos: years after 2000, month, day, hour,
-    ''' minute and an optional seconds byte. Each byte is taken as its binary value, with no BCD
-    ''' decoding.
+    ''' minute and an optional seconds byte, each one BCD byte as GB/T 19056 writes them.
     ''' </summary>
     Public Function CmdGetTrackRecorderClock(ByVal tmp As Byte(), ByVal startPos As Integer, ByVal length As Integer) As Date
         Try
@@ -21,7 +20,7 @@ Module ModuleGB
             Else
                 vSec = vBuf(5)
             End If
-            Return New Date(2000 + CInt(vBuf(0)), CInt(vBuf(1)), CInt(vBuf(2)), CInt(vBuf(3)), CInt(vBuf(4)), vSec)
+            Return New Date(2000 + Bcd(vBuf(0)), Bcd(vBuf(1)), Bcd(vBuf(2)), Bcd(vBuf(3)), Bcd(vBuf(4)), Bcd(vSec))
         Catch ex As Exception
             My.Application.Log.WriteException(ex, TraceEventType.Critical, "CmdGetTrackRecorderClock")
         End Try
@@ -37,11 +36,14 @@ Module ModuleGB
             Else
                 vSec = data(5)
             End If
-            Return New Date(2000 + CInt(data(0)), CInt(data(1)), CInt(data(2)), CInt(data(3)), CInt(data(4)), vSec)
+            Return New Date(2000 + Bcd(data(0)), Bcd(data(1)), Bcd(data(2)), Bcd(data(3)), Bcd(data(4)), Bcd(vSec))
         Catch ex As Exception
             My.Application.Log.WriteException(ex, TraceEventType.Critical, "CmdGetTrackRecorderClock")
         End Try
         Return Now
+    End Function
+    Private Function Bcd(ByVal b As Byte) As Integer
+        Return (b >> 4) * 10 + (b And &HF)
     End Function
     ''' <summary>
     ''' Builds the header: 2-byte ID, 2-byte body property, 6-byte BCD SIM number and 2-byte serial,
@@ -62,11 +64,11 @@ Module ModuleGB
             head(pos) = CByte(msgId And 255)
             pos += 1
             Dim msgBodyProperty As Short
-            ' The split flag goes to bit 13 and the encryption value starts at bit 9, so a body
-            ' length of 512 or more spills into those bits. Split, unencrypted, 100 bytes gives
+            ' The split flag goes to bit 13 and the encryption value starts at bit 10, so a body
+            ' length of 1024 or more spills into those bits. Split, unencrypted, 100 bytes gives
             ' 8292, sent as 0x20 0x64.
             msgBodyProperty = 8192 * CInt(isPacketSplit)
-            msgBodyProperty += 512 * CInt(isEncrypt)
+            msgBodyProperty += 1024 * CInt(isEncrypt)
             msgBodyProperty += bodyLen
             head(pos) = CByte((msgBodyProperty >> 8) And 255)
             pos += 1
@@ -102,15 +104,15 @@ Module ModuleGB
         Return (tr.SYID * 10000.0 + tr.XYID).ToString()
     End Function
     ''' <summary>
-    ''' Channels are listed by bit index from 0, while the mask and storage alerts add 1; a flag of
-    ''' 5 lists "0 2 ". A zero flag leaves the number empty in the message.
+    ''' Channels are listed from 1, bit 0 being channel 1; a flag of 5 lists "1 3 ". A zero flag
+    ''' leaves the number empty in the message.
     ''' </summary>
     Public Function GetVideoSignalLostAlert(ByVal flag As UInt32) As String
         Dim sb As New StringBuilder
         For i As Integer = 0 To 31
             Dim bit As Byte = ((flag >> i) And &H1UL)
             If bit = 1 Then
-                sb.AppendFormat("{0} ", i)
+                sb.AppendFormat("{0} ", i + 1)
             End If
         Next
         Return String.Format("第{0}通道产生视频信号丢失报警", sb.ToString())

@@ -398,7 +398,7 @@ Public Module ModulePublicFunction
             smtp.UseDefaultCredentials = False
             smtp.Credentials = New Net.NetworkCredential(smtpClientUserName, smtpClientPass)
          Else
-            smtp.UseDefaultCredentials = True
+            smtp.UseDefaultCredentials = False
             smtp.Credentials = New Net.NetworkCredential(smtpClientUserName, smtpClientPass)
          End If
          Dim mail As New Net.Mail.MailMessage()
@@ -1078,9 +1078,8 @@ Public Module ModulePublicFunction
 #Region "格式化轨迹串"
 
    ''' <summary>
-   ''' Collapses consecutive equal points, writing "*" after each kept one. A point is written only
-   ''' when a different one follows it, so with a trailing "*" all distinct points survive: "a*a*b*"
-   ''' gives "a*b*", while "a*a*b" gives "a*".
+   ''' Collapses consecutive equal points, writing "*" after each kept one: "a*a*b*" and "a*a*b"
+   ''' both give "a*b*".
    ''' </summary>
    Public Function RemoveSamePoints(ByVal lngLatStr As String) As String
       Dim ttOne() As String = lngLatStr.Split("*"c)
@@ -1096,6 +1095,7 @@ Public Module ModulePublicFunction
          ttNext = ttOne(i)
          i += 1
       Loop
+      If ttNext <> "" Then sb.Append(ttNext).Append("*")
       Return sb.ToString
    End Function
 
@@ -1835,11 +1835,11 @@ Public Module ModulePublicFunction
    ''' Sorts the caller's array in place; an empty array throws.
    ''' </summary>
    Public Function Min(ByVal arr() As Integer) As Integer
-      Array.Sort(arr, Function(a, b) a < b)
+      Array.Sort(arr, Function(a, b) a.CompareTo(b))
       Return arr(0)
    End Function
    Public Function Max(ByVal arr() As Integer) As Integer
-      Array.Sort(arr, Function(a, b) a > b)
+      Array.Sort(arr, Function(a, b) b.CompareTo(a))
       Return arr(0)
    End Function
    ''' <summary>
@@ -1867,15 +1867,15 @@ Public Module ModulePublicFunction
 
    ''' <summary>
    ''' Values are scaled by 10000 and then rounded to a whole number, since VB's \ converts a Double
-   ''' to Long first. That compares them to four decimal places, about 11 m of latitude. Within a
-   ''' run of equal values only the first record is kept.
+   ''' to Long first. That compares them to four decimal places, about 11 m of latitude. Of a run of
+   ''' equal values the first and the last records are kept, and the track's last record always is.
    ''' </summary>
    Public Function FilterByLng(ByVal smList As List(Of ClassSendMsg)) As List(Of ClassSendMsg)
       Dim i As Integer = 0
       Dim r As New List(Of ClassSendMsg)
       Dim flag As Boolean = False
 
-      Do While i < smList.Count - 2
+      Do While i < smList.Count - 1
          Dim sm0 As ClassSendMsg = smList(i)
          Dim sm1 As ClassSendMsg = smList(i + 1)
          If (sm1.MyRecLongtitude * 10000.0) \ 1 = (sm0.MyRecLongtitude * 10000.0) \ 1 Then
@@ -1889,11 +1889,12 @@ Public Module ModulePublicFunction
          End If
          i += 1
       Loop
+      If smList.Count > 0 Then r.Add(smList(smList.Count - 1))
       Return r
    End Function
    ''' <summary>
-   ''' Keeps the points where the longitude/latitude slope changes, and always keeps the first
-   ''' record. Points with no latitude change on either side are skipped whatever their longitude.
+   ''' Keeps the points where the longitude/latitude slope changes, and always keeps the first and
+   ''' last records. Points with no latitude change on either side are skipped whatever their longitude.
    ''' Slopes are compared for exact equality. An empty list is returned as is.
    ''' </summary>
    Public Function FilterByK(ByVal smList As List(Of ClassSendMsg)) As List(Of ClassSendMsg)
@@ -1905,7 +1906,7 @@ Public Module ModulePublicFunction
       r.Add(smList(0))
       Dim flag As Boolean = False
       Dim smold As ClassSendMsg = smList(0)
-      Do While i < smList.Count - 3
+      Do While i < smList.Count - 1
          Dim sm0 As ClassSendMsg = smList(i)
          Dim sm1 As ClassSendMsg = smList(i + 1)
          If sm0.MyRecLatitude - smold.MyRecLatitude <> 0 And sm1.MyRecLatitude - sm0.MyRecLatitude <> 0 Then
@@ -1923,17 +1924,18 @@ Public Module ModulePublicFunction
          End If
          i += 1
       Loop
+      If smList.Count > 1 Then r.Add(smList(smList.Count - 1))
       Return r
    End Function
    ''' <summary>
-   ''' Keeps the first record of each run with an identical heading.
+   ''' Keeps the first and last records of each run with an identical heading, as FilterByLng does.
    ''' </summary>
    Public Function FilterByAngle(ByVal smList As List(Of ClassSendMsg)) As List(Of ClassSendMsg)
       Dim i As Integer = 0
       Dim r As New List(Of ClassSendMsg)
       Dim flag As Boolean = False
 
-      Do While i < smList.Count - 2
+      Do While i < smList.Count - 1
          Dim sm0 As ClassSendMsg = smList(i)
          Dim sm1 As ClassSendMsg = smList(i + 1)
          If Math.Abs(CShort(sm1.MyRecAngel - sm0.MyRecAngel)) = 0 Then
@@ -1947,6 +1949,7 @@ Public Module ModulePublicFunction
          End If
          i += 1
       Loop
+      If smList.Count > 0 Then r.Add(smList(smList.Count - 1))
       Return r
    End Function
    ''' <summary>
@@ -1957,7 +1960,7 @@ Public Module ModulePublicFunction
       Dim r As New List(Of ClassSendMsg)
       Dim flag As Boolean = False
 
-      Do While i < smList.Count - 2
+      Do While i < smList.Count - 1
          Dim sm0 As ClassSendMsg = smList(i)
          Dim sm1 As ClassSendMsg = smList(i + 1)
          If (sm1.MyRecLatitude * 10000.0) \ 1 = (sm0.MyRecLatitude * 10000.0) \ 1 Then
@@ -1971,6 +1974,7 @@ Public Module ModulePublicFunction
          End If
          i += 1
       Loop
+      If smList.Count > 0 Then r.Add(smList(smList.Count - 1))
       Return r
    End Function
    ''' <summary>
@@ -1993,19 +1997,19 @@ Public Module ModulePublicFunction
          Dim hqa As New ClassHistoryRoadinfoQueryAdvise
          If Not hriList Is Nothing Then
             If hriList.Count > 0 Then
-               hriList.Sort(Function(a As ClassHistoryRoadInfo, b As ClassHistoryRoadInfo) a.distance > b.distance)
+               hriList.Sort(Function(a As ClassHistoryRoadInfo, b As ClassHistoryRoadInfo) b.distance.CompareTo(a.distance))
                hqa.distanceLongest = hriList(0)
-               hriList.Sort(Function(a As ClassHistoryRoadInfo, b As ClassHistoryRoadInfo) a.duration > b.duration)
+               hriList.Sort(Function(a As ClassHistoryRoadInfo, b As ClassHistoryRoadInfo) b.duration.CompareTo(a.duration))
                hqa.timeLongest = hriList(0)
-               hriList.Sort(Function(a As ClassHistoryRoadInfo, b As ClassHistoryRoadInfo) a.distance < b.distance)
+               hriList.Sort(Function(a As ClassHistoryRoadInfo, b As ClassHistoryRoadInfo) a.distance.CompareTo(b.distance))
                hqa.distanceLeast = hriList(0)
-               hriList.Sort(Function(a As ClassHistoryRoadInfo, b As ClassHistoryRoadInfo) a.duration < b.duration)
+               hriList.Sort(Function(a As ClassHistoryRoadInfo, b As ClassHistoryRoadInfo) a.duration.CompareTo(b.duration))
                hqa.timeLeast = hriList(0)
                If Not hriListNotbest Is Nothing And hriListNotbest.Count > 0 Then
                   hqa.advise = hriListNotbest(0)
                Else
                   Dim avg As Double = hriList.Select(Function(hr As ClassHistoryRoadInfo) hr.distance).Average()
-                  hriList.Sort(Function(a As ClassHistoryRoadInfo, b As ClassHistoryRoadInfo) a.distance < b.distance)
+                  hriList.Sort(Function(a As ClassHistoryRoadInfo, b As ClassHistoryRoadInfo) a.distance.CompareTo(b.distance))
                   hqa.advise = GetNearestHistoryRoadInfoByDuration(avg, hriList)
                End If
                Return hqa
@@ -2998,7 +3002,7 @@ Public Module ModulePublicFunction
                If tmpAddr.Length = 0 Then
                   tmpAddr = GetAddrByDistance(addrManager, sm.unloadLng, sm.unloadLat, myConn, 50)
                End If
-               sm.loadSite = tmpAddr
+               sm.unLoadSite = tmpAddr
                sendMsglistNew.Add(sm)
             Next
             Return sendMsglistNew
@@ -3387,7 +3391,7 @@ Public Module ModulePublicFunction
    Public Function SplitStringWithSplitter(ByVal srcStr As String, ByVal splitStr As String, ByVal splitLen As Integer) As String
       Dim rr As Integer = 1
       Dim sb As New Text.StringBuilder
-      Do While rr < srcStr.Length
+      Do While rr <= srcStr.Length
          If rr + splitLen <= srcStr.Length Then
             sb.AppendFormat("{0}{1}", Mid(srcStr, rr, splitLen), splitStr)
          Else

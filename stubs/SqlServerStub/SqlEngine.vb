@@ -59,44 +59,42 @@ Public Module SqlEngine
     Public Const DoneMore As Integer = 1, DoneError As Integer = 2, DoneCount As Integer = &H10
 
     Public Sub Start()
-        For Each f In {GetType(FnLEN), GetType(FnDATEDIFF), GetType(FnDATEADD), GetType(FnDATEPART), GetType(FnTSQL_LEFT), GetType(FnTSQL_RIGHT),
-                       GetType(FnCHARINDEX), GetType(FnCHARINDEX3), GetType(FnTSQL_CONVERT), GetType(FnTSQL_CONVERT3), GetType(FnNEWID)}
+        For Each f In {GetType(FnLEN), GetType(FnDATEDIFF), GetType(FnDATEADD), GetType(FnTSQL_LEFT), GetType(FnTSQL_RIGHT), GetType(FnTSQL_CONVERT), GetType(FnTSQL_CONVERT3)}
             SqliteFunction.RegisterFunction(f)
         Next
         Db = New SqliteConnection("Data Source=:memory:")
         Db.Open()
     End Sub
 
-    ''' <summary>Loads *.sql files (a file, or a folder sorted by name): GO-separated batches, CREATE PROCEDURE kept, the rest run.</summary>
+    ''' <summary>Loads *.sql files: a file, or a folder's files sorted by name.</summary>
     Public Sub LoadPath(path As String)
         Dim files = If(Directory.Exists(path), Directory.GetFiles(path, "*.sql").OrderBy(Function(f) IO.Path.GetFileName(f), StringComparer.OrdinalIgnoreCase).ToArray(), {path})
-        Dim s As New TdsSession(Nothing)
         For Each f In files
-            For Each batch In Regex.Split(File.ReadAllText(f), "^\s*GO\s*(?:\d+\s*)?(?:--.*)?$", RegexOptions.Multiline Or RegexOptions.IgnoreCase)
-                If batch.Trim() = "" Then Continue For
-                Dim resp As New TdsResponse
-                RunBatch(batch, s, resp)
-                For Each e In resp.Errors
-                    Console.Error.WriteLine("SqlServerStub: " & IO.Path.GetFileName(f) & ": " & e)
-                Next
+            Dim resp As New TdsResponse
+            RunBatch(File.ReadAllText(f), New TdsSession(Nothing), resp)
+            For Each e In resp.Errors
+                Console.Error.WriteLine("SqlServerStub: " & IO.Path.GetFileName(f) & ": " & e)
             Next
         Next
     End Sub
 
+    ''' <summary>Runs each GO-separated part; CREATE PROCEDURE is kept, anything else is run. An error ends its part only.</summary>
     Public Sub RunBatch(sql As String, s As TdsSession, resp As TdsResponse)
-        Dim ctx As New ExecContext With {.Session = s, .Resp = resp, .NoCount = s.NoCount}
-        Try
-            Dim toks = Tokenize(sql)
-            If IsProcDefinition(toks) Then
-                DefineProc(toks)
-            Else
-                ExecBlock(ParseAll(toks), ctx)
-            End If
-            resp.EndBatch()
-        Catch ex As Exception
-            resp.WriteError(ex)
-            resp.WriteDone(DoneTok, DoneError, 0, 0)
-        End Try
+        For Each piece In Regex.Split(sql, "^\s*GO\s*(?:\d+\s*)?(?:--.*)?$", RegexOptions.Multiline Or RegexOptions.IgnoreCase)
+            Dim ctx As New ExecContext With {.Session = s, .Resp = resp, .NoCount = s.NoCount}
+            Try
+                Dim toks = Tokenize(piece)
+                If IsProcDefinition(toks) Then
+                    DefineProc(toks)
+                Else
+                    ExecBlock(ParseAll(toks), ctx)
+                End If
+            Catch ex As Exception
+                resp.WriteError(ex)
+                resp.WriteDone(DoneTok, DoneError Or DoneMore, 0, 0)
+            End Try
+        Next
+        resp.EndBatch()
     End Sub
 
     Public Sub RunRpc(name As String, ps As List(Of RpcParam), s As TdsSession, resp As TdsResponse, more As Boolean)
@@ -291,30 +289,27 @@ Public Module SqlEngine
         Dim first = If(condition, "", ps.Peek().Text.ToUpperInvariant())
         Do While ps.P < ps.T.Count
             Dim t = ps.T(ps.P)
-            If r.Count > 0 OrElse condition Then
-                If depth = 0 AndAlso t.IsOp(";") Then
-                    ps.P += 1
-                    Exit Do
-                End If
-                If depth = 0 AndAlso t.Kind = TokKind.Word AndAlso (r.Count > 0 OrElse Not condition) Then
-                    Dim prev = If(r.Count > 0, r(r.Count - 1), New Tok(TokKind.Raw, ""))
-                    Dim u = t.Text.ToUpperInvariant(), stops = False
-                    Select Case u
-                        Case "SELECT"
-                            stops = Not ((first = "INSERT" AndAlso Not seenValues) OrElse (first = "WITH" AndAlso Not seenSelect) OrElse prev.Isw("UNION", "ALL", "EXCEPT", "INTERSECT"))
-                            seenSelect = True
-                        Case "SET"
-                            stops = Not (first = "UPDATE" AndAlso Not seenSet)
-                            seenSet = True
-                        Case "INSERT", "UPDATE", "DELETE", "BEGIN", "RETURN", "DECLARE", "EXEC", "EXECUTE", "TRUNCATE", "CREATE", "DROP", "ALTER", "PRINT", "WHILE", "COMMIT", "ROLLBACK", "USE"
-                            stops = Not (prev.Isw("ON") AndAlso (first = "CREATE" OrElse first = "ALTER"))
-                        Case "IF"
-                            stops = Not prev.Isw("TABLE", "VIEW", "PROCEDURE", "PROC", "INDEX")
-                        Case "ELSE", "END"
-                            stops = cases = 0
-                    End Select
-                    If stops Then Exit Do
-                End If
+            If depth = 0 AndAlso t.IsOp(";") Then
+                ps.P += 1
+                Exit Do
+            End If
+            If r.Count > 0 AndAlso depth = 0 AndAlso t.Kind = TokKind.Word Then
+                Dim prev = r(r.Count - 1), stops = False
+                Select Case t.Text.ToUpperInvariant()
+                    Case "SELECT"
+                        stops = Not ((first = "INSERT" AndAlso Not seenValues) OrElse (first = "WITH" AndAlso Not seenSelect) OrElse prev.Isw("UNION", "ALL", "EXCEPT", "INTERSECT"))
+                        seenSelect = True
+                    Case "SET"
+                        stops = Not (first = "UPDATE" AndAlso Not seenSet)
+                        seenSet = True
+                    Case "INSERT", "UPDATE", "DELETE", "BEGIN", "RETURN", "DECLARE", "EXEC", "EXECUTE", "TRUNCATE", "CREATE", "DROP", "ALTER", "PRINT", "WHILE", "COMMIT", "ROLLBACK", "USE"
+                        stops = Not (prev.Isw("ON") AndAlso (first = "CREATE" OrElse first = "ALTER"))
+                    Case "IF"
+                        stops = Not prev.Isw("TABLE", "VIEW", "PROCEDURE", "PROC", "INDEX")
+                    Case "ELSE", "END"
+                        stops = cases = 0
+                End Select
+                If stops Then Exit Do
             End If
             If t.IsOp("(") Then depth += 1
             If t.IsOp(")") Then depth -= 1
@@ -582,12 +577,6 @@ Public Module SqlEngine
             Case "TSQL_LEFT", "TSQL_RIGHT"
                 Dim s = TdsType.ToStr(a(0)), n = CInt(Math.Min(Math.Max(Convert.ToInt64(a(1)), 0), s.Length))
                 Return If(name = "TSQL_LEFT", s.Substring(0, n), s.Substring(s.Length - n))
-            Case "CHARINDEX", "CHARINDEX3"
-                Dim start = If(a.Length > 2, Math.Max(CInt(Convert.ToInt64(a(2))) - 1, 0), 0)
-                Dim s = TdsType.ToStr(a(1))
-                Return If(start > s.Length, 0L, CLng(s.IndexOf(TdsType.ToStr(a(0)), start, StringComparison.OrdinalIgnoreCase) + 1))
-            Case "NEWID"
-                Return Guid.NewGuid().ToString().ToUpperInvariant()
             Case "TSQL_CONVERT", "TSQL_CONVERT3"
                 Return ConvertTo(CStr(a(0)), a(1), If(a.Length > 2 AndAlso Not TypeOf a(2) Is DBNull, CInt(Convert.ToInt64(a(2))), -1))
         End Select
@@ -606,22 +595,6 @@ Public Module SqlEngine
                 Case "millisecond" : d = d.AddMilliseconds(n)
             End Select
             Return FormatDate(d)
-        End If
-        If name = "DATEPART" Then
-            Dim d = ParseDate(a(1)).Value
-            Select Case p
-                Case "year" : Return CLng(d.Year)
-                Case "quarter" : Return CLng((d.Month - 1) \ 3 + 1)
-                Case "month" : Return CLng(d.Month)
-                Case "dayofyear" : Return CLng(d.DayOfYear)
-                Case "day" : Return CLng(d.Day)
-                Case "week" : Return CLng((d.DayOfYear + CInt(New Date(d.Year, 1, 1).DayOfWeek) - 1) \ 7 + 1)
-                Case "weekday" : Return CLng(d.DayOfWeek) + 1
-                Case "hour" : Return CLng(d.Hour)
-                Case "minute" : Return CLng(d.Minute)
-                Case "second" : Return CLng(d.Second)
-                Case Else : Return CLng(d.Millisecond)
-            End Select
         End If
         Dim x = ParseDate(a(1)).Value, y = ParseDate(a(2)).Value
         Select Case p
@@ -645,17 +618,9 @@ Public Module SqlEngine
             Dim d = If(TypeOf v Is String, ParseDate(v), Nothing)
             Dim s As String
             If d.HasValue AndAlso style >= 0 Then
-                Dim fmt = "yyyy-MM-dd HH:mm:ss"
-                Select Case style
-                    Case 23, 126 : fmt = If(style = 23, "yyyy-MM-dd", "yyyy-MM-ddTHH:mm:ss.fff")
-                    Case 102 : fmt = "yyyy.MM.dd"
-                    Case 111 : fmt = "yyyy/MM/dd"
-                    Case 112 : fmt = "yyyyMMdd"
-                    Case 108, 8 : fmt = "HH:mm:ss"
-                    Case 121 : fmt = "yyyy-MM-dd HH:mm:ss.fff"
-                    Case 101 : fmt = "MM/dd/yyyy"
-                End Select
-                s = d.Value.ToString(fmt, CultureInfo.InvariantCulture)
+                Dim styles = {23, 101, 102, 108, 111, 112, 121, 126}
+                Dim fmt = Choose(Array.IndexOf(styles, style) + 2, "yyyy-MM-dd HH:mm:ss", "yyyy-MM-dd", "MM/dd/yyyy", "yyyy.MM.dd", "HH:mm:ss", "yyyy/MM/dd", "yyyyMMdd", "yyyy-MM-dd HH:mm:ss.fff", "yyyy-MM-ddTHH:mm:ss.fff")
+                s = d.Value.ToString(CStr(fmt), CultureInfo.InvariantCulture)
             Else
                 s = TdsType.ToStr(v)
             End If
@@ -687,11 +652,7 @@ End Class
 <SqliteFunction(Name:="LEN", Arguments:=1, FuncType:=FunctionType.Scalar)> Public Class FnLEN : Inherits TsqlFunction : End Class
 <SqliteFunction(Name:="DATEDIFF", Arguments:=3, FuncType:=FunctionType.Scalar)> Public Class FnDATEDIFF : Inherits TsqlFunction : End Class
 <SqliteFunction(Name:="DATEADD", Arguments:=3, FuncType:=FunctionType.Scalar)> Public Class FnDATEADD : Inherits TsqlFunction : End Class
-<SqliteFunction(Name:="DATEPART", Arguments:=2, FuncType:=FunctionType.Scalar)> Public Class FnDATEPART : Inherits TsqlFunction : End Class
 <SqliteFunction(Name:="TSQL_LEFT", Arguments:=2, FuncType:=FunctionType.Scalar)> Public Class FnTSQL_LEFT : Inherits TsqlFunction : End Class
 <SqliteFunction(Name:="TSQL_RIGHT", Arguments:=2, FuncType:=FunctionType.Scalar)> Public Class FnTSQL_RIGHT : Inherits TsqlFunction : End Class
-<SqliteFunction(Name:="CHARINDEX", Arguments:=2, FuncType:=FunctionType.Scalar)> Public Class FnCHARINDEX : Inherits TsqlFunction : End Class
-<SqliteFunction(Name:="CHARINDEX", Arguments:=3, FuncType:=FunctionType.Scalar)> Public Class FnCHARINDEX3 : Inherits TsqlFunction : End Class
 <SqliteFunction(Name:="TSQL_CONVERT", Arguments:=2, FuncType:=FunctionType.Scalar)> Public Class FnTSQL_CONVERT : Inherits TsqlFunction : End Class
 <SqliteFunction(Name:="TSQL_CONVERT", Arguments:=3, FuncType:=FunctionType.Scalar)> Public Class FnTSQL_CONVERT3 : Inherits TsqlFunction : End Class
-<SqliteFunction(Name:="NEWID", Arguments:=0, FuncType:=FunctionType.Scalar)> Public Class FnNEWID : Inherits TsqlFunction : End Class

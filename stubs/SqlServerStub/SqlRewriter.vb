@@ -244,7 +244,10 @@ Public Module SqlRewriter
                     limits(depth) = nx.Text
                     i += 2
                 End If
-                If i < t.Count AndAlso t(i).Isw("PERCENT") Then i += 1
+                If i < t.Count AndAlso t(i).Isw("PERCENT") Then
+                    limits.Remove(depth)
+                    i += 1
+                End If
                 Continue Do
             ElseIf c.IsOp("(") Then
                 depth += 1
@@ -457,6 +460,11 @@ Public Module SqlRewriter
             ti.Columns.Add(name)
             ti.Types(name) = typ & args
             Dim rest = d.GetRange(j, d.Count - j)
+            Dim df = rest.FindIndex(Function(x) x.Isw("DEFAULT"))
+            If df >= 0 AndAlso df + 1 < rest.Count AndAlso rest(df + 1).Kind = TokKind.Word AndAlso Not rest(df + 1).Isw("NULL") Then
+                rest.Insert(If(df + 2 < rest.Count AndAlso rest(df + 2).IsOp("("), CloseOf(rest, df + 2) + 1, df + 2), New Tok(TokKind.Op, ")"))
+                rest.Insert(df + 1, New Tok(TokKind.Op, "("))
+            End If
             If rest.Any(Function(x) x.Isw("IDENTITY")) Then
                 ti.Identity = name
                 defs.Add(New Tok(TokKind.Ident, name).Render() & " INTEGER PRIMARY KEY AUTOINCREMENT")

@@ -298,8 +298,7 @@ End Class
 ''' <summary>A TDS data type (always one of the nullable forms) with its value conversion and encoding.</summary>
 Public Class TdsType
     Public Const INTN As Byte = &H26, BITN As Byte = &H68, FLTN As Byte = &H6D, MONEYN As Byte = &H6E, DATETIMN As Byte = &H6F
-    Public Const DECIMALN As Byte = &H6A, NUMERICN As Byte = &H6C, GUIDT As Byte = &H24, DATEN As Byte = &H28, DATETIME2N As Byte = &H2A
-    Public Const NVARCHAR As Byte = &HE7, VARBINARY As Byte = &HA5
+    Public Const DECIMALN As Byte = &H6A, NUMERICN As Byte = &H6C, GUIDT As Byte = &H24, NVARCHAR As Byte = &HE7, VARBINARY As Byte = &HA5
     Public Code As Byte
     Public Size As Integer
     Public Prec As Byte
@@ -325,14 +324,11 @@ Public Class TdsType
             Case "tinyint" : Return New TdsType(INTN, 1)
             Case "bit" : Return New TdsType(BITN, 1)
             Case "decimal", "numeric" : Return New TdsType(DECIMALN, 17, If(a = "", 18, Math.Min(38, len)), If(m.Groups(3).Value = "", 0, CInt(m.Groups(3).Value)))
-            Case "money" : Return New TdsType(MONEYN, 8)
-            Case "smallmoney" : Return New TdsType(MONEYN, 4)
+            Case "money", "smallmoney" : Return New TdsType(DECIMALN, 17, If(name = "money", 19, 10), 4)
             Case "float" : Return New TdsType(FLTN, If(a <> "" AndAlso len <= 24, 4, 8))
             Case "real" : Return New TdsType(FLTN, 4)
-            Case "datetime" : Return New TdsType(DATETIMN, 8)
+            Case "datetime", "date", "datetime2", "datetimeoffset" : Return New TdsType(DATETIMN, 8)
             Case "smalldatetime" : Return New TdsType(DATETIMN, 4)
-            Case "date" : Return New TdsType(DATEN, 3)
-            Case "datetime2", "datetimeoffset" : Return New TdsType(DATETIME2N, 8, 0, 7)
             Case "uniqueidentifier" : Return New TdsType(GUIDT, 16)
             Case "char", "varchar", "nchar", "nvarchar", "sysname", "time"
                 Return New TdsType(NVARCHAR, If(len < 0 OrElse len > 4000, -1, Math.Max(len, 1) * 2))
@@ -411,11 +407,11 @@ Public Class TdsType
                 Return r
             Case BITN : Return ToLong(v, "bit") <> 0
             Case FLTN : Return ToDouble(v)
-            Case DECIMALN, NUMERICN, MONEYN
+            Case DECIMALN, NUMERICN
                 If TypeOf v Is Long Then Return CDec(CLng(v))
                 If TypeOf v Is Decimal Then Return CDec(v)
                 Return CDec(ToDouble(v, "numeric"))
-            Case DATETIMN, DATEN, DATETIME2N
+            Case DATETIMN
                 Dim d = ParseDate(v)
                 If Not d.HasValue Then Throw New TSqlError(241, "Conversion failed when converting date and/or time from character string.")
                 Return d.Value
@@ -435,9 +431,6 @@ Public Class TdsType
             Case DECIMALN, NUMERICN
                 w.B(17)
                 w.B(Prec)
-                w.B(Scale)
-            Case DATEN
-            Case DATETIME2N
                 w.B(Scale)
             Case NVARCHAR, VARBINARY
                 w.U16(If(Size < 0, &HFFFF, Size))
@@ -480,11 +473,6 @@ Public Class TdsType
             Case FLTN
                 w.B(Size)
                 If Size = 4 Then w.Bytes(BitConverter.GetBytes(CSng(v))) Else w.Bytes(BitConverter.GetBytes(CDbl(v)))
-            Case MONEYN
-                Dim m = CLng(Math.Round(CDec(v) * 10000D))
-                w.B(Size)
-                If Size = 8 Then w.I32(CInt(m >> 32))
-                w.I32(CInt(m And &HFFFFFFFFL))
             Case DECIMALN, NUMERICN
                 Dim d = Math.Round(CDec(v), Scale, MidpointRounding.AwayFromZero)
                 Dim bits = Decimal.GetBits(Decimal.Truncate(Math.Abs(d) * CDec(Math.Pow(10, Scale))))
@@ -512,14 +500,6 @@ Public Class TdsType
                     w.I32(days)
                     w.I32(CInt(ticks))
                 End If
-            Case DATEN
-                w.B(3)
-                w.Bytes(BitConverter.GetBytes(CInt((CDate(v).Date - Date.MinValue).TotalDays)).Take(3).ToArray())
-            Case DATETIME2N
-                Dim d = CDate(v)
-                w.B(8)
-                w.Bytes(BitConverter.GetBytes(d.TimeOfDay.Ticks).Take(5).ToArray())
-                w.Bytes(BitConverter.GetBytes(CInt((d.Date - Date.MinValue).TotalDays)).Take(3).ToArray())
             Case GUIDT
                 w.B(16)
                 w.Bytes(CType(v, Guid).ToByteArray())
@@ -536,13 +516,14 @@ Public Class TdsType
         If f >= 0 Then
             t = New TdsType({INTN, BITN, INTN, INTN, INTN, FLTN, FLTN, MONEYN, MONEYN, DATETIMN, DATETIMN}(f), {1, 1, 2, 4, 8, 4, 8, 8, 4, 8, 4}(f))
             v = ReadFixed(r, t.Code, t.Size)
-            Return t
+            Return If(t.Code = MONEYN, New TdsType(DECIMALN, 17, 19, 4), t)
         End If
         Select Case code
             Case INTN, BITN, FLTN, MONEYN, DATETIMN, GUIDT
                 t = New TdsType(code, r.B())
                 len = r.B()
                 v = If(len = 0, DBNull.Value, ReadFixed(r, code, len))
+                If code = MONEYN Then t = New TdsType(DECIMALN, 17, 19, 4)
             Case DECIMALN, NUMERICN
                 t = New TdsType(code, r.B(), r.B(), r.B())
                 len = r.B()
@@ -554,45 +535,30 @@ Public Class TdsType
                     Buffer.BlockCopy(mag, 0, ints, 0, Math.Min(mag.Length, 12))
                     v = New Decimal(ints(0), ints(1), ints(2), Not positive, t.Scale)
                 End If
-            Case DATEN
-                t = New TdsType(code, 3)
-                len = r.B()
-                v = If(len = 0, DBNull.Value, Date.MinValue.AddDays(r.UInt(3)))
-            Case &H29, DATETIME2N, &H2B
-                t = New TdsType(If(code = &H29, NVARCHAR, DATETIME2N), If(code = &H29, 32, 8), 0, r.B())
+            Case &H28, &H2A
+                Dim scale = If(code = &H28, 0, r.B())
+                t = New TdsType(DATETIMN, 8)
                 len = r.B()
                 If len = 0 Then
                     v = DBNull.Value
                 Else
-                    Dim ticks = r.UInt(If(t.Scale <= 2, 3, If(t.Scale <= 4, 4, 5))) * CLng(Math.Pow(10, 7 - t.Scale))
-                    If code = &H29 Then
-                        v = New TimeSpan(ticks)
-                    Else
-                        Dim d = Date.MinValue.AddDays(r.UInt(3)).AddTicks(ticks)
-                        If code = &H2B Then d = d.AddMinutes(CShort(r.U16()))
-                        v = d
-                    End If
+                    Dim ticks = If(code = &H28, 0L, r.UInt(len - 3) * CLng(Math.Pow(10, 7 - scale)))
+                    v = Date.MinValue.AddDays(r.UInt(3)).AddTicks(ticks)
                 End If
-                t.Scale = 7
-            Case &HA5, &HAD, &HA7, &HAF, &HE7, &HEF, &H22, &H23, &H63, &HF1
+            Case &HA5, &HAD, &HA7, &HAF, &HE7, &HEF, &H22, &H23, &H63
                 Dim isLong = code = &H22 OrElse code = &H23 OrElse code = &H63
-                Dim max = If(isLong, r.I32(), If(code = &HF1, 0, r.U16()))
-                If code = &HF1 AndAlso r.B() <> 0 Then
-                    r.Str(r.B())
-                    r.Str(r.B())
-                    r.Str(r.U16())
-                End If
+                Dim max = If(isLong, r.I32(), r.U16())
                 Dim coll = If(code = &HA7 OrElse code = &HAF OrElse code = &HE7 OrElse code = &HEF OrElse code = &H23 OrElse code = &H63, r.Bytes(5), Nothing)
                 Dim raw As Byte()
-                If code = &HF1 OrElse max = &HFFFF Then
+                If max = &HFFFF AndAlso Not isLong Then
                     raw = r.Plp()
                 Else
                     len = If(isLong, r.I32(), r.U16())
                     raw = If(len = -1 OrElse (Not isLong AndAlso len = &HFFFF), Nothing, r.Bytes(len))
                 End If
                 Dim binary = code = &HA5 OrElse code = &HAD OrElse code = &H22
-                Dim unicode = code = &HE7 OrElse code = &HEF OrElse code = &H63 OrElse code = &HF1
-                t = New TdsType(If(binary, VARBINARY, NVARCHAR), If(isLong OrElse max = &HFFFF OrElse code = &HF1, -1, If(binary OrElse unicode, max, max * 2)))
+                Dim unicode = code = &HE7 OrElse code = &HEF OrElse code = &H63
+                t = New TdsType(If(binary, VARBINARY, NVARCHAR), If(isLong OrElse max = &HFFFF, -1, If(binary OrElse unicode, max, max * 2)))
                 If raw Is Nothing Then
                     v = DBNull.Value
                 ElseIf binary Then
