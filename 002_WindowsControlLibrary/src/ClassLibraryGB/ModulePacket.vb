@@ -117,6 +117,18 @@ Namespace Global.ClassLibraryGB
             Return sb.ToString
         End Function
 
+        Public Function GetBCDStr(ByVal b() As Byte) As String
+            Return GetDateBCDStr(b, b.Length, 0)
+        End Function
+
+        Public Function GetBCDStr(ByVal b() As Byte, ByVal digits As Integer) As String
+            Return GetDateBCDStr(b, digits \ 2, 0)
+        End Function
+
+        Public Function GetBCDStr(ByVal b() As Byte, ByVal len As Integer, ByVal startIndex As Integer) As String
+            Return GetDateBCDStr(b, len, startIndex)
+        End Function
+
         Public Function ConvertDateToUtc(ByVal d As Date) As Long
             Return CLng(Math.Floor((d.ToUniversalTime - UtcBase).TotalSeconds))
         End Function
