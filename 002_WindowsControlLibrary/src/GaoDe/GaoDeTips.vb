@@ -24,9 +24,9 @@ Public Class ClassGaoDeTipsApi
         Try
             ' keyWords is URL-encoded, but key and city go into the query as given. city must not
             ' be Nothing, because its Length would throw and the request would never be sent.
-            Dim httpReq As HttpWebRequest = WebRequest.Create(String.Format("http://restapi.amap.com/v3/assistant/inputtips?output=json&keywords={0}&key={1}", System.Web.HttpUtility.UrlEncode(keyWords), GaoDeKey))
+            Dim httpReq As HttpWebRequest = WebRequest.Create(String.Format("{2}/v3/assistant/inputtips?output=json&keywords={0}&key={1}", System.Web.HttpUtility.UrlEncode(keyWords), GaoDeKey, My.Settings.gaoDeUrl))
             If city.Length > 0 Then
-                httpReq = WebRequest.Create(String.Format("http://restapi.amap.com/v3/assistant/inputtips?output=json&keywords={0}&key={1}&city={2}", System.Web.HttpUtility.UrlEncode(keyWords), GaoDeKey, city))
+                httpReq = WebRequest.Create(String.Format("{3}/v3/assistant/inputtips?output=json&keywords={0}&key={1}&city={2}", System.Web.HttpUtility.UrlEncode(keyWords), GaoDeKey, city, My.Settings.gaoDeUrl))
             End If
 
             With httpReq
@@ -52,9 +52,9 @@ Public Class ClassGaoDeTipsApi
 
                 Using sr As StreamReader = New StreamReader(.GetResponse().GetResponseStream, True)
                     wstr = sr.ReadToEnd()
-                    ' Every empty JSON array becomes an empty string literal before parsing. The
-                    ' text passed with the event carries this replacement too.
-                    wstr = wstr.Replace("[]", "''")
+                    ' Every empty JSON array but the tips list becomes an empty string literal before
+                    ' parsing. The text passed with the event carries this replacement too.
+                    wstr = wstr.Replace("[]", "''").Replace("""tips"":''", """tips"":[]")
 
                     result = Newtonsoft.Json.JsonConvert.DeserializeObject(Of ClassGaoDeTipsResult)(wstr)
                     If result.status = EnumAddrResult.无 Then
