@@ -10,7 +10,7 @@ Public Class ClassCAR_APPLY_FLOWManager
     ''' Opens its own connection and closes it when the inner call returns; -1 means an exception
     ''' was caught and logged, and it is never rethrown.
     ''' </summary>
-    Public Function Delete(ByVal dbStr As String, ByVal t As ClassCAR_APPLY_FLOW) As Integer
+    Public Function Delete(ByVal dbStr As String, ByVal t As ClassCAR_APPLY_FLOW) As Integer Implements InterfaceSqlCommon(Of ClassCAR_APPLY_FLOW).Delete
         Try
             Using sqlConn As New SqlClient.SqlConnection(dbStr)
                 sqlConn.Open()
@@ -22,13 +22,13 @@ Public Class ClassCAR_APPLY_FLOWManager
         Return -1
     End Function
 
-    Public Function Delete(ByVal sqlConn As SqlClient.SqlConnection, ByVal t As ClassCAR_APPLY_FLOW) As Integer
+    Public Function Delete(ByVal sqlConn As SqlClient.SqlConnection, ByVal t As ClassCAR_APPLY_FLOW) As Integer Implements InterfaceSqlCommon(Of ClassCAR_APPLY_FLOW).Delete
         Try
             ' Single quotes are doubled so the id stays inside the SQL literal; unlike
             ' DeleteByFLOW_ID, the id is not trimmed first. A Nothing t throws here, which is
             ' logged and returns -1.
             Dim sqlstr As String = "delete from CAR_APPLY_FLOW where FLOW_ID='" & Replace(t.FLOW_ID, "'", "''") & "'"
-            Return ModuleSql.SqlExecuteNonQuery(sqlstr, "ClassCAR_APPLY_FLOWManager_Delete")
+            Return ModuleSql.SqlExecuteNonQuery(sqlConn, sqlstr)
         Catch ex As Exception
             My.Application.Log.WriteException(ex, TraceEventType.Critical, "ClassCAR_APPLY_FLOWManager_Delete")
         End Try
@@ -55,13 +55,13 @@ Public Class ClassCAR_APPLY_FLOWManager
             ' Trim turns a Nothing id into an empty string, so a missing id becomes FLOW_ID=''
             ' rather than an error.
             Dim sqlstr As String = "delete from CAR_APPLY_FLOW where FLOW_ID='" & Replace(Trim(flag), "'", "''") & "'"
-            Return ModuleSql.SqlExecuteNonQuery(sqlstr, "ClassCAR_APPLY_FLOWManager_Delete")
+            Return ModuleSql.SqlExecuteNonQuery(sqlConn, sqlstr)
         Catch ex As Exception
             My.Application.Log.WriteException(ex, TraceEventType.Critical, "ClassCAR_APPLY_FLOWManager_DeleteByFLOW_ID")
         End Try
     End Function
 
-    Public Function DeleteByFlag(ByVal dbStr As String, ByVal flag As Integer) As Integer
+    Public Function DeleteByFlag(ByVal dbStr As String, ByVal flag As Integer) As Integer Implements InterfaceSqlCommon(Of ClassCAR_APPLY_FLOW).DeleteByFlag
 
         Try
         Catch ex As Exception
@@ -78,7 +78,7 @@ Public Class ClassCAR_APPLY_FLOWManager
     End Function
 
 
-    Public Function GetClassByFlag(ByVal dbStr As String, ByVal flag As Integer) As ClassCAR_APPLY_FLOW
+    Public Function GetClassByFlag(ByVal dbStr As String, ByVal flag As Integer) As ClassCAR_APPLY_FLOW Implements InterfaceSqlCommon(Of ClassCAR_APPLY_FLOW).GetClassByFlag
         Try
 
         Catch ex As Exception
@@ -102,7 +102,7 @@ Public Class ClassCAR_APPLY_FLOWManager
         Return Nothing
     End Function
 
-    Public Function GetClassByFlag(ByVal sqlConn As SqlClient.SqlConnection, ByVal flag As Integer) As ClassCAR_APPLY_FLOW
+    Public Function GetClassByFlag(ByVal sqlConn As SqlClient.SqlConnection, ByVal flag As Integer) As ClassCAR_APPLY_FLOW Implements InterfaceSqlCommon(Of ClassCAR_APPLY_FLOW).GetClassByFlag
         Try
 
         Catch ex As Exception
@@ -154,7 +154,7 @@ Public Class ClassCAR_APPLY_FLOWManager
         Return Nothing
     End Function
 
-    Public Function GetListByFlag(ByVal dbStr As String, ByVal flag As Integer) As List(Of ClassCAR_APPLY_FLOW)
+    Public Function GetListByFlag(ByVal dbStr As String, ByVal flag As Integer) As List(Of ClassCAR_APPLY_FLOW) Implements InterfaceSqlCommon(Of ClassCAR_APPLY_FLOW).GetListByFlag
         Try
             Using sqlConn As New SqlClient.SqlConnection(dbStr)
                 sqlConn.Open()
@@ -166,7 +166,7 @@ Public Class ClassCAR_APPLY_FLOWManager
         Return Nothing
     End Function
 
-    Public Function GetListByFlag(ByVal dbStr As String, ByVal flag As String) As List(Of ClassCAR_APPLY_FLOW)
+    Public Function GetListByFlag(ByVal dbStr As String, ByVal flag As String) As List(Of ClassCAR_APPLY_FLOW) Implements InterfaceSqlCommon(Of ClassCAR_APPLY_FLOW).GetListByFlag
         Try
             Using sqlConn As New SqlClient.SqlConnection(dbStr)
                 sqlConn.Open()
@@ -178,7 +178,7 @@ Public Class ClassCAR_APPLY_FLOWManager
         Return Nothing
     End Function
 
-    Public Function GetListByFlag(ByVal sqlConn As SqlClient.SqlConnection, ByVal flag As Integer) As List(Of ClassCAR_APPLY_FLOW)
+    Public Function GetListByFlag(ByVal sqlConn As SqlClient.SqlConnection, ByVal flag As Integer) As List(Of ClassCAR_APPLY_FLOW) Implements InterfaceSqlCommon(Of ClassCAR_APPLY_FLOW).GetListByFlag
         Try
            
         Catch ex As Exception
@@ -187,7 +187,7 @@ Public Class ClassCAR_APPLY_FLOWManager
         Return Nothing
     End Function
 
-    Public Function GetListByFlag(ByVal sqlConn As SqlClient.SqlConnection, ByVal flag As String) As List(Of ClassCAR_APPLY_FLOW)
+    Public Function GetListByFlag(ByVal sqlConn As SqlClient.SqlConnection, ByVal flag As String) As List(Of ClassCAR_APPLY_FLOW) Implements InterfaceSqlCommon(Of ClassCAR_APPLY_FLOW).GetListByFlag
         Try
             
         Catch ex As Exception
@@ -245,7 +245,7 @@ Public Class ClassCAR_APPLY_FLOWManager
     End Function
 
 
-    Public Function Insert(ByVal dbStr As String, ByVal t As ClassCAR_APPLY_FLOW) As Integer
+    Public Function Insert(ByVal dbStr As String, ByVal t As ClassCAR_APPLY_FLOW) As Integer Implements InterfaceSqlCommon(Of ClassCAR_APPLY_FLOW).Insert
         Try
             Using sqlConn As New SqlClient.SqlConnection(dbStr)
                 sqlConn.Open()
@@ -257,7 +257,7 @@ Public Class ClassCAR_APPLY_FLOWManager
         Return -1
     End Function
 
-    Public Function Insert(ByVal sqlConn As SqlClient.SqlConnection, ByVal t As ClassCAR_APPLY_FLOW) As Integer
+    Public Function Insert(ByVal sqlConn As SqlClient.SqlConnection, ByVal t As ClassCAR_APPLY_FLOW) As Integer Implements InterfaceSqlCommon(Of ClassCAR_APPLY_FLOW).Insert
         Try
             With t
                 ' CREATE_TIME comes from CStr(Now), not from t, and its text follows the current
@@ -276,7 +276,7 @@ Public Class ClassCAR_APPLY_FLOWManager
         Return -1
     End Function
 
-    Public Function Update(ByVal dbStr As String, ByVal t As ClassCAR_APPLY_FLOW) As Integer
+    Public Function Update(ByVal dbStr As String, ByVal t As ClassCAR_APPLY_FLOW) As Integer Implements InterfaceSqlCommon(Of ClassCAR_APPLY_FLOW).Update
         Try
             Using sqlConn As New SqlClient.SqlConnection(dbStr)
                 sqlConn.Open()
@@ -288,7 +288,7 @@ Public Class ClassCAR_APPLY_FLOWManager
         Return -1
     End Function
 
-    Public Function Update(ByVal sqlConn As SqlClient.SqlConnection, ByVal t As ClassCAR_APPLY_FLOW) As Integer
+    Public Function Update(ByVal sqlConn As SqlClient.SqlConnection, ByVal t As ClassCAR_APPLY_FLOW) As Integer Implements InterfaceSqlCommon(Of ClassCAR_APPLY_FLOW).Update
         Try
             With t
                 ' FLOW_ID is only the match key and is never changed. CREATE_TIME is reset to the

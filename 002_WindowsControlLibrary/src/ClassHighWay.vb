@@ -28,7 +28,7 @@ Public Class ClassHighWayBlockInfoManager
             totalHighwayInfo = ""
             totalHighwayInfoCOunt = 0
             hwList = New List(Of ClassHighWayBlockInfo)
-            Dim httpReq As HttpWebRequest = WebRequest.Create(String.Format("http://glcx.moc.gov.cn/chinahighway/newMsg.do?callback=newBlockHandler"))
+            Dim httpReq As HttpWebRequest = WebRequest.Create(String.Format("{0}/chinahighway/newMsg.do?callback=newBlockHandler", My.Settings.highWayUrl))
             ' The request is passed inside an array, so the callback reads it back as
             ' AsyncState(0).
             httpReq.BeginGetResponse(AddressOf BatchGetHighWayInfo, New HttpWebRequest() {httpReq})
@@ -138,7 +138,7 @@ Public Class ClassHighWayBlockInfoManager
     End Sub
     Public Sub BatchGetHighWayDetailInfo(ByVal block_id As String)
         Try
-            Dim httpReq As HttpWebRequest = WebRequest.Create(String.Format("http://glcx.moc.gov.cn/chinahighway/idLinker.do?onePageCount=5&currentPage=1&id={0}", block_id))
+            Dim httpReq As HttpWebRequest = WebRequest.Create(String.Format("{1}/chinahighway/idLinker.do?onePageCount=5&currentPage=1&id={0}", block_id, My.Settings.highWayUrl))
             httpReq.BeginGetResponse(AddressOf BatchGetHighWayDetailInfo, New HttpWebRequest() {httpReq})
         Catch ex As Exception
             My.Application.Log.WriteException(ex, TraceEventType.Critical, "BatchGetHighWayDetailInfo")

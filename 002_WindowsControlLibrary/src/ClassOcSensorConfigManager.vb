@@ -229,7 +229,7 @@ Public Class ClassOCSensorConfigManager
         End Try
         Return Nothing
     End Function
-    Public Function GetClassByTidSensorID(ByVal dbStr As String, ByVal sensorID As Integer, ByVal tid As String) As ClassOCSensorConfig
+    Public Overloads Function GetClassByTidSensorID(ByVal dbStr As String, ByVal sensorID As Integer, ByVal tid As String) As ClassOCSensorConfig
         Try
             Using sqlconn As New SqlConnection(dbStr)
                 sqlconn.Open()

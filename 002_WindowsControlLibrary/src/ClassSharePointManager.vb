@@ -77,7 +77,7 @@ Public Class ClassSharePointManager
         End Try
         Return (-1)
     End Function
-    Function Delete(ByVal dbStr As String, ByVal t As ClassSharePoint) As Integer
+    Function Delete(ByVal dbStr As String, ByVal t As ClassSharePoint) As Integer Implements InterfaceSqlCommon(Of ClassSharePoint).Delete
         Try
             Using sqlConn As New SqlClient.SqlConnection(dbStr)
                 sqlConn.Open()
@@ -90,7 +90,7 @@ Public Class ClassSharePointManager
     End Function
 
 
-    Function Delete(ByVal sqlConn As SqlClient.SqlConnection, ByVal t As ClassSharePoint) As Integer
+    Function Delete(ByVal sqlConn As SqlClient.SqlConnection, ByVal t As ClassSharePoint) As Integer Implements InterfaceSqlCommon(Of ClassSharePoint).Delete
         Try
             Dim sqlStr As String
             ' The row is matched on both sn and shareMan, so a point is removed only when the
@@ -133,7 +133,7 @@ Public Class ClassSharePointManager
     ''' and groupName. A failed conversion, such as a NULL column into a String, is logged and gives
     ''' Nothing.
     ''' </summary>
-    Function GetClassFromReader(ByVal r As SqlClient.SqlDataReader) As ClassSharePoint Implements InterfaceSqlCommon(Of ClassSharePoint).GetClassFromReader
+    Function GetClassFromReader(ByVal r As SqlClient.SqlDataReader) As ClassSharePoint
         Try
             Dim o As New ClassSharePoint
             With o

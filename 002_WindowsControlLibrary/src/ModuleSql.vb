@@ -24,6 +24,17 @@ Public Module ModuleSql
         Return -1
     End Function
 
+    Public Function SqlGetExecuteScalar(ByVal sqlConn As SqlConnection, ByVal sqlStr As String) As Object
+        Try
+            Using cmd As New SqlCommand(sqlStr, sqlConn)
+                Return cmd.ExecuteScalar
+            End Using
+        Catch ex As Exception
+            My.Application.Log.WriteException(ex, TraceEventType.Critical, "SqlGetExecuteScalar")
+        End Try
+        Return Nothing
+    End Function
+
     Private Function GetDbValue(ByVal record As Object, ByVal name As String) As Object
         Dim v As Object = record(name)
         If v Is Nothing OrElse IsDBNull(v) Then Return Nothing

@@ -1,0 +1,2 @@
+Public Class ClassTcpServer
+End Class

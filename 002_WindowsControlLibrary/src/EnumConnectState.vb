@@ -1,0 +1,4 @@
+Public Enum EnumConnectState
+    已连接 = 0
+    未连接
+End Enum

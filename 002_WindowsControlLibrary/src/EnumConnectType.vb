@@ -1,0 +1,3 @@
+Public Enum EnumConnectType
+    网关 = 0
+End Enum

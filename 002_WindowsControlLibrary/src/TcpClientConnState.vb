@@ -1,0 +1,4 @@
+Public Class TcpClientConnState
+    Public Property SocketConnState As EnumConnectState
+    Public Property Itcp As TITCP
+End Class
