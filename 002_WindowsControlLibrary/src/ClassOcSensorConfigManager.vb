@@ -33,14 +33,14 @@ Public Class ClassOCSensorConfigManager
                     Case EnumDatabaseOprState.insert
                         ' All three states do the same thing: reload every row for the terminal
                         ' and replace its entry. A delete that removes the last row leaves an
-                        ' empty list, and a failed reload leaves Nothing. Because GetListByTid
-                        ' matches with LIKE, rows of other terminals whose ids contain this tid
-                        ' are reloaded under this key as well.
-                        sensorConfigHash(oc.terminalid) = GetListByTid(_dbStr, oc.terminalid)
+                        ' empty list, and a failed reload leaves Nothing. GetListByTid matches
+                        ' with LIKE, so rows of other terminals whose ids contain this tid are
+                        ' dropped from the reload.
+                        sensorConfigHash(oc.terminalid) = GetListByTid(_dbStr, oc.terminalid)?.Where(Function(c) c.terminalid = oc.terminalid).ToList
                     Case EnumDatabaseOprState.update
-                        sensorConfigHash(oc.terminalid) = GetListByTid(_dbStr, oc.terminalid)
+                        sensorConfigHash(oc.terminalid) = GetListByTid(_dbStr, oc.terminalid)?.Where(Function(c) c.terminalid = oc.terminalid).ToList
                     Case EnumDatabaseOprState.delete
-                        sensorConfigHash(oc.terminalid) = GetListByTid(_dbStr, oc.terminalid)
+                        sensorConfigHash(oc.terminalid) = GetListByTid(_dbStr, oc.terminalid)?.Where(Function(c) c.terminalid = oc.terminalid).ToList
                 End Select
             Next
 

@@ -481,8 +481,8 @@ Public Class ClassOilOmManager
                 Dim oilList As New List(Of ClassOilOm)
                 While rd.Read
                     Dim oil As ClassOilOm = GetOilOmTmpFromReader(rd)
-                    oil.DBOprState = rd("oprState")
                     If Not oil Is Nothing Then
+                        oil.DBOprState = rd("oprState")
                         oilList.Add(oil)
                     End If
                 End While

@@ -32,7 +32,7 @@ Public Class ClassSharePointManager
             If s IsNot Nothing Then
                 Dim lst As String = s.tidList
                 ' Adding a tid already in the list changes nothing and returns -1.
-                If lst.Contains(tid) = False Then
+                If lst.Split(","c).Contains(tid) = False Then
                     ' With tidList "a,b" and tid "c" this gives "a,b,c" before
                     ' FormatStringSplitByComma.
                     lst = lst + "," + tid
@@ -67,9 +67,8 @@ Public Class ClassSharePointManager
             ' When no row of the group contains tid, nothing is updated and -1 is returned.
             Dim s As ClassSharePoint = GetClassSharePointByTidGroupName(sqlConn, tid, groupName)
             If s IsNot Nothing Then
-                ' Replace removes every occurrence of the tid text but leaves its commas, e.g.
-                ' "a,b,c" without "b" becomes "a,,c" before FormatStringSplitByComma.
-                s.tidList = FormatStringSplitByComma(s.tidList.Replace(tid, ""))
+                ' Only the items equal to tid are dropped, e.g. "a,b,c" without "b" becomes "a,c".
+                s.tidList = FormatStringSplitByComma(String.Join(",", s.tidList.Split(","c).Where(Function(x) x <> tid)))
                 Return Update(sqlConn, s)
             End If
         Catch ex As Exception
@@ -174,8 +173,8 @@ Public Class ClassSharePointManager
 
         Try
             ' SqlText doubles single quotes so tid stays inside the LIKE literal.
-            Dim sqlText As String = "SELECT * FROM  SharePoint where tidlist like '%" & SqlText(tid) & "%'"
-            Using r As Data.SqlClient.SqlDataReader = SqlGetReader(sqlConn, sqlText, "GetClassSharePointListByTid")
+            Dim sqlStr As String = "SELECT * FROM  SharePoint where tidlist like '%" & SqlText(tid) & "%'"
+            Using r As Data.SqlClient.SqlDataReader = SqlGetReader(sqlConn, sqlStr, "GetClassSharePointListByTid")
                 Dim o As List(Of ClassSharePoint) = New List(Of ClassSharePoint)
                 Dim oclass As ClassSharePoint
                 Do While r.Read
@@ -210,8 +209,8 @@ Public Class ClassSharePointManager
         Try
             ' Only the first matching row is used; later rows for the same group and tid are not
             ' read.
-            Dim sqlText As String = "SELECT * FROM  SharePoint where tidlist like '%" & SqlText(tid) & "%' and groupName='" & SqlText(groupName) & "'"
-            Using r As Data.SqlClient.SqlDataReader = SqlGetReader(sqlConn, sqlText, "GetClassSharePointByTidGroupName")
+            Dim sqlStr As String = "SELECT * FROM  SharePoint where tidlist like '%" & SqlText(tid) & "%' and groupName='" & SqlText(groupName) & "'"
+            Using r As Data.SqlClient.SqlDataReader = SqlGetReader(sqlConn, sqlStr, "GetClassSharePointByTidGroupName")
                 Dim o As List(Of ClassSharePoint) = New List(Of ClassSharePoint)
                 Do While r.Read
 
@@ -247,8 +246,8 @@ Public Class ClassSharePointManager
     Function GetClassSharePointByGroupName(ByVal sqlConn As SqlClient.SqlConnection, ByVal groupName As String) As ClassSharePoint
 
         Try
-            Dim sqlText As String = "SELECT * FROM  SharePoint where groupName= '" & SqlText(groupName) & "'"
-            Using r As Data.SqlClient.SqlDataReader = SqlGetReader(sqlConn, sqlText, "GetClassSharePointByGroupName")
+            Dim sqlStr As String = "SELECT * FROM  SharePoint where groupName= '" & SqlText(groupName) & "'"
+            Using r As Data.SqlClient.SqlDataReader = SqlGetReader(sqlConn, sqlStr, "GetClassSharePointByGroupName")
                 Do While r.Read
 
                     Return GetClassFromReader(r)
