@@ -157,33 +157,9 @@ Public Class ClassHighWayBlockInfoManager
                     If mat.Success Then
                         Try
                             strSource = mat.Value
-                            ' Only a fragment that holds both keys is kept. Any other fragment
-                            ' does not start the next request.
+                            ' Only a fragment that holds both keys is kept.
                             If strSource.Length > 2 And strSource.Contains("block_reason") And strSource.Contains("road_code") Then
                                 totalHighwayInfo += strSource
-                                ' Details are fetched one at a time: the next request starts only
-                                ' after this response is parsed. totalHighwayInfoCOunt is the
-                                ' index of the next block to request, so equal to hwList.Count
-                                ' means every block has answered.
-                                If totalHighwayInfoCOunt < hwList.Count Then
-                                    BatchGetHighWayDetailInfo(hwList(totalHighwayInfoCOunt).block_id)
-                                    totalHighwayInfoCOunt += 1
-                                Else                                    
-                                    ' Each detail response is an array, so the fragments arrive as
-                                    ' "[{a}][{b}]"; replacing "][" with "," turns them into one
-                                    ' array, "[{a},{b}]", before parsing.
-                                    totalHighwayInfo = totalHighwayInfo.Replace("][", ",")
-                                    Dim hww As List(Of ClassHighWayBlockDetailInfo) = JsonConvert.DeserializeObject(Of List(Of ClassHighWayBlockDetailInfo))(totalHighwayInfo)
-                                    ' The sender passed is the summary list, not this manager.
-                                    ' This event is raised on the thread that completed the
-                                    ' request, not on the caller's thread.
-                                    RaiseEvent recHighWayTotalDetailInfo(Me.hwList, hww, totalHighwayInfo)
-                                    Insert(Me.databaseStr, totalHighwayInfo)
-                                    ' Reset so the next batch starts from index 0 with an empty
-                                    ' buffer.
-                                    totalHighwayInfoCOunt = 0
-                                    totalHighwayInfo = ""
-                                End If
                             End If
                         Catch ex As Exception
                             My.Application.Log.WriteException(ex, TraceEventType.Critical, "BatchGetHighWayDetailInfo1")
@@ -191,6 +167,29 @@ Public Class ClassHighWayBlockInfoManager
 
                     End If
                 Next
+                ' Details are fetched one at a time: the next request starts only after this
+                ' response is parsed, whether or not it held details. totalHighwayInfoCOunt is
+                ' the index of the next block to request, so equal to hwList.Count means every
+                ' block has answered.
+                If totalHighwayInfoCOunt < hwList.Count Then
+                    BatchGetHighWayDetailInfo(hwList(totalHighwayInfoCOunt).block_id)
+                    totalHighwayInfoCOunt += 1
+                Else
+                    ' Each detail response is an array, so the fragments arrive as
+                    ' "[{a}][{b}]"; replacing "][" with "," turns them into one
+                    ' array, "[{a},{b}]", before parsing.
+                    totalHighwayInfo = totalHighwayInfo.Replace("][", ",")
+                    Dim hww As List(Of ClassHighWayBlockDetailInfo) = JsonConvert.DeserializeObject(Of List(Of ClassHighWayBlockDetailInfo))(totalHighwayInfo)
+                    ' The sender passed is the summary list, not this manager.
+                    ' This event is raised on the thread that completed the
+                    ' request, not on the caller's thread.
+                    RaiseEvent recHighWayTotalDetailInfo(Me.hwList, hww, totalHighwayInfo)
+                    Insert(Me.databaseStr, totalHighwayInfo)
+                    ' Reset so the next batch starts from index 0 with an empty
+                    ' buffer.
+                    totalHighwayInfoCOunt = 0
+                    totalHighwayInfo = ""
+                End If
             End Using
         Catch ex As Exception
             My.Application.Log.WriteException(ex, TraceEventType.Critical, "BatchGetHighWayDetailInfo")

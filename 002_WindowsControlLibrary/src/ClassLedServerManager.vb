@@ -258,7 +258,8 @@ Public Class ClassLedServerManager
 
 
     ''' <summary>
-    ''' The message is built from the TId of the vehicle entry held by each server that handles tid.
+    ''' The message is built from the TId of the vehicle entry held by the first server that handles
+    ''' tid, and SendBytesToLedServer sends it once to every server that does.
     ''' </summary>
     Public Sub SendVehicleChangeStateToLedServer(ByVal ledXmlManager As ClassLedXml, ByVal writeFile As Boolean, ByVal tid As String, ByVal isOnLine As Boolean, ByVal trackTid As String)
         Try
@@ -266,6 +267,7 @@ Public Class ClassLedServerManager
                 Dim vifo = l.GetTerminalByTid(tid)
                 If Not vifo Is Nothing Then
                     SendBytesToLedServer(Me.ledServerList, ledXmlManager.CreateCHANGEOFSTATE_INFO(vifo.TId, isOnLine), writeFile, tid, trackTid)
+                    Exit For
                 End If
             Next
         Catch ex As Exception
@@ -282,6 +284,7 @@ Public Class ClassLedServerManager
                 Dim vifo = l.GetTerminalByTid(tid)
                 If Not vifo Is Nothing Then
                     SendBytesToLedServer(Me.ledServerList, ledXmlManager.CreateCHANGEOFSTATE_INFOEx(vifo, isOnLine), writeFile, tid, trackTid)
+                    Exit For
                 End If
             Next
         Catch ex As Exception
@@ -298,6 +301,7 @@ Public Class ClassLedServerManager
                 Dim vifo = l.GetTerminalByTid(tid)
                 If Not vifo Is Nothing Then
                     SendBytesToLedServer(Me.ledServerList, ledXmlManager.CreateLedDownLoadDataToLedServer(vifo.TId, b), writeFile, tid, trackTid)
+                    Exit For
                 End If
             Next
         Catch ex As Exception
@@ -419,9 +423,9 @@ Public Class ClassLedServerManager
                         Dim by(i + 1) As Byte
                         Array.Copy(b, 0, by, 0, by.Length)
                         RaiseEvent FoundSplit(tid, by)
-                        ' Array.Resize allocates a new array, so the frame already passed to
-                        ' handlers is not overwritten by the copy below.
-                        Array.Resize(by, b.Length - by.Length)
+                        ' A new array, so the frame already passed to handlers is not overwritten
+                        ' by the copy below.
+                        by = New Byte(b.Length - by.Length - 1) {}
                         Array.Copy(b, i + 2, by, 0, by.Length)
                         GetSplit(by, tid, splitType)
                     Else
@@ -436,7 +440,7 @@ Public Class ClassLedServerManager
                         Dim by(i) As Byte
                         Array.Copy(b, 0, by, 0, by.Length)
                         RaiseEvent FoundSplit(tid, by)
-                        Array.Resize(by, b.Length - by.Length)
+                        by = New Byte(b.Length - by.Length - 1) {}
                         Array.Copy(b, i + 1, by, 0, by.Length)
                         GetSplit(by, tid, splitType)
                     Else
