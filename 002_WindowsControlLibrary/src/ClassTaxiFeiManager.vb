@@ -155,7 +155,7 @@ Public Class ClassTaxiFeiManager
     ''' Despite its name, this takes a centre number and returns that centre's terminals through
     ''' GetListByCentersn.
     ''' </summary>
-    Public Function GetListByFlag(ByVal dbStr As String, ByVal centersn As Integer) As Generic.List(Of ClassTaxiFei)
+    Public Function GetListByFlag(ByVal dbStr As String, ByVal centersn As Integer) As Generic.List(Of ClassTaxiFei) Implements WindowsControlLibrary.InterfaceSqlCommon(Of ClassTaxiFei).GetListByFlag
 
         Try
             Using sqlConn As New System.Data.SqlClient.SqlConnection(dbStr)

@@ -10,18 +10,18 @@ Public Class ClassTaxiFeiRecordManager
     Implements InterfaceSqlCommon(Of ClassTaxiFeiRecord)
 
     ''' <summary>删除表的指定记录</summary>
-    Public Function Delete(ByVal dbStr As String, ByVal t As ClassTaxiFeiRecord) As Integer
+    Public Function Delete(ByVal dbStr As String, ByVal t As ClassTaxiFeiRecord) As Integer Implements InterfaceSqlCommon(Of ClassTaxiFeiRecord).Delete
     End Function
     Public Function DeleteNotUse(ByVal sqlConn As SqlConnection, ByVal t As ClassTaxiFeiRecord) As Integer Implements InterfaceSqlCommon(Of ClassTaxiFeiRecord).Delete
     End Function
     ''' <summary>删除表的指定记录</summary>
-    Public Function DeleteByFlag(ByVal dbStr As String, ByVal flag As Integer) As Integer
+    Public Function DeleteByFlag(ByVal dbStr As String, ByVal flag As Integer) As Integer Implements InterfaceSqlCommon(Of ClassTaxiFeiRecord).DeleteByFlag
     End Function
     ''' <summary>删除表的指定记录</summary>
     Public Function DeleteByFlagNotUse(ByVal sqlConn As SqlConnection, ByVal flag As Integer) As Integer Implements InterfaceSqlCommon(Of ClassTaxiFeiRecord).DeleteByFlag
     End Function
     ''' <summary>获得指定的一个对象</summary>
-    Public Function GetClassByFlag(ByVal dbStr As String, ByVal id As Integer) As ClassTaxiFeiRecord
+    Public Function GetClassByFlag(ByVal dbStr As String, ByVal id As Integer) As ClassTaxiFeiRecord Implements InterfaceSqlCommon(Of ClassTaxiFeiRecord).GetClassByFlag
         ' Despite the name, this looks the record up by its numeric ID through GetClassByID, and
         ' logs under that name.
         Try
@@ -275,7 +275,7 @@ Public Class ClassTaxiFeiRecordManager
         Return Nothing
     End Function
     ''' <summary>获得指定Centersn的对象的列表</summary>
-    Public Function GetListByFlag(ByVal dbStr As String, ByVal centersn As Integer) As List(Of ClassTaxiFeiRecord)
+    Public Function GetListByFlag(ByVal dbStr As String, ByVal centersn As Integer) As List(Of ClassTaxiFeiRecord) Implements InterfaceSqlCommon(Of ClassTaxiFeiRecord).GetListByFlag
         Try
             Using sqlConn As New SqlConnection(dbStr)
                 sqlConn.Open()
@@ -353,7 +353,7 @@ Public Class ClassTaxiFeiRecordManager
         Return Nothing
     End Function
     ''' <summary>在表中插入一个新的对象,成功时返回其ID,失败时返回-1</summary>
-    Public Function Insert(ByVal dbStr As String, ByVal t As ClassTaxiFeiRecord) As Integer
+    Public Function Insert(ByVal dbStr As String, ByVal t As ClassTaxiFeiRecord) As Integer Implements InterfaceSqlCommon(Of ClassTaxiFeiRecord).Insert
         Try
             Using sqlConn As New SqlConnection(dbStr)
                 sqlConn.Open()
@@ -367,7 +367,7 @@ Public Class ClassTaxiFeiRecordManager
         Return -1
     End Function
     ''' <summary>在表中插入一个新的对象,成功时返回其ID,失败时返回-1</summary>
-    Public Function Insert(ByVal sqlConn As SqlConnection, ByVal t As ClassTaxiFeiRecord) As Integer
+    Public Function Insert(ByVal sqlConn As SqlConnection, ByVal t As ClassTaxiFeiRecord) As Integer Implements InterfaceSqlCommon(Of ClassTaxiFeiRecord).Insert
         Try
             With t
                 ' oprDate is taken from the client clock (Now), not from t.oprDate. The id,
@@ -558,7 +558,7 @@ Public Class ClassTaxiFeiRecordManager
 
 
     ''' <summary>保存指定的一个对象</summary>
-    Public Function Update(ByVal dbStr As String, ByVal t As ClassTaxiFeiRecord) As Integer
+    Public Function Update(ByVal dbStr As String, ByVal t As ClassTaxiFeiRecord) As Integer Implements InterfaceSqlCommon(Of ClassTaxiFeiRecord).Update
     End Function
     ''' <summary>保存指定的一个对象</summary>
     Public Function UpdateNotUse(ByVal sqlConn As SqlConnection, ByVal t As ClassTaxiFeiRecord) As Integer Implements InterfaceSqlCommon(Of ClassTaxiFeiRecord).Update

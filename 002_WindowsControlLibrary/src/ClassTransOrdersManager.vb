@@ -166,7 +166,7 @@ Public Class ClassTransOrdersManager
         Return Nothing
     End Function
 
-    Public Function GetClassFromReader(ByVal r As System.Data.SqlClient.SqlDataReader) As ClassTransOrders Implements InterfaceSqlCommon(Of ClassTransOrders).GetClassFromReader
+    Public Function GetClassFromReader(ByVal r As System.Data.SqlClient.SqlDataReader) As ClassTransOrders
         Try
             Dim t As New ClassTransOrders
             With t

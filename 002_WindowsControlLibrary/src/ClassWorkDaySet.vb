@@ -22,7 +22,7 @@ Public Class ClassWorkDaySet
                 startIndex += 1
                 workDay = CInt(recStr(startIndex))
                 startIndex += 1
-                data = ConvertStringToBinary(recStr(startIndex))
+                data = ConvertHexStringToArray1(recStr(startIndex))
             End If
             Return True
         Catch ex As Exception

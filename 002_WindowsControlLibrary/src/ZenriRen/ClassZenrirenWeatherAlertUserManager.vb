@@ -10,7 +10,7 @@ Public Class ClassZenrirenWeatherAlertUserManager
     Implements InterfaceSqlCommon(Of ClassZenrirenWeatherAlertUser)
 
 #Region "  基础删除  "
-    Public Function Delete(ByVal dbStr As String, ByVal t As ClassZenrirenWeatherAlertUser) As Integer
+    Public Function Delete(ByVal dbStr As String, ByVal t As ClassZenrirenWeatherAlertUser) As Integer Implements InterfaceSqlCommon(Of ClassZenrirenWeatherAlertUser).Delete
         Try
             Using sqlConn As SqlConnection = New SqlConnection(dbStr)
                 sqlConn.Open()
@@ -21,7 +21,7 @@ Public Class ClassZenrirenWeatherAlertUserManager
         End Try
         Return -1
     End Function
-    Public Function Delete(ByVal sqlConn As SqlConnection, ByVal t As ClassZenrirenWeatherAlertUser) As Integer
+    Public Function Delete(ByVal sqlConn As SqlConnection, ByVal t As ClassZenrirenWeatherAlertUser) As Integer Implements InterfaceSqlCommon(Of ClassZenrirenWeatherAlertUser).Delete
         Try
             ' Only sn is used to pick the row; the other fields of t are ignored. The result is
             ' the affected row count, so 0 means no row had that sn.
@@ -38,7 +38,7 @@ Public Class ClassZenrirenWeatherAlertUserManager
     ''' <summary>
     ''' Despite the name, this deletes by sn, the same as DeleteBySn.
     ''' </summary>
-    Public Function DeleteByFlag(ByVal dbStr As String, ByVal sn As Integer) As Integer
+    Public Function DeleteByFlag(ByVal dbStr As String, ByVal sn As Integer) As Integer Implements InterfaceSqlCommon(Of ClassZenrirenWeatherAlertUser).DeleteByFlag
         Try
             Using sqlConn As SqlConnection = New SqlConnection(dbStr)
                 sqlConn.Open()
@@ -70,7 +70,7 @@ Public Class ClassZenrirenWeatherAlertUserManager
     ''' This overload looks up by account. The interface overload with an Integer argument looks up
     ''' by sn, and the parameter type alone decides which one runs.
     ''' </summary>
-    Public Function GetClassByFlag(ByVal dbStr As String, ByVal account As String) As ClassZenrirenWeatherAlertUser
+    Public Function GetClassByFlag(ByVal dbStr As String, ByVal account As String) As ClassZenrirenWeatherAlertUser Implements InterfaceSqlCommon(Of ClassZenrirenWeatherAlertUser).GetClassByFlag
         Try
             Using sqlConn As SqlConnection = New SqlConnection(dbStr)
                 sqlConn.Open()
@@ -220,7 +220,7 @@ Public Class ClassZenrirenWeatherAlertUserManager
 #End Region
 
 #Region "  组合读取 by flag "
-    Public Function GetListByFlag(ByVal dbStr As String, ByVal userRole As Integer) As List(Of ClassZenrirenWeatherAlertUser)
+    Public Function GetListByFlag(ByVal dbStr As String, ByVal userRole As Integer) As List(Of ClassZenrirenWeatherAlertUser) Implements InterfaceSqlCommon(Of ClassZenrirenWeatherAlertUser).GetListByFlag
         Try
             Using sqlConn As SqlConnection = New SqlConnection(dbStr)
                 sqlConn.Open()
@@ -276,7 +276,7 @@ Public Class ClassZenrirenWeatherAlertUserManager
 #End Region
 
 #Region "  插入  "
-    Public Function Insert(ByVal dbStr As String, ByVal t As ClassZenrirenWeatherAlertUser) As Integer
+    Public Function Insert(ByVal dbStr As String, ByVal t As ClassZenrirenWeatherAlertUser) As Integer Implements InterfaceSqlCommon(Of ClassZenrirenWeatherAlertUser).Insert
         Try
             Using sqlConn As SqlConnection = New SqlConnection(dbStr)
                 sqlConn.Open()
@@ -287,7 +287,7 @@ Public Class ClassZenrirenWeatherAlertUserManager
         End Try
         Return -1
     End Function
-    Public Function Insert(ByVal sqlConn As SqlConnection, ByVal t As ClassZenrirenWeatherAlertUser) As Integer
+    Public Function Insert(ByVal sqlConn As SqlConnection, ByVal t As ClassZenrirenWeatherAlertUser) As Integer Implements InterfaceSqlCommon(Of ClassZenrirenWeatherAlertUser).Insert
         Try
             ' sn is left out of the column list, so the table must supply it. The role is inlined
             ' as its byte value.
@@ -315,7 +315,7 @@ Public Class ClassZenrirenWeatherAlertUserManager
 #End Region
 
 #Region "  更新  "
-    Public Function Update(ByVal dbStr As String, ByVal t As ClassZenrirenWeatherAlertUser) As Integer
+    Public Function Update(ByVal dbStr As String, ByVal t As ClassZenrirenWeatherAlertUser) As Integer Implements InterfaceSqlCommon(Of ClassZenrirenWeatherAlertUser).Update
         Try
             Using sqlConn As SqlConnection = New SqlConnection(dbStr)
                 sqlConn.Open()
@@ -330,7 +330,7 @@ Public Class ClassZenrirenWeatherAlertUserManager
     ''' The update is keyed on t.sn. An object never read from the table still has sn = -1, so it
     ''' matches no row and the method returns 0.
     ''' </summary>
-    Public Function Update(ByVal sqlConn As SqlConnection, ByVal t As ClassZenrirenWeatherAlertUser) As Integer
+    Public Function Update(ByVal sqlConn As SqlConnection, ByVal t As ClassZenrirenWeatherAlertUser) As Integer Implements InterfaceSqlCommon(Of ClassZenrirenWeatherAlertUser).Update
         Try
             Dim sql As String = "UPDATE    ZenrirenWeatherAlertUser " & _
                                 "SET accountName =@accountName" & _
