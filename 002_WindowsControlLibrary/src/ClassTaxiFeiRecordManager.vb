@@ -247,9 +247,9 @@ Public Class ClassTaxiFeiRecordManager
                     If Not infoList Is Nothing Then
                         If infoList.Count > 1 Then
                             '获取最大信息费  此处若由于跆号关系，从未更新过 最大信息费的数据的记录，应该获取就是第一个
-                            Dim packCount As Integer = infoList.Item(0).ackCount - infoList.Item(infoList.Count - 1).ackCount + 1
+                            Dim packCount As Integer = infoList.Count
                             ' Overwrites ackCount on the record taken from the query. The returned
-                            ' record therefore carries the span, not its stored value.
+                            ' record therefore carries the terminal's call-desk record count.
                             infoList.Item(0).ackCount = packCount
                             resultList.Add(infoList.Item(0))
                         Else
@@ -467,13 +467,15 @@ Public Class ClassTaxiFeiRecordManager
     ''' <summary>自动设置乘客结款数据</summary>
     Public Function UpdatePassengerPayStatus(ByVal sqlConn As SqlConnection, ByVal dbSnList As List(Of Integer), ByVal pstatus As EnumPayStatus) As Integer
         Try
+            Dim count As Integer = 0
             For Each v As Integer In dbSnList
                 Dim ctfr As ClassTaxiFeiRecord = GetClassByID(sqlConn, v)
                 If Not ctfr Is Nothing AndAlso ctfr.passengerPayStatus = EnumPayStatus.未结款 AndAlso pstatus = EnumPayStatus.已结款 Then
                     Dim mySqlString As String = "UPDATE    TaxiFeiRecord  SET   passengerPayStatus =  " & CType(pstatus, Byte) & " WHERE    id =" & ctfr.id
-                    Return SqlExecuteNonQuery(sqlConn, mySqlString)
+                    count = count + SqlExecuteNonQuery(sqlConn, mySqlString)
                 End If
             Next
+            Return count
         Catch ex As Exception
             Dim application As My.MyApplication = My.Application
             application.Log.WriteException(ex, TraceEventType.Critical, "UpdatePassengerPayStatus")

@@ -132,7 +132,7 @@ Public Class ClassTransLogDetailsManager
 #End Region
 
     ''' <summary>
-    ''' Opens its own connection. On failure the exception is logged and the function returns 0.
+    ''' Opens its own connection. On failure the exception is logged and the function returns -1.
     ''' </summary>
     Public Function Insert(dbStr As String, t As ClassTransLogDetails) As Integer Implements InterfaceSqlCommon(Of ClassTransLogDetails).Insert
         Try
@@ -143,6 +143,7 @@ Public Class ClassTransLogDetailsManager
         Catch ex As Exception
             My.Application.Log.WriteException(ex, TraceEventType.Critical, "ClassTransLogDetailsManager_ Insert")
         End Try
+        Return -1
     End Function
 
     Public Function Insert(sqlConn As SqlConnection, t As ClassTransLogDetails) As Integer Implements InterfaceSqlCommon(Of ClassTransLogDetails).Insert
@@ -161,6 +162,7 @@ Public Class ClassTransLogDetailsManager
         Catch ex As Exception
             My.Application.Log.WriteException(ex, TraceEventType.Critical, "ClassTransLogDetailsManager_ Insert")
         End Try
+        Return -1
     End Function
 #Region "Update"
 
