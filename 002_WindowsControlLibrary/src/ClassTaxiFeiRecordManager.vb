@@ -10,18 +10,18 @@ Public Class ClassTaxiFeiRecordManager
     Implements InterfaceSqlCommon(Of ClassTaxiFeiRecord)
 
     ''' <summary>删除表的指定记录</summary>
-    Public Function Delete(ByVal dbStr As String, ByVal t As ClassTaxiFeiRecord) As Integer
+    Public Function Delete(ByVal dbStr As String, ByVal t As ClassTaxiFeiRecord) As Integer Implements InterfaceSqlCommon(Of ClassTaxiFeiRecord).Delete
     End Function
     Public Function DeleteNotUse(ByVal sqlConn As SqlConnection, ByVal t As ClassTaxiFeiRecord) As Integer Implements InterfaceSqlCommon(Of ClassTaxiFeiRecord).Delete
     End Function
     ''' <summary>删除表的指定记录</summary>
-    Public Function DeleteByFlag(ByVal dbStr As String, ByVal flag As Integer) As Integer
+    Public Function DeleteByFlag(ByVal dbStr As String, ByVal flag As Integer) As Integer Implements InterfaceSqlCommon(Of ClassTaxiFeiRecord).DeleteByFlag
     End Function
     ''' <summary>删除表的指定记录</summary>
     Public Function DeleteByFlagNotUse(ByVal sqlConn As SqlConnection, ByVal flag As Integer) As Integer Implements InterfaceSqlCommon(Of ClassTaxiFeiRecord).DeleteByFlag
     End Function
     ''' <summary>获得指定的一个对象</summary>
-    Public Function GetClassByFlag(ByVal dbStr As String, ByVal id As Integer) As ClassTaxiFeiRecord
+    Public Function GetClassByFlag(ByVal dbStr As String, ByVal id As Integer) As ClassTaxiFeiRecord Implements InterfaceSqlCommon(Of ClassTaxiFeiRecord).GetClassByFlag
         ' Despite the name, this looks the record up by its numeric ID through GetClassByID, and
         ' logs under that name.
         Try
@@ -247,9 +247,9 @@ Public Class ClassTaxiFeiRecordManager
                     If Not infoList Is Nothing Then
                         If infoList.Count > 1 Then
                             '获取最大信息费  此处若由于跆号关系，从未更新过 最大信息费的数据的记录，应该获取就是第一个
-                            Dim packCount As Integer = infoList.Item(0).ackCount - infoList.Item(infoList.Count - 1).ackCount + 1
+                            Dim packCount As Integer = infoList.Count
                             ' Overwrites ackCount on the record taken from the query. The returned
-                            ' record therefore carries the span, not its stored value.
+                            ' record therefore carries the terminal's call-desk record count.
                             infoList.Item(0).ackCount = packCount
                             resultList.Add(infoList.Item(0))
                         Else
@@ -275,7 +275,7 @@ Public Class ClassTaxiFeiRecordManager
         Return Nothing
     End Function
     ''' <summary>获得指定Centersn的对象的列表</summary>
-    Public Function GetListByFlag(ByVal dbStr As String, ByVal centersn As Integer) As List(Of ClassTaxiFeiRecord)
+    Public Function GetListByFlag(ByVal dbStr As String, ByVal centersn As Integer) As List(Of ClassTaxiFeiRecord) Implements InterfaceSqlCommon(Of ClassTaxiFeiRecord).GetListByFlag
         Try
             Using sqlConn As New SqlConnection(dbStr)
                 sqlConn.Open()
@@ -353,7 +353,7 @@ Public Class ClassTaxiFeiRecordManager
         Return Nothing
     End Function
     ''' <summary>在表中插入一个新的对象,成功时返回其ID,失败时返回-1</summary>
-    Public Function Insert(ByVal dbStr As String, ByVal t As ClassTaxiFeiRecord) As Integer
+    Public Function Insert(ByVal dbStr As String, ByVal t As ClassTaxiFeiRecord) As Integer Implements InterfaceSqlCommon(Of ClassTaxiFeiRecord).Insert
         Try
             Using sqlConn As New SqlConnection(dbStr)
                 sqlConn.Open()
@@ -367,7 +367,7 @@ Public Class ClassTaxiFeiRecordManager
         Return -1
     End Function
     ''' <summary>在表中插入一个新的对象,成功时返回其ID,失败时返回-1</summary>
-    Public Function Insert(ByVal sqlConn As SqlConnection, ByVal t As ClassTaxiFeiRecord) As Integer
+    Public Function Insert(ByVal sqlConn As SqlConnection, ByVal t As ClassTaxiFeiRecord) As Integer Implements InterfaceSqlCommon(Of ClassTaxiFeiRecord).Insert
         Try
             With t
                 ' oprDate is taken from the client clock (Now), not from t.oprDate. The id,
@@ -467,13 +467,15 @@ Public Class ClassTaxiFeiRecordManager
     ''' <summary>自动设置乘客结款数据</summary>
     Public Function UpdatePassengerPayStatus(ByVal sqlConn As SqlConnection, ByVal dbSnList As List(Of Integer), ByVal pstatus As EnumPayStatus) As Integer
         Try
+            Dim count As Integer = 0
             For Each v As Integer In dbSnList
                 Dim ctfr As ClassTaxiFeiRecord = GetClassByID(sqlConn, v)
                 If Not ctfr Is Nothing AndAlso ctfr.passengerPayStatus = EnumPayStatus.未结款 AndAlso pstatus = EnumPayStatus.已结款 Then
                     Dim mySqlString As String = "UPDATE    TaxiFeiRecord  SET   passengerPayStatus =  " & CType(pstatus, Byte) & " WHERE    id =" & ctfr.id
-                    Return SqlExecuteNonQuery(sqlConn, mySqlString)
+                    count = count + SqlExecuteNonQuery(sqlConn, mySqlString)
                 End If
             Next
+            Return count
         Catch ex As Exception
             Dim application As My.MyApplication = My.Application
             application.Log.WriteException(ex, TraceEventType.Critical, "UpdatePassengerPayStatus")
@@ -558,7 +560,7 @@ Public Class ClassTaxiFeiRecordManager
 
 
     ''' <summary>保存指定的一个对象</summary>
-    Public Function Update(ByVal dbStr As String, ByVal t As ClassTaxiFeiRecord) As Integer
+    Public Function Update(ByVal dbStr As String, ByVal t As ClassTaxiFeiRecord) As Integer Implements InterfaceSqlCommon(Of ClassTaxiFeiRecord).Update
     End Function
     ''' <summary>保存指定的一个对象</summary>
     Public Function UpdateNotUse(ByVal sqlConn As SqlConnection, ByVal t As ClassTaxiFeiRecord) As Integer Implements InterfaceSqlCommon(Of ClassTaxiFeiRecord).Update
