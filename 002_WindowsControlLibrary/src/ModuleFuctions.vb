@@ -37,4 +37,66 @@ Public Module ModuleFuctions
         Next
         Return Nothing
     End Function
+
+    Public Function GetCheckedNodeTypeStr(ByVal nodeType As EnumCheckedNodeType) As String
+        Return nodeType.ToString
+    End Function
+
+    Public Sub GroupTreeNew(ByVal tv As TreeView, ByVal frm As Form, ByVal groupList As List(Of ClassGroup), ByVal vehicleList As List(Of ClassVehicleInfo))
+        Try
+            tv.BeginUpdate()
+            tv.Nodes.Clear()
+            For Each g As ClassGroup In groupList
+                Dim gNode As TreeNode = tv.Nodes.Add(CStr(g.GroupID), g.GroupName)
+                For Each v As ClassVehicleInfo In vehicleList
+                    If v.GroupID = g.GroupID Then
+                        gNode.Nodes.Add(v.TId, v.VehicleNO).Tag = GetCheckedNodeTypeStr(EnumCheckedNodeType.vehicle)
+                    End If
+                Next
+            Next
+            tv.EndUpdate()
+        Catch ex As Exception
+            My.Application.Log.WriteException(ex, TraceEventType.Critical, "GroupTreeNew")
+        End Try
+    End Sub
+
+    Public Sub TreeViewAfterCheck(ByVal nodes As TreeNodeCollection, ByVal state As Boolean)
+        For Each n As TreeNode In nodes
+            If n.Checked <> state Then n.Checked = state
+            TreeViewAfterCheck(n.Nodes, state)
+        Next
+    End Sub
+
+    Public Sub TreeViewAfterCheck(ByVal node As TreeNode)
+        TreeViewAfterCheck(node.Nodes, node.Checked)
+    End Sub
+
+    Public Function GetCheckedTreeNode(ByVal tv As TreeView, ByVal nodeType As EnumCheckedNodeType) As List(Of ClassCheckedNode)
+        Dim r As New List(Of ClassCheckedNode)
+        AddCheckedTreeNode(tv.Nodes, GetCheckedNodeTypeStr(nodeType), r)
+        Return r
+    End Function
+
+    Private Sub AddCheckedTreeNode(ByVal nodes As TreeNodeCollection, ByVal tag As String, ByVal r As List(Of ClassCheckedNode))
+        For Each n As TreeNode In nodes
+            If n.Checked AndAlso tag.Equals(n.Tag) Then r.Add(New ClassCheckedNode With {.NodeName = n.Name, .NodeText = n.Text})
+            AddCheckedTreeNode(n.Nodes, tag, r)
+        Next
+    End Sub
+
+    Public Function GetVSNByVNo(ByVal vno As String, ByVal vehicleList As List(Of ClassVehicleInfo)) As Integer
+        For Each v As ClassVehicleInfo In vehicleList
+            If v.VehicleNO = vno Then Return v.Vsn
+        Next
+        Return -1
+    End Function
+
+    Public Function FindTreeNodeByKeys(ByVal nodes As TreeNodeCollection, ByVal key As String) As TreeNode
+        For Each n As TreeNode In nodes
+            If n.Text.Contains(key) Then Return n
+            Dim f As TreeNode = FindTreeNodeByKeys(n.Nodes, key)
+            If f IsNot Nothing Then Return f
+        Next
+        Return Nothing
+    End Function
 End Module

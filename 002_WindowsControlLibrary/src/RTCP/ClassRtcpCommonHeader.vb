@@ -16,7 +16,7 @@ Public Class ClassRtcpCommonHeader
 
 	Public Property dataLen() As Byte
 
-	Public Property pt() As EnumRTCPType
+	Public Property pt() As IANA_RTCP_TYPE
 
 	Public Property rc() As Byte
 
@@ -45,7 +45,7 @@ Public Class ClassRtcpCommonHeader
 			Me.rc = CByte((tmp >> 0) And &H1F)
 			i += 1
 
-			Me.pt = CType(recBytes(i), EnumRTCPType)
+			Me.pt = CType(recBytes(i), IANA_RTCP_TYPE)
 			i += 1
 			' The length field counts 32-bit words after the header, so it is multiplied by 4; a
 			' field of 2 gives dataLen 8. The product must fit in a Byte, otherwise CByte throws
@@ -72,7 +72,7 @@ Public Class ClassRtcpCommonHeader
 		' pt is printed twice, first as its enum name (empty when the value has no name), then as
 		' the number.
 		re = String.Format("v:{0},pt:{1},rc:{2},pt:{3},dataLen:{4},data:{5},", Me.vFlag, _
-		   [Enum].GetName(GetType(EnumRTCPType), Me.pt),
+		   [Enum].GetName(GetType(IANA_RTCP_TYPE), Me.pt),
 			Me.rc,
 		   Me.pt,
 		   Me.dataLen,
@@ -83,7 +83,7 @@ End Class
 
 
 Public Class ClassRtcpSdesItem
-	Public Property itemType As EnumRtcpSdesItemType
+	Public Property itemType As IANA_RTCP_SDES
 	Public Property itemLen As Integer
 	Public Property content As String = ""
 
@@ -202,7 +202,7 @@ Public Class ClassRtcpManager
             Dim dataIndex As Integer = 0
 
             Select Case rtcpBasic.pt
-                Case EnumRTCPType.APP
+                Case IANA_RTCP_TYPE.RTCP_APP
                     Dim ssrc As Integer = ModulePacket.GetInt32FromByteArray(recDataByte, dataIndex)
                     dataIndex += 4
                     ' The application name is a fixed 4-byte field; everything after it is taken
@@ -211,12 +211,12 @@ Public Class ClassRtcpManager
                     dataIndex += 4
                     Dim content As String = System.Text.Encoding.UTF8.GetString(recDataByte, dataIndex, recDataByte.Length - dataIndex)
                     Console.WriteLine(String.Format("rec APP ,ssrc:{0}, appName:{1},appContent:{2}", ssrc, tmpName, content))
-                Case EnumRTCPType.BYE
+                Case IANA_RTCP_TYPE.RTCP_BYE
                     Dim ssrc As Integer = ModulePacket.GetInt32FromByteArray(recDataByte, dataIndex)
                     dataIndex += 4
                     ' Only the first SSRC is read; rc gives how many the packet lists.
                     Console.WriteLine(String.Format("rec BYE ,ssrc:{0}, rtcpBasic.rc:{1}", ssrc, rtcpBasic.rc))
-                Case EnumRTCPType.RR
+                Case IANA_RTCP_TYPE.RTCP_RR
                     Dim ssrc As Integer = ModulePacket.GetInt32FromByteArray(recDataByte, dataIndex)
                     dataIndex += 4
                     Dim reportList As New List(Of ClassRtcpSSRCReportBlock)
@@ -235,7 +235,7 @@ Public Class ClassRtcpManager
                     Next
 
                     Console.WriteLine(String.Format("rec RR ,ssrc:{0}, rtcpBasic.rc:{1},reportList:{2}", ssrc, rtcpBasic.rc, sb.ToString()))
-                Case EnumRTCPType.SDES
+                Case IANA_RTCP_TYPE.RTCP_SDES
                     Dim ssrc As Integer = ModulePacket.GetInt32FromByteArray(recDataByte, dataIndex)
                     dataIndex += 4
                     Dim itemList As New List(Of ClassRtcpSdesItem)
@@ -244,7 +244,7 @@ Public Class ClassRtcpManager
                     For i1 As Integer = 0 To rtcpBasic.rc - 1
                         Dim sdesItem As New ClassRtcpSdesItem
                         With sdesItem
-                            .itemType = CType(recDataByte(dataIndex), EnumRtcpSdesItemType)
+                            .itemType = CType(recDataByte(dataIndex), IANA_RTCP_SDES)
                             dataIndex += 1
                             .itemLen = recDataByte(dataIndex)
                             dataIndex += 1
@@ -259,7 +259,7 @@ Public Class ClassRtcpManager
                         sb.AppendFormat(nn.ToString)
                     Next
                     Console.WriteLine(String.Format("rec RR ,ssrc:{0}, rtcpBasic.rc:{1},reportList:{2}", ssrc, rtcpBasic.rc, sb.ToString()))
-                Case EnumRTCPType.SR
+                Case IANA_RTCP_TYPE.RTCP_SR
                     Dim ssrc As Integer = ModulePacket.GetInt32FromByteArray(recDataByte, dataIndex)
                     dataIndex += 4
                     ' Sender info takes 20 bytes after the SSRC: an 8-byte NTP timestamp, a 4-byte
@@ -344,18 +344,18 @@ Public Class ClassRtcpGBManager
 			Dim dataIndex As Integer = 0
 
 			Select Case rtcpBasic.pt
-				Case EnumRTCPType.APP
+				Case IANA_RTCP_TYPE.RTCP_APP
 					Dim ssrc As Integer = ModulePacket.GetInt32FromByteArray(recDataByte, dataIndex)
 					dataIndex += 4
 					Dim tmpName As String = System.Text.Encoding.UTF8.GetString(recDataByte, dataIndex, 4)
 					dataIndex += 4
 					Dim content As String = System.Text.Encoding.UTF8.GetString(recDataByte, dataIndex, recDataByte.Length - dataIndex)
 					Console.WriteLine(String.Format("rec BYE ,ssrc:{0}, appName:{1},appContent:{2}", ssrc, tmpName, content))
-				Case EnumRTCPType.BYE
+				Case IANA_RTCP_TYPE.RTCP_BYE
 					Dim ssrc As Integer = ModulePacket.GetInt32FromByteArray(recDataByte, dataIndex)
 					dataIndex += 4
 					Console.WriteLine(String.Format("rec BYE ,ssrc:{0}, rtcpBasic.rc:{1}", ssrc, rtcpBasic.rc))
-				Case EnumRTCPType.RR
+				Case IANA_RTCP_TYPE.RTCP_RR
 					Dim ssrc As Integer = ModulePacket.GetInt32FromByteArray(recDataByte, dataIndex)
 					dataIndex += 4
 					Dim reportList As New List(Of ClassRtcpSSRCReportBlock)
@@ -372,14 +372,14 @@ Public Class ClassRtcpGBManager
 					Next
 
 					Console.WriteLine(String.Format("rec RR ,ssrc:{0}, rtcpBasic.rc:{1},reportList:{2}", ssrc, rtcpBasic.rc, sb.ToString()))
-				Case EnumRTCPType.SDES
+				Case IANA_RTCP_TYPE.RTCP_SDES
 					Dim ssrc As Integer = ModulePacket.GetInt32FromByteArray(recDataByte, dataIndex)
 					dataIndex += 4
 					Dim itemList As New List(Of ClassRtcpSdesItem)
 					For i1 As Integer = 0 To rtcpBasic.rc - 1
 						Dim sdesItem As New ClassRtcpSdesItem
 						With sdesItem
-							.itemType = CType(recDataByte(dataIndex), EnumRtcpSdesItemType)
+							.itemType = CType(recDataByte(dataIndex), IANA_RTCP_SDES)
 							dataIndex += 1
 							.itemLen = recDataByte(dataIndex)
 							dataIndex += 1
@@ -394,7 +394,7 @@ Public Class ClassRtcpGBManager
 						sb.AppendFormat(nn.ToString)
 					Next
 					Console.WriteLine(String.Format("rec RR ,ssrc:{0}, rtcpBasic.rc:{1},reportList:{2}", ssrc, rtcpBasic.rc, sb.ToString()))
-				Case EnumRTCPType.SR
+				Case IANA_RTCP_TYPE.RTCP_SR
 					Dim ssrc As Integer = ModulePacket.GetInt32FromByteArray(recDataByte, dataIndex)
 					dataIndex += 4
 					Dim ntpTimeStamp As ULong = ModulePacket.GetULongFromByteLittle(recDataByte, dataIndex)

@@ -1,0 +1,4 @@
+Public Class ClassCheckedNode
+    Public Property NodeName As String
+    Public Property NodeText As String
+End Class

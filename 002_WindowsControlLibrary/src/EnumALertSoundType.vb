@@ -1,0 +1,4 @@
+Public Enum EnumALertSoundType
+    alert = 0
+    ring = 1
+End Enum

@@ -1,0 +1,3 @@
+Public Enum EnumCheckedNodeType
+    vehicle = 0
+End Enum
