@@ -14,7 +14,7 @@ Public Class ClassRtcpCommonHeader
 
 	Public Property recData As Byte()
 
-	Public Property dataLen() As Byte
+	Public Property dataLen() As Integer
 
 	Public Property pt() As IANA_RTCP_TYPE
 
@@ -48,9 +48,8 @@ Public Class ClassRtcpCommonHeader
 			Me.pt = CType(recBytes(i), IANA_RTCP_TYPE)
 			i += 1
 			' The length field counts 32-bit words after the header, so it is multiplied by 4; a
-			' field of 2 gives dataLen 8. The product must fit in a Byte, otherwise CByte throws
-			' and False is returned.
-			Me.dataLen = CByte(ModulePacket.GetShortFromByteArray(recBytes, i) * 4)
+			' field of 2 gives dataLen 8.
+			Me.dataLen = ModulePacket.GetWordFromByte(recBytes, i) * 4
 			i += 2
 
 			' recData keeps only the body without the 4 header bytes, so handlers index it from 0.
@@ -236,36 +235,40 @@ Public Class ClassRtcpManager
 
                     Console.WriteLine(String.Format("rec RR ,ssrc:{0}, rtcpBasic.rc:{1},reportList:{2}", ssrc, rtcpBasic.rc, sb.ToString()))
                 Case IANA_RTCP_TYPE.RTCP_SDES
-                    Dim ssrc As Integer = ModulePacket.GetInt32FromByteArray(recDataByte, dataIndex)
-                    dataIndex += 4
+                    Dim ssrc As Integer
                     Dim itemList As New List(Of ClassRtcpSdesItem)
-                    ' rc is used as the number of items after the single SSRC; each item is a type
-                    ' byte, a length byte, then up to 255 content bytes.
+                    ' rc is the number of chunks: an SSRC, then items up to an END byte, padded to
+                    ' 32 bits; each item is a type byte, a length byte, then up to 255 content bytes.
                     For i1 As Integer = 0 To rtcpBasic.rc - 1
-                        Dim sdesItem As New ClassRtcpSdesItem
-                        With sdesItem
-                            .itemType = CType(recDataByte(dataIndex), IANA_RTCP_SDES)
-                            dataIndex += 1
-                            .itemLen = recDataByte(dataIndex)
-                            dataIndex += 1
-                            .content = System.Text.Encoding.UTF8.GetString(recDataByte, dataIndex, .itemLen)
-                            dataIndex += .itemLen
+                        ssrc = ModulePacket.GetInt32FromByteArray(recDataByte, dataIndex)
+                        dataIndex += 4
+                        Do While recDataByte(dataIndex) <> IANA_RTCP_SDES.RTCP_SDES_END
+                            Dim sdesItem As New ClassRtcpSdesItem
+                            With sdesItem
+                                .itemType = CType(recDataByte(dataIndex), IANA_RTCP_SDES)
+                                dataIndex += 1
+                                .itemLen = recDataByte(dataIndex)
+                                dataIndex += 1
+                                .content = System.Text.Encoding.UTF8.GetString(recDataByte, dataIndex, .itemLen)
+                                dataIndex += .itemLen
 
-                        End With
-                        itemList.Add(sdesItem)
+                            End With
+                            itemList.Add(sdesItem)
+                        Loop
+                        dataIndex = (dataIndex \ 4 + 1) * 4
                     Next
                     Dim sb As New System.Text.StringBuilder()
                     For Each nn In itemList
                         sb.AppendFormat(nn.ToString)
                     Next
-                    Console.WriteLine(String.Format("rec RR ,ssrc:{0}, rtcpBasic.rc:{1},reportList:{2}", ssrc, rtcpBasic.rc, sb.ToString()))
+                    Console.WriteLine(String.Format("rec SDES ,ssrc:{0}, rtcpBasic.rc:{1},reportList:{2}", ssrc, rtcpBasic.rc, sb.ToString()))
                 Case IANA_RTCP_TYPE.RTCP_SR
                     Dim ssrc As Integer = ModulePacket.GetInt32FromByteArray(recDataByte, dataIndex)
                     dataIndex += 4
                     ' Sender info takes 20 bytes after the SSRC: an 8-byte NTP timestamp, a 4-byte
                     ' timestamp, and the packet and octet counts, so report blocks start at offset
                     ' 24.
-                    Dim ntpTimeStamp As ULong = ModulePacket.GetULongFromByteLittle(recDataByte, dataIndex)
+                    Dim ntpTimeStamp As ULong = (CULng(ModulePacket.GetDWordFromByte(recDataByte, dataIndex)) << 32) Or ModulePacket.GetDWordFromByte(recDataByte, dataIndex + 4)
                     dataIndex += 8
                     Dim rtcTimeStamp As Integer = ModulePacket.GetInt32FromByteArray(recDataByte, dataIndex)
                     dataIndex += 4
@@ -350,7 +353,7 @@ Public Class ClassRtcpGBManager
 					Dim tmpName As String = System.Text.Encoding.UTF8.GetString(recDataByte, dataIndex, 4)
 					dataIndex += 4
 					Dim content As String = System.Text.Encoding.UTF8.GetString(recDataByte, dataIndex, recDataByte.Length - dataIndex)
-					Console.WriteLine(String.Format("rec BYE ,ssrc:{0}, appName:{1},appContent:{2}", ssrc, tmpName, content))
+					Console.WriteLine(String.Format("rec APP ,ssrc:{0}, appName:{1},appContent:{2}", ssrc, tmpName, content))
 				Case IANA_RTCP_TYPE.RTCP_BYE
 					Dim ssrc As Integer = ModulePacket.GetInt32FromByteArray(recDataByte, dataIndex)
 					dataIndex += 4
@@ -373,31 +376,35 @@ Public Class ClassRtcpGBManager
 
 					Console.WriteLine(String.Format("rec RR ,ssrc:{0}, rtcpBasic.rc:{1},reportList:{2}", ssrc, rtcpBasic.rc, sb.ToString()))
 				Case IANA_RTCP_TYPE.RTCP_SDES
-					Dim ssrc As Integer = ModulePacket.GetInt32FromByteArray(recDataByte, dataIndex)
-					dataIndex += 4
+					Dim ssrc As Integer
 					Dim itemList As New List(Of ClassRtcpSdesItem)
 					For i1 As Integer = 0 To rtcpBasic.rc - 1
-						Dim sdesItem As New ClassRtcpSdesItem
-						With sdesItem
-							.itemType = CType(recDataByte(dataIndex), IANA_RTCP_SDES)
-							dataIndex += 1
-							.itemLen = recDataByte(dataIndex)
-							dataIndex += 1
-							.content = System.Text.Encoding.UTF8.GetString(recDataByte, dataIndex, .itemLen)
-							dataIndex += .itemLen
+						ssrc = ModulePacket.GetInt32FromByteArray(recDataByte, dataIndex)
+						dataIndex += 4
+						Do While recDataByte(dataIndex) <> IANA_RTCP_SDES.RTCP_SDES_END
+							Dim sdesItem As New ClassRtcpSdesItem
+							With sdesItem
+								.itemType = CType(recDataByte(dataIndex), IANA_RTCP_SDES)
+								dataIndex += 1
+								.itemLen = recDataByte(dataIndex)
+								dataIndex += 1
+								.content = System.Text.Encoding.UTF8.GetString(recDataByte, dataIndex, .itemLen)
+								dataIndex += .itemLen
 
-						End With
-						itemList.Add(sdesItem)
+							End With
+							itemList.Add(sdesItem)
+						Loop
+						dataIndex = (dataIndex \ 4 + 1) * 4
 					Next
 					Dim sb As New System.Text.StringBuilder()
 					For Each nn In itemList
 						sb.AppendFormat(nn.ToString)
 					Next
-					Console.WriteLine(String.Format("rec RR ,ssrc:{0}, rtcpBasic.rc:{1},reportList:{2}", ssrc, rtcpBasic.rc, sb.ToString()))
+					Console.WriteLine(String.Format("rec SDES ,ssrc:{0}, rtcpBasic.rc:{1},reportList:{2}", ssrc, rtcpBasic.rc, sb.ToString()))
 				Case IANA_RTCP_TYPE.RTCP_SR
 					Dim ssrc As Integer = ModulePacket.GetInt32FromByteArray(recDataByte, dataIndex)
 					dataIndex += 4
-					Dim ntpTimeStamp As ULong = ModulePacket.GetULongFromByteLittle(recDataByte, dataIndex)
+					Dim ntpTimeStamp As ULong = (CULng(ModulePacket.GetDWordFromByte(recDataByte, dataIndex)) << 32) Or ModulePacket.GetDWordFromByte(recDataByte, dataIndex + 4)
 					dataIndex += 8
 					Dim rtcTimeStamp As Integer = ModulePacket.GetInt32FromByteArray(recDataByte, dataIndex)
 					dataIndex += 4

@@ -222,7 +222,7 @@ Namespace RTP
                 shift = 0
                 index += 1
 
-                packetSeq = GetShortFromByteArray(recBytes, index)
+                packetSeq = GetWordFromByte(recBytes, index)
                 index += 2
                 ' Bytes 8 to 13 hold the SIM number as 12 BCD digits.
                 simCard = GetBCDStr(recBytes, 6, index)
@@ -246,9 +246,9 @@ Namespace RTP
                 End If
                 ' Only video frames carry the two 2-byte interval fields.
                 If dataType = GBPlatform.EnumGBVideoDataType.视频B帧 Or dataType = GBPlatform.EnumGBVideoDataType.视频I帧 Or dataType = GBPlatform.EnumGBVideoDataType.视频P帧 Then
-                    lastIFrameInterval = GetShortFromByteArray(recBytes, index)
+                    lastIFrameInterval = GetWordFromByte(recBytes, index)
                     index += 2
-                    lastFrameInterval = GetShortFromByteArray(recBytes, index)
+                    lastFrameInterval = GetWordFromByte(recBytes, index)
                     index += 2
 
                 End If
