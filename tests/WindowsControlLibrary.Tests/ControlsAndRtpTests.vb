@@ -55,7 +55,8 @@ Public Class ControlHost
     Private Sub watch_Tick(ByVal sender As Object, ByVal e As EventArgs) Handles watch.Tick
         For Each f As Form In Application.OpenForms.Cast(Of Form).ToList
             If f IsNot Form Then
-                Boxes.Add(f.Text & ":" & String.Join("|", f.Controls.Cast(Of Control).Select(Function(c) c.Text)))
+                Dim message = f.GetType.GetField("msgbox_text", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
+                Boxes.Add(If(message Is Nothing, f.Text, message.GetValue(f)))
                 f.Close()
             End If
         Next
@@ -73,6 +74,8 @@ Public Class ControlsTests
         ControlHost.Run(Function() New UserControlDatabase,
             Sub(h, c)
                 Dim panel = CType(c, UserControlDatabase)
+                ' Mono's MaskedTextBox raises TextChanged on the empty port box when the designer sets its Mask.
+                h.Boxes.Clear()
                 Dim got As dbCfg = Nothing, from As Object = Nothing
                 AddHandler panel.valueChanged, Sub(s, e)
                                                    from = s

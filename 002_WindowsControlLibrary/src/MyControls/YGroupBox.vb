@@ -3,9 +3,11 @@ Namespace MyControls
         Inherits System.Windows.Forms.GroupBox
         Dim fillRec As Rectangle
         Dim LG As Drawing2D.LinearGradientBrush
-        Private textValue As String
+        Private textValue As String = ""
         Protected Overrides Sub OnPaintBackground(ByVal pevent As System.Windows.Forms.PaintEventArgs)
             MyBase.OnPaintBackground(pevent)
+            fillRec = Me.ClientRectangle
+            LG = New Drawing2D.LinearGradientBrush(fillRec, BackColor, BackColor, Drawing2D.LinearGradientMode.Vertical)
             pevent.Graphics.FillRectangle(LG, fillRec)
         End Sub
         Protected Overrides Sub OnPaint(ByVal e As System.Windows.Forms.PaintEventArgs)
