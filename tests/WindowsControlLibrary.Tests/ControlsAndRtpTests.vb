@@ -4,66 +4,66 @@ Imports WindowsControlLibrary.GBPlatform
 Imports WindowsControlLibrary.RTCP
 Imports WindowsControlLibrary.RTP
 
-''' <summary>
-''' Hosts a control in a plain Form on an STA thread; records exceptions of the message loop and closes (and records)
-''' any other window that opens, so a message box never blocks the run.
-''' </summary>
-Public Class ControlHost
-    Public ReadOnly Form As New Form
-    Public ReadOnly Errors As New List(Of Exception)
-    Public ReadOnly Boxes As New List(Of String)
-    Private WithEvents watch As New Windows.Forms.Timer With {.Interval = 50}
-
-    Public Shared Sub Run(ByVal ctl As Func(Of Control), ByVal body As Action(Of ControlHost, Control))
-        Dim failure As Exception = Nothing
-        Dim t As New Thread(Sub()
-                                Dim h As New ControlHost
-                                Dim onError As ThreadExceptionEventHandler = Sub(s, e) h.Errors.Add(e.Exception)
-                                AddHandler Application.ThreadException, onError
-                                Try
-                                    h.watch.Start()
-                                    Dim c As Control = ctl()
-                                    h.Form.Controls.Add(c)
-                                    h.Form.Show()
-                                    h.Pump()
-                                    body(h, c)
-                                Catch ex As Exception
-                                    failure = ex
-                                Finally
-                                    h.watch.Stop()
-                                    h.Form.Close()
-                                    h.Form.Dispose()
-                                    RemoveHandler Application.ThreadException, onError
-                                End Try
-                            End Sub)
-        t.SetApartmentState(ApartmentState.STA)
-        t.Start()
-        Assert.True(t.Join(30000), "the control's thread did not end")
-        If failure IsNot Nothing Then Throw New Exception(failure.Message, failure)
-    End Sub
-
-    Public Sub Pump()
-        For i As Integer = 1 To 5
-            Application.DoEvents()
-        Next
-    End Sub
-
-    Public Function Find(Of T As Control)(ByVal name As String) As T
-        Return CType(Form.Controls.Find(name, True).Single, T)
-    End Function
-
-    Private Sub watch_Tick(ByVal sender As Object, ByVal e As EventArgs) Handles watch.Tick
-        For Each f As Form In Application.OpenForms.Cast(Of Form).ToList
-            If f IsNot Form Then
-                Dim message = f.GetType.GetField("msgbox_text", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
-                Boxes.Add(If(message Is Nothing, f.Text, message.GetValue(f)))
-                f.Close()
-            End If
-        Next
-    End Sub
-End Class
-
 Public Class ControlsTests
+
+    ''' <summary>
+    ''' Hosts a control in a plain Form on an STA thread; records exceptions of the message loop and closes (and records)
+    ''' any other window that opens, so a message box never blocks the run.
+    ''' </summary>
+    Public Class ControlHost
+        Public ReadOnly Form As New Form
+        Public ReadOnly Errors As New List(Of Exception)
+        Public ReadOnly Boxes As New List(Of String)
+        Private WithEvents watch As New Windows.Forms.Timer With {.Interval = 50}
+
+        Public Shared Sub Run(ByVal ctl As Func(Of Control), ByVal body As Action(Of ControlHost, Control))
+            Dim failure As Exception = Nothing
+            Dim t As New Thread(Sub()
+                                    Dim h As New ControlHost
+                                    Dim onError As ThreadExceptionEventHandler = Sub(s, e) h.Errors.Add(e.Exception)
+                                    AddHandler Application.ThreadException, onError
+                                    Try
+                                        h.watch.Start()
+                                        Dim c As Control = ctl()
+                                        h.Form.Controls.Add(c)
+                                        h.Form.Show()
+                                        h.Pump()
+                                        body(h, c)
+                                    Catch ex As Exception
+                                        failure = ex
+                                    Finally
+                                        h.watch.Stop()
+                                        h.Form.Close()
+                                        h.Form.Dispose()
+                                        RemoveHandler Application.ThreadException, onError
+                                    End Try
+                                End Sub)
+            t.SetApartmentState(ApartmentState.STA)
+            t.Start()
+            Assert.True(t.Join(30000), "the control's thread did not end")
+            If failure IsNot Nothing Then Throw New Exception(failure.Message, failure)
+        End Sub
+
+        Public Sub Pump()
+            For i As Integer = 1 To 5
+                Application.DoEvents()
+            Next
+        End Sub
+
+        Public Function Find(Of T As Control)(ByVal name As String) As T
+            Return CType(Form.Controls.Find(name, True).Single, T)
+        End Function
+
+        Private Sub watch_Tick(ByVal sender As Object, ByVal e As EventArgs) Handles watch.Tick
+            For Each f As Form In Application.OpenForms.Cast(Of Form).ToList
+                If f IsNot Form Then
+                    Dim message = f.GetType.GetField("msgbox_text", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
+                    Boxes.Add(If(message Is Nothing, f.Text, message.GetValue(f)))
+                    f.Close()
+                End If
+            Next
+        End Sub
+    End Class
 
     <Fact>
     Public Sub DatabasePanel_ShowsTheSettingsLockedAndHandsOnTrimmedValuesOnConfirm()
