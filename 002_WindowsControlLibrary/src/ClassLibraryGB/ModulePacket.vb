@@ -50,10 +50,8 @@ Namespace Global.ClassLibraryGB
             Return r
         End Function
 
-        Public Function GetShortFromByteArray(ByVal b() As Byte, ByVal startIndex As Integer) As Short
-            Dim v As Integer = GetWordFromByte(b, startIndex)
-            If v > Short.MaxValue Then v -= &H10000
-            Return CShort(v)
+        Public Function GetShortFromByteArray(ByVal b() As Byte, ByVal startIndex As Integer) As UShort
+            Return GetWordFromByte(b, startIndex)
         End Function
 
         Public Function GetWordFromByte(ByVal b() As Byte, ByVal startIndex As Integer) As UShort
@@ -166,6 +164,55 @@ Namespace Global.ClassLibraryGB
             Dim r(bits.Length \ 8 - 1) As Byte
             For i As Integer = 0 To r.Length - 1
                 r(i) = Convert.ToByte(bits.Substring(8 * i, 8), 2)
+            Next
+            Return r
+        End Function
+
+        Public Function GetUInt32FromByteArray(ByVal b() As Byte, ByVal startIndex As Integer) As UInteger
+            Return GetDWordFromByte(b, startIndex)
+        End Function
+
+        Public Function GetStringFromByteArrayAscii(ByVal b() As Byte, ByVal len As Integer, ByVal startIndex As Integer) As String
+            Return Encoding.ASCII.GetString(b, startIndex, len).TrimEnd(ChrW(0))
+        End Function
+
+        Public Function ConvertDateToBcd(ByVal d As Date) As Byte()
+            Return GetBCDArray(d.ToString("yyMMddHHmmss"))
+        End Function
+
+        Public Function GetDateFromBCDStrYYMMDDHHmmss(ByVal b() As Byte, ByVal startIndex As Integer) As Date
+            Return Date.ParseExact(GetDateBCDStr(b, 6, startIndex), "yyMMddHHmmss", Globalization.CultureInfo.InvariantCulture)
+        End Function
+
+        Public Function GetDateFromBCDStrYYMMDDHHmm(ByVal b() As Byte, ByVal startIndex As Integer) As Date
+            Return Date.ParseExact(GetDateBCDStr(b, 5, startIndex), "yyMMddHHmm", Globalization.CultureInfo.InvariantCulture)
+        End Function
+
+        Public Function ConvertBcdHexToDateTry(ByVal b() As Byte, ByVal len As Integer, ByVal startIndex As Integer, ByRef d As Date) As Boolean
+            Try
+                Dim s As String = GetDateBCDStr(b, len, startIndex)
+                Return Date.TryParseExact(s, "yyMMddHHmmss", Globalization.CultureInfo.InvariantCulture, Globalization.DateTimeStyles.None, d)
+            Catch ex As Exception
+                Return False
+            End Try
+        End Function
+
+        Public Function ConvertBcdHexToDateYYYYMMDD(ByVal b() As Byte) As Date
+            Return Date.ParseExact(GetDateBCDStr(b, 4, 0), "yyyyMMdd", Globalization.CultureInfo.InvariantCulture)
+        End Function
+
+        Public Function ConvertDateToUtcBytes(ByVal d As Date) As Byte()
+            Return ConvertLongToArray(CULng(ConvertDateToUtc(d)))
+        End Function
+
+        Public Function ConvertBcdToUInt(ByVal b() As Byte, ByVal startIndex As Integer, ByVal len As Integer) As UInteger
+            Return CUInt(GetDateBCDStr(b, len, startIndex))
+        End Function
+
+        Public Function GetXorCrcBasic(ByVal b() As Byte) As Byte
+            Dim r As Byte = 0
+            For Each x As Byte In b
+                r = r Xor x
             Next
             Return r
         End Function

@@ -346,7 +346,7 @@ Public Class ClassGBMultiMediaData
     Public Overrides Function ToString() As String
         With Me
             Return String.Format("多媒体数据ID:{0}，多媒体类型：{1}，多媒体格式编码：{2}，事件项编码：{3}，通道ID:{4}", _
-                                 .ID, System.Enum.GetName(GetType(EnumGBMultiMediaType), .MultiMediaType), _
+                                 .ID, System.Enum.GetName(GetType(EnumMultiMediaType), .MultiMediaType), _
                                  System.Enum.GetName(GetType(EnumGBMultiMediaFormatCode), .MultiMediaEncodeType), _
                                  System.Enum.GetName(GetType(EnumGBMutiMediaEventCode), .ActionType), .ChannelID)
         End With
