@@ -847,10 +847,10 @@ Public Class ClassGBTerminalMsgManager
                     Dim result As String
                     Select Case msgSubType
                         Case EnumVoiceSubCmd.对讲参数上传
-                            Dim tid As String = GetBCDStr(mc.Msgbody, 10)
+                            Dim tid As String = GetBCDStr(mc.Msgbody, 5, pos)
                             pos += 5
 
-                            Dim uid As String = GetBCDStr(mc.Msgbody, 20)
+                            Dim uid As String = GetBCDStr(mc.Msgbody, 10, pos)
                             pos += 10
 
                             Dim channelId As Byte = mc.Msgbody(pos) '频道号

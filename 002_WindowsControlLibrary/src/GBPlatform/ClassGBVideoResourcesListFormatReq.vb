@@ -9,8 +9,8 @@ Public Class ClassGBVideoResourcesListFormatReq
     Public Property startTime As Date = Now
     Public Property endTime As Date = Now
     ' 报警标志，部标文档2.04-8.1.11
-    Public Property positionAlertFlag As ClassGBPositionAlert
-    Public Property videoAlertFlag As ClassGBVideoAlert
+    Public Property positionAlertFlag As New ClassGBPositionAlert
+    Public Property videoAlertFlag As New ClassGBVideoAlert
     ' 音视频资源类型，部标文档2.04-8.1.11
     Public Property resourceType As EnumGBVideoResourceType
     ' 码流类型，部标文档2.04-8.1.11

@@ -1,0 +1,239 @@
+Imports System.IO
+Imports System.IO.Compression
+Imports System.Net
+Imports System.Net.Sockets
+Imports System.Text
+Imports WindowsControlLibrary.GBPlatform
+
+Public Class GBGatewayJobsTests
+    Implements IDisposable
+
+    Private Const Sim As String = "013912345678"
+    Private Shared ReadOnly Gbk As Encoding = Encoding.GetEncoding("GBK")
+    Private ReadOnly listener As TcpListener
+    Private ReadOnly itcp As New TITCP("terminal")
+    Private ReadOnly peer As Socket
+    Private ReadOnly track As New ClassTrackTidManager
+    Private ReadOnly mgr As New ClassGBTerminalMsgManager(False)
+    Private serial As UShort = 0
+
+    Public Sub New()
+        listener = New TcpListener(IPAddress.Loopback, 0)
+        listener.Start()
+        itcp.Connect("127.0.0.1", CType(listener.LocalEndpoint, IPEndPoint).Port)
+        peer = listener.AcceptSocket()
+        peer.ReceiveTimeout = 3000
+        itcp.Socket.ReceiveTimeout = 3000
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        itcp.Close()
+        peer.Close()
+        listener.Stop()
+    End Sub
+
+    Private Class TermFrame
+        Public MsgId As UShort
+        Public SimCard As String
+        Public Serial As UShort
+        Public Total As UShort
+        Public Index As UShort
+        Public Body As Byte()
+    End Class
+
+    Private Shared Function Bcd(ByVal s As String) As Byte()
+        Dim r(s.Length \ 2 - 1) As Byte
+        For i As Integer = 0 To r.Length - 1
+            r(i) = Convert.ToByte(s.Substring(2 * i, 2), 16)
+        Next
+        Return r
+    End Function
+
+    Private Shared Function W(ByVal v As Integer) As Byte()
+        Return New Byte() {CByte((v >> 8) And &HFF), CByte(v And &HFF)}
+    End Function
+
+    Private Shared Function DW(ByVal v As Long) As Byte()
+        Return New Byte() {CByte((v >> 24) And &HFF), CByte((v >> 16) And &HFF), CByte((v >> 8) And &HFF), CByte(v And &HFF)}
+    End Function
+
+    Private Shared Function Cat(ParamArray parts()() As Byte) As Byte()
+        Dim r As New List(Of Byte)
+        For Each p In parts
+            r.AddRange(p)
+        Next
+        Return r.ToArray
+    End Function
+
+    Private Function Frame(ByVal msgId As Integer, ByVal body() As Byte, Optional ByVal badChecksum As Boolean = False) As Byte()
+        serial = CUShort(serial + 1)
+        Dim data As List(Of Byte) = Cat(W(msgId), W(body.Length), Bcd(Sim), W(serial), body).ToList
+        Dim cs As Byte = 0
+        For Each b In data
+            cs = cs Xor b
+        Next
+        data.Add(If(badChecksum, CByte(cs Xor 1), cs))
+        Dim r As New List(Of Byte) From {&H7E}
+        For Each b In data
+            If b = &H7E Then
+                r.Add(&H7D) : r.Add(2)
+            ElseIf b = &H7D Then
+                r.Add(&H7D) : r.Add(1)
+            Else
+                r.Add(b)
+            End If
+        Next
+        r.Add(&H7E)
+        Return r.ToArray
+    End Function
+
+    Private Shared Function Position(ByVal alarm As Long, ByVal status As Long, ByVal lat As Long, ByVal lng As Long, ByVal speed As Integer, ByVal time As String) As Byte()
+        Return Cat(DW(alarm), DW(status), DW(lat), DW(lng), W(12), W(speed), W(90), Bcd(time))
+    End Function
+
+    ' The terminal writes on its socket; the host reads the gateway side and hands each read to BatchRecData.
+    Private Sub Up(ParamArray reads()() As Byte)
+        For Each r In reads
+            peer.Send(r)
+            Dim buf(r.Length - 1) As Byte
+            Dim got As Integer = 0
+            While got < buf.Length
+                got += itcp.Socket.Receive(buf, got, buf.Length - got, SocketFlags.None)
+            End While
+            mgr.BatchRecData(buf, itcp, Nothing, track, False)
+        Next
+    End Sub
+
+    Private ReadOnly pending As New List(Of Byte)
+
+    Private Function Down() As TermFrame
+        Dim raw As New List(Of Byte)
+        Dim one(0) As Byte
+        Do
+            If pending.Count > 0 Then
+                one(0) = pending(0) : pending.RemoveAt(0)
+            ElseIf peer.Receive(one) = 0 Then
+                Throw New IOException("closed")
+            End If
+            If raw.Count = 0 AndAlso one(0) <> &H7E Then Continue Do
+            raw.Add(one(0))
+        Loop Until raw.Count > 2 AndAlso one(0) = &H7E
+        Dim data As New List(Of Byte)
+        For i As Integer = 1 To raw.Count - 2
+            If raw(i) = &H7D Then
+                data.Add(If(raw(i + 1) = 2, CByte(&H7E), CByte(&H7D)))
+                i += 1
+            Else
+                Assert.NotEqual(CByte(&H7E), raw(i))
+                data.Add(raw(i))
+            End If
+        Next
+        Dim cs As Byte = 0
+        For i As Integer = 0 To data.Count - 2
+            cs = cs Xor data(i)
+        Next
+        Assert.Equal(data(data.Count - 1), cs)
+        Dim b() As Byte = data.ToArray
+        Dim attr As Integer = b(2) * 256 + b(3)
+        Dim f As New TermFrame With {.MsgId = CUShort(b(0) * 256 + b(1)), .SimCard = BitConverter.ToString(b, 4, 6).Replace("-", ""), .Serial = CUShort(b(10) * 256 + b(11))}
+        Dim pos As Integer = 12
+        If (attr And &H2000) <> 0 Then
+            f.Total = CUShort(b(12) * 256 + b(13))
+            f.Index = CUShort(b(14) * 256 + b(15))
+            pos = 16
+        End If
+        f.Body = b.Skip(pos).Take(b.Length - 1 - pos).ToArray
+        Assert.Equal(attr And &H3FF, f.Body.Length)
+        Return f
+    End Function
+
+    Private Function NoMoreDown() As Boolean
+        peer.ReceiveTimeout = 300
+        Try
+            Dim one(0) As Byte
+            Return pending.Count = 0 AndAlso peer.Receive(one) = 0
+        Catch ex As SocketException
+            Return True
+        Finally
+            peer.ReceiveTimeout = 3000
+        End Try
+    End Function
+
+    <Fact>
+    Public Sub Uplink_EachMessageRaisesItsEventWithTheFieldsSent()
+        Dim log As New List(Of String)
+        AddHandler mgr.recTerminalRegMsg, Sub(o, cr, mc) log.Add($"reg {cr.SYID} {cr.XYID} {cr.ManufacturerID} {cr.TerminalModel} {cr.Terminalid} {CInt(cr.CarColor)} {cr.CarNo} {mc.SimCard}")
+        AddHandler mgr.recTerminalJianQuan, Sub(o, pass, mc) log.Add("auth " & pass)
+        AddHandler mgr.recTerminalHeart, Sub(o, mc) log.Add("heart " & mc.SerialNo)
+        AddHandler mgr.recTerminalNormalAck, Sub(o, mc, na) log.Add($"ack {na.SerialNo} {CInt(na.AckSN):X4} {na.Result}")
+        AddHandler mgr.recTerminalBasicPositionInfo, Sub(e, p, mc, needAck, batch, body, ori) log.Add($"pos {CInt(mc.MsgID):X4} {p.AlertFlag.ToInt} {p.Status.ACC状态} {p.Status.定位状态} {p.Lat} {p.Lng} {p.Speed} {p.DateBCD} {needAck = EnumGBIsNeedAck.需要确认} {batch}")
+        AddHandler mgr.recDriverInfo, Sub(o, ws, rs, d, mc) log.Add($"driver {ws} {rs} {d.DriverName} {d.DriverZhengShu} {d.zhengShuOrg} {d.DriverCardId} {d.endDate:yyyyMMdd}")
+        AddHandler mgr.recYunDanData, Sub(o, mc, data) log.Add("yundan " & Gbk.GetString(data))
+        AddHandler mgr.recZipDataUpload, Sub(o, mc, data, s) log.Add("zip " & s)
+        AddHandler mgr.recDataTransmitUpload, Sub(o, mc, t, data) log.Add($"trans {CInt(t):X2} {BitConverter.ToString(data)}")
+        AddHandler mgr.recTxtMsgUpload, Sub(o, mc, t, s) log.Add($"text {CInt(t)} {s}")
+        AddHandler mgr.recVoiceUpload, Sub(o, mc, c, s) log.Add($"voice {c} {s}")
+        AddHandler mgr.recAVResourceList, Sub(o, mc, l) log.Add("res " & String.Join(";", l.Select(Function(r) $"{r.logicalChannelID} {r.startTime:yyMMddHHmmss} {r.endTime:HHmmss} {r.positionAlertFlag.ToInt} {r.resourceType} {r.codeStreamType} {r.memoryType} {r.fileSize}")))
+        AddHandler mgr.recPassengerCount, Sub(o, mc, s, e, onCar, offCar) log.Add($"passenger {s:yyMMddHHmmss} {e:HHmmss} {onCar} {offCar}")
+        AddHandler mgr.recFileUploadFinish, Sub(o, mc, sn, r) log.Add($"upload {sn} {r}")
+        AddHandler mgr.recTerminalUpdateResult, Sub(o, m, r) log.Add($"update {m} {r}")
+        AddHandler mgr.recTaxiRunningInfoUpload, Sub(o, mc, data, t) log.Add($"taxi {t.vehicleNo} {t.yingYunZheng} {t.zhiGeZheng} {t.beginDate:yyMMddHHmm} {t.endDate:HHmm} {t.countDistance} {t.loadOffDistance} {t.extendFei} {t.weiTimeSecond} {t.tradeFei} {t.currentCarNumber} {t.tradeType} {t.yingYunID} {t.pingJiaID} {t.pingJia} {t.dianZhaoID} {t.startLat} {t.endLng}")
+        Dim errors As New List(Of String)
+        AddHandler mgr.RecErrorPacket, Sub(o, rec, tcp, ori) errors.Add(BitConverter.ToString(ori))
+
+        Dim pos1() As Byte = Position(0, 3, 34760000, 113650000, 600, "261215083000")
+        Dim gz As New MemoryStream
+        Using z As New GZipStream(gz, CompressionMode.Compress, True)
+            Dim t() As Byte = Gbk.GetBytes("压缩的内容")
+            z.Write(t, 0, t.Length)
+        End Using
+        Dim zipped() As Byte = gz.ToArray.Skip(10).ToArray
+        Dim taxiTail() As Byte = Cat(Encoding.ASCII.GetBytes("A12345"), Encoding.ASCII.GetBytes("YY01".PadRight(16, ChrW(0))), Encoding.ASCII.GetBytes("ZG02".PadRight(19, ChrW(0))),
+                                     Bcd("2612150800"), Bcd("0830"), Bcd("000123"), Bcd("0045"), Bcd("000020"), Bcd("0130"), Bcd("000456"), DW(7), {1}, {0})
+        Up(Frame(&H100, Cat(W(41), W(100), Gbk.GetBytes("MAKER"), Gbk.GetBytes("MODEL-X".PadRight(20, ChrW(0))), Gbk.GetBytes("T000001"), {1}, Gbk.GetBytes("豫A12345"))),
+           Frame(&H102, Gbk.GetBytes("AUTH-01")),
+           Frame(&H2, {}),
+           Frame(&H1, Cat(W(7), W(&H8103), {0})),
+           Frame(&H200, pos1),
+           Frame(&H704, Cat(W(2), {0}, W(28), Position(1, 1, 1, 2, 3, "261215070000"), W(28), Position(0, 2, 4, 5, 6, "261215071000"))),
+           Frame(&H201, Cat(W(5), pos1)),
+           Frame(&H702, Cat({1}, Bcd("261215080000"), {0}, {4}, Gbk.GetBytes("张三"), Gbk.GetBytes("ZGZ0001".PadRight(20, ChrW(0))), {4}, Gbk.GetBytes("交通"), Bcd("20301231"))),
+           Frame(&H702, Cat({4}, Gbk.GetBytes("李四"), Gbk.GetBytes("ID0002".PadRight(20, ChrW(0))), Gbk.GetBytes("CERT0002".PadRight(40, ChrW(0))), {4}, Gbk.GetBytes("运管"))),
+           Frame(&H701, Cat(DW(4), Gbk.GetBytes("运单"))),
+           Frame(&HB05, Cat(pos1, Position(0, 3, 34770000, 113660000, 0, "261215083000"), DW(11), DW(22), {1}, {0, 0}, DW(33), taxiTail)),
+           Frame(&H901, Cat(DW(zipped.Length), zipped)),
+           Frame(&H900, Cat({&H41}, {&H7E, &H7D, 1})),
+           Frame(&HF005, Cat({1}, Gbk.GetBytes("你好"))),
+           Frame(&HF002, Cat({6}, {1})),
+           Frame(&HF002, Cat({0}, Bcd("0139123456"), Bcd("00000000000000000777"), {3, 1, 4, 0, 9}, Gbk.GetBytes("127.0.0.1"), W(9000))),
+           Frame(&H1205, Cat(W(9), DW(1), {2}, Bcd("261215080000"), Bcd("261215090000"), DW(0), DW(4), {2}, {1}, {1}, DW(1000))),
+           Frame(&H1005, Cat(Bcd("261215080000"), Bcd("261215090000"), W(5), W(3))),
+           Frame(&H1206, Cat(W(12), {0})),
+           Frame(&H108, {0, 1}),
+           Frame(&H2, {}, badChecksum:=True))
+
+        Assert.Equal(New String() {
+            "reg 41 100 MAKER MODEL-X T000001 1 豫A12345 " & Sim,
+            "auth AUTH-01",
+            "heart 3",
+            "ack 7 8103 成功_确认",
+            "pos 0200 0 开 已定位 34760000 113650000 600 261215083000 True False",
+            "pos 0704 1 开 未定位 1 2 3 261215070000 False True",
+            "pos 0704 0 关 已定位 4 5 6 261215071000 True True",
+            "pos 0201 0 开 已定位 34760000 113650000 600 261215083000 True False",
+            "driver 登签 IC卡读卡成功 张三 ZGZ0001 交通  20301231",
+            "driver 身份上报 IC卡读卡成功 李四 CERT0002 运管 ID0002 00010101",
+            "yundan 运单",
+            "taxi A12345 YY01 ZG02 2612150800 0830 12.3 4.5 2 90 45.6 7 1 11 22 1 33 34760000 113660000",
+            "zip 压缩的内容",
+            "trans 41 7E-7D-01",
+            "text 1 你好",
+            "voice 禁止呼入 失败",
+            "voice 对讲参数上传 用户ID:0139123456，终端ID:00000000000000000777，对讲频道:3，频道锁定:已锁定，监听频道:4，监听状态:监听中，服务器地址:127.0.0.1，端口:9000",
+            "res 2 261215080000 090000 4 视频 主码流 主存储器 1000",
+            "passenger 261215080000 090000 5 3",
+            "upload 12 成功_确认",
+            "update 终端 失败"}, log.ToArray)
+        Assert.Single(errors)
+    End Sub
+End Class
