@@ -236,4 +236,69 @@ Public Class GBGatewayJobsTests
             "update 终端 失败"}, log.ToArray)
         Assert.Single(errors)
     End Sub
+
+    <Fact>
+    Public Sub Downlink_FramesReachTheTerminalOverTcpUdpAndTheTerminalManager()
+        AddHandler mgr.recTerminalRegMsg, Sub(o, cr, mc) mgr.TerminalRegisterACK(mc, New ClassGBTerminalRegisterAck With {.SerialNo = mc.SerialNo, .Result = EnumTerminalRegisterACKResult.成功, .Pwd = "KEY~}"})
+        AddHandler mgr.recTerminalHeart, Sub(o, mc) mgr.SendNormalACKToTerminal(mc, mc.SerialNo, mc.MsgID, EnumACKResult.成功_确认)
+        Up(Frame(&H100, Cat(W(41), W(100), Gbk.GetBytes("MAKER"), New Byte(19) {}, Gbk.GetBytes("T000001"), {1}, Gbk.GetBytes("A1"))), Frame(&H2, {}), Frame(&H4, {}))
+        Dim f As TermFrame = Down()
+        Assert.Equal(Of UShort)(&H8100, f.MsgId)
+        Assert.Equal(Sim, f.SimCard)
+        Assert.Equal(Cat(W(1), {0}, Gbk.GetBytes("KEY~}")), f.Body)
+        f = Down()
+        Assert.Equal(Of UShort)(&H8001, f.MsgId)
+        Assert.Equal(Cat(W(2), W(2), {0}), f.Body)
+        f = Down()
+        Assert.Equal(Of UShort)(&H8004, f.MsgId)
+        Dim sent As Date = Date.ParseExact(BitConverter.ToString(f.Body).Replace("-", ""), "yyMMddHHmmss", Nothing)
+        Assert.InRange((Now - sent).TotalSeconds, -1, 5)
+
+        Dim big(2099) As Byte
+        For i As Integer = 0 To big.Length - 1
+            big(i) = CByte(&H7C + i Mod 4)
+        Next
+        mgr.BatchSendMsg(EnumGBMsgDefine.数据下行透传, Sim, big, itcp, EnumGBIsNeedAck.不用确认, Nothing, Nothing, 0)
+        Dim joined As New List(Of Byte)
+        For i As Integer = 1 To 3
+            f = Down()
+            Assert.Equal(Of UShort)(&H8900, f.MsgId)
+            Assert.Equal(3, CInt(f.Total))
+            Assert.Equal(i, CInt(f.Index))
+            Assert.Equal(If(i < 3, 1000, 100), f.Body.Length)
+            joined.AddRange(f.Body)
+        Next
+        Assert.Equal(big, joined.ToArray)
+
+        mgr.CmdPositionTrack(Sim, itcp, Nothing, Nothing, 0, 30, 3600)
+        f = Down()
+        Assert.Equal(Of UShort)(&H8202, f.MsgId)
+        Assert.Equal(Cat(W(30), DW(3600)), f.Body)
+
+        Dim udpPort As Integer
+        Using udpPeer As New UdpClient(New IPEndPoint(IPAddress.Loopback, 0))
+            udpPort = CType(udpPeer.Client.LocalEndPoint, IPEndPoint).Port
+            Dim server As New ClassUdpServer(0)
+            Try
+                mgr.CmdDataDownLoadTransMit(Sim, Nothing, EnumGBDataTransType.串口1透传, {1, 2, 3}, server, "127.0.0.1", udpPort)
+                udpPeer.Client.ReceiveTimeout = 3000
+                Dim from As IPEndPoint = Nothing
+                pending.AddRange(udpPeer.Receive(from))
+                f = Down()
+                Assert.Equal(Of UShort)(&H8900, f.MsgId)
+                Assert.Equal(New Byte() {&H41, 1, 2, 3}, f.Body)
+            Finally
+                server.Close()
+            End Try
+        End Using
+
+        Dim tm As New ClassTerminalManager
+        tm.UpDateVehicle(Sim, itcp, EnumIsValideGps.有定位, EnumTerminalLoginMode.普通通知, "113.65", "34.76")
+        Dim crc As New ClassCrcSendByte(10)
+        mgr.CmdRecordMultiMedia(Sim, tm, crc, EnumRecordAction.开始录音, 60, EnumSaveFlag.保存, EnumSampleRate._8K)
+        f = Down()
+        Assert.Equal(Of UShort)(&H8804, f.MsgId)
+        Assert.Equal(Cat({1}, W(60), {1, 0}), f.Body)
+        Assert.Equal(1, crc.GetCrcListCount)
+    End Sub
 End Class
