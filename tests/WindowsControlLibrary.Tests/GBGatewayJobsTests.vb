@@ -301,4 +301,58 @@ Public Class GBGatewayJobsTests
         Assert.Equal(Cat({1}, W(60), {1, 0}), f.Body)
         Assert.Equal(1, crc.GetCrcListCount)
     End Sub
+
+    Private Function Ack(ByVal f As TermFrame) As Byte()
+        Return Frame(&H1, Cat(W(f.Serial), W(f.MsgId), {0}))
+    End Function
+
+    <Fact>
+    Public Sub Acks_NeedAckFramesWaitForTheirAckAndRouteGoesOnePacketPerAck()
+        Dim positions As Integer = 0
+        AddHandler mgr.recTerminalBasicPositionInfo, Sub(e, p, mc, needAck, batch, body, ori) positions += 1
+        mgr.CmdTerminalCut(ClassGBVehicleControlFlag.车门控制.车门加锁, Sim, itcp, Nothing, Nothing, 0)
+        Dim cut As TermFrame = Down()
+        mgr.CmdQueryPosition(Sim, itcp, Nothing, Nothing, 0)
+        Dim query As TermFrame = Down()
+        Assert.Equal(Of UShort)(&H8500, cut.MsgId)
+        Assert.Equal(Of UShort)(&H8201, query.MsgId)
+        Assert.Equal(2, mgr.GetCrcListCount)
+        Assert.Equal("2", mgr.getSendCacheCount)
+        Assert.Contains("车辆控制", mgr.GetSendCacheDetails)
+
+        Up(Frame(&H200, Position(0, 0, 1, 2, 3, "261215080000")))
+        Dim again As TermFrame = Down()
+        Assert.Equal(cut.Serial, again.Serial)
+        Assert.Equal(cut.Body, again.Body)
+
+        Up(Frame(&H500, Cat(W(cut.Serial), Position(0, 0, 1, 2, 3, "261215080001"))))
+        again = Down()
+        Assert.Equal(Of UShort)(&H8201, again.MsgId)
+        Assert.Equal(query.Serial, again.Serial)
+        Assert.Equal(1, mgr.GetCrcListCount)
+        Assert.Equal("1", mgr.getSendCacheCount)
+
+        Up(Ack(query))
+        Assert.Equal(0, mgr.GetCrcListCount)
+        Assert.Equal("0", mgr.getSendCacheCount)
+        Assert.Equal(2, positions)
+        Assert.True(NoMoreDown())
+
+        Dim road As New ClassRoad With {.RoadID = 9}
+        For i As Integer = 1 To 60
+            road.Points.Add(New ClassRoad.ClassRoadPoint With {.PointID = i, .SectionID = i, .Lat = 34000000 + i, .Lng = 113000000 + i, .Width = 20})
+        Next
+        mgr.CmdBatchRoadSet(road, Sim, itcp, Nothing, Nothing, 0)
+        Dim first As TermFrame = Down()
+        Assert.Equal(Of UShort)(&H8606, first.MsgId)
+        Assert.Equal(1, CInt(first.Index))
+        Assert.True(NoMoreDown())
+        Up(Ack(first))
+        Dim second As TermFrame = Down()
+        Assert.Equal(2, CInt(second.Index))
+        Assert.Equal(road.ToBytes, first.Body.Concat(second.Body).ToArray)
+        Up(Ack(second))
+        Assert.True(NoMoreDown())
+        Assert.Equal("0", mgr.getSendCacheCount)
+    End Sub
 End Class

@@ -700,12 +700,12 @@ Public Class ClassGBTerminalMsgManager
                     Dim newMsgBody(mc.Msgbody.Length - 2 - 1) As Byte
                     Array.Copy(mc.Msgbody, 2, newMsgBody, 0, newMsgBody.Length)
                     vehicleControlManager.RemoveSendCmd(originSerialNo)
+                    Dim na As New ClassGBNormalAck
+                    isWrite = na.FromBytes(mc)
                     mc.Msgbody = newMsgBody
 
                     BatchPositionNoAck(mc, oribytes, False, oribytes, EnumGBIsNeedAck.需要确认)
 
-                    Dim na As New ClassGBNormalAck
-                    isWrite = na.FromBytes(mc)
                     If isWrite Then
                         BatchCacheCommand(mc, na)
                     End If
