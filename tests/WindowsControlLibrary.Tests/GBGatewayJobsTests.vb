@@ -355,4 +355,48 @@ Public Class GBGatewayJobsTests
         Assert.True(NoMoreDown())
         Assert.Equal("0", mgr.getSendCacheCount)
     End Sub
+
+    Private Function AdAck(ByVal f As TermFrame, ByVal result As Byte) As Byte()
+        Return Frame(&HF001, Cat(W(f.Serial), W(f.MsgId), {result}, {f.Body(0)}, {f.Body(2)}))
+    End Function
+
+    <Fact>
+    Public Sub Ads_OneBlockPerAckToTheLastThenTheNextTextAndTtsItems()
+        Dim acks As New List(Of String)
+        AddHandler mgr.recVoiceAdvAck, Sub(o, mc, r, i, t) acks.Add($"{t} {i} {r}")
+        Dim text As String = New String("广"c, 200) & New String("告"c, 200) & "尾"
+        mgr.CmdSendAdvMsgToTerminal(EnumAdvType.文本信息, text, Sim, itcp, Nothing, Nothing, 0, "")
+        Dim got As New List(Of Byte)
+        For i As Integer = 0 To 2
+            Dim f As TermFrame = Down()
+            Assert.Equal(Of UShort)(&HF005, f.MsgId)
+            Assert.Equal(New Byte() {1, 3, CByte(i)}, f.Body.Take(3).ToArray)
+            Assert.Equal(f.Body.Length - 5, f.Body(3) * 256 + f.Body(4))
+            got.AddRange(f.Body.Skip(5))
+            If i = 1 Then
+                Up(AdAck(f, 1))
+                Dim resent As TermFrame = Down()
+                Assert.Equal(f.Body, resent.Body)
+                f = resent
+            End If
+            Up(AdAck(f, 0))
+        Next
+        Assert.Equal(text, Encoding.UTF8.GetString(got.ToArray))
+        Assert.True(NoMoreDown())
+
+        mgr.CmdSendAdvMsgToTerminal(EnumAdvType.文本信息, "第二条", Sim, itcp, Nothing, Nothing, 0, "")
+        Dim second As TermFrame = Down()
+        Assert.Equal(Cat({1, 1, 0}, W(9), Encoding.UTF8.GetBytes("第二条")), second.Body)
+        Up(AdAck(second, 0))
+
+        mgr.CmdSendAdvMsgToTerminal(EnumAdvType.电话通知, "甲,乙", Sim, itcp, Nothing, Nothing, 0, "")
+        For i As Integer = 0 To 1
+            Dim f As TermFrame = Down()
+            Assert.Equal(Cat({2, 1, 0}, W(2), Gbk.GetBytes(If(i = 0, "甲", "乙")), {CByte(EnumAdvExtProperty.存储位置), 2}, W(i)), f.Body)
+            Up(AdAck(f, 0))
+        Next
+        Assert.True(NoMoreDown())
+        Assert.Equal("0", mgr.getSendCacheCount)
+        Assert.Equal(New String() {"文本信息 0 成功_确认", "文本信息 1 失败", "文本信息 1 成功_确认", "文本信息 2 成功_确认", "文本信息 0 成功_确认", "电话通知 0 成功_确认", "电话通知 0 成功_确认"}, acks.ToArray)
+    End Sub
 End Class

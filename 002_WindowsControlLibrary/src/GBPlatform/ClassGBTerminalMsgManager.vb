@@ -1995,7 +1995,7 @@ Public Class ClassGBTerminalMsgManager
         End If
     End Sub
     Public Sub CmdSendAdvMsgToTerminal(ByVal terminalID As String, ByVal itcp As TITCP, ByVal udpServer As ClassUdpServer, ByVal ip As String, ByVal port As Integer, ByVal ackIndex As Byte, ByVal result As EnumACKResult)
-        If (ackIndex < voiceAdvMsgHash.Count - 1) Then
+        If voiceAdvMsgHash.ContainsKey(New KeyValuePair(Of String, Byte)(terminalID, ackIndex)) Then
             '确认前一个成功，则需要发下一个，如果失败，则需要重新发送
             Dim msg() As Byte
             Select Case result
@@ -2048,7 +2048,7 @@ Public Class ClassGBTerminalMsgManager
                         Dim advBlock() As Byte, utf8Block As Byte()
                         utf8Block = CType(advBlockList(i), Byte())
 
-                        ReDim advBlock(utf8Block.Length + 1 + 1 + 1 + 1 - 1)
+                        ReDim advBlock(utf8Block.Length + 1 + 1 + 1 + 2 - 1)
                         Dim advPos As Integer = 0
                         advBlock(advPos) = advType
                         advPos += 1
