@@ -399,4 +399,80 @@ Public Class GBGatewayJobsTests
         Assert.Equal("0", mgr.getSendCacheCount)
         Assert.Equal(New String() {"文本信息 0 成功_确认", "文本信息 1 失败", "文本信息 1 成功_确认", "文本信息 2 成功_确认", "文本信息 0 成功_确认", "电话通知 0 成功_确认", "电话通知 0 成功_确认"}, acks.ToArray)
     End Sub
+
+    <Fact>
+    Public Sub Framing_SplitAndMergedReadsEscapesAndBadChecksum()
+        Dim bodies As New List(Of String)
+        AddHandler mgr.recDataTransmitUpload, Sub(o, mc, t, data) bodies.Add($"{mc.SerialNo} {BitConverter.ToString(data)}")
+        Dim errors As Integer = 0
+        AddHandler mgr.RecErrorPacket, Sub(o, rec, tcp, ori) errors += 1
+        Dim a() As Byte = Frame(&H900, {&H41, &H7E, &H7D, &H7E})
+        Dim b() As Byte = Frame(&H900, {&H41, &H7D, 2})
+        Dim c() As Byte = Frame(&H900, {&H41, 1})
+        Dim bad() As Byte = Frame(&H900, {&H41, 9}, badChecksum:=True)
+        Dim cut As Integer = Array.IndexOf(a, CByte(&H7D), 1) + 1
+        Up(a.Take(cut).ToArray, a.Skip(cut).Concat(b).Concat(c.Take(3)).ToArray, c.Skip(3).Concat(bad).ToArray)
+        Up(Cat(a, b, c))
+        Assert.Equal(New String() {"1 7E-7D-7E", "2 7D-02", "3 01", "1 7E-7D-7E", "2 7D-02", "3 01"}, bodies.ToArray)
+        Assert.Equal(1, errors)
+    End Sub
+
+    <Fact>
+    Public Sub Offline_BodiesHaveTheStandardLayoutAndReadBack()
+        Dim t0 As New Date(2026, 12, 15, 8, 0, 0)
+        Dim ftp As New ClassGBAVFtpUpload With {.ip = "10.1.1.1", .port = 21, .userName = "u", .pass = "pw", .ftpDir = "/v", .logicalChannel = EnumGBAVLogicalChannelID.驾驶员,
+            .startTime = t0, .endTime = t0.AddHours(1), .avResourceType = EnumGBVideoResourceType.视频, .codeStreamType = EnumGBVideoResourceCodeStreamType.子码流, .storePosition = EnumGBVideoResourceMemoryType.主存储器}
+        ftp.positionAlertFlag.FromInt(5)
+        ftp.videoAlertFlag.视频信号遮挡报警 = EnumGBIsBitAlert.是
+        ftp.SetExecuteCondition(EnumGBAVExecuteCondition.LAN)
+        Assert.Equal(Cat({8}, Gbk.GetBytes("10.1.1.1"), W(21), {1}, Gbk.GetBytes("u"), {2}, Gbk.GetBytes("pw"), {2}, Gbk.GetBytes("/v"), {1},
+                         Bcd("261215080000"), Bcd("261215090000"), DW(2), DW(5), {2, 2, 1, 2}), ftp.ToBytes)
+
+        Dim playback As New ClassGBVideoRecordPlaybackReq With {.serverIp = "10.1.1.2", .tcpPort = 7000, .udpPort = 7001, .logicalChannelID = EnumGBAVLogicalChannelID.驾驶员,
+            .dataType = EnumGBVideoTransDataType.视频, .codeStreamType = EnumGBVideoResourceCodeStreamType.子码流, .memoryType = EnumGBVideoResourceMemoryType.灾备存储器,
+            .playBackMode = EnumGBVideoPlayBackMode.快进回放, .playSpeed = EnumGBVideoPlaySpeed.四倍, .startTime = t0, .endTime = t0.AddMinutes(5)}
+        Assert.Equal(Cat({8}, Gbk.GetBytes("10.1.1.2"), W(7000), W(7001), {1, 1, 2, 2, 1, 3}, Bcd("261215080000"), Bcd("261215080500")), playback.ToBytes)
+
+        Dim query As New ClassGBVideoResourcesListFormatReq With {.logicalChannelID = 3, .startTime = t0, .endTime = t0.AddDays(1), .resourceType = EnumGBVideoResourceType.音频,
+            .codeStreamType = EnumGBVideoResourceCodeStreamType.主码流, .memoryType = EnumGBVideoResourceMemoryType.灾备存储器}
+        query.positionAlertFlag.FromInt(&H80000001L)
+        query.videoAlertFlag.视频信号丢失报警 = EnumGBIsBitAlert.是
+        Dim queryBytes() As Byte = query.ToBytes
+        Assert.Equal(Cat({3}, Bcd("261215080000"), Bcd("261216080000"), DW(1), DW(&H80000001L), {1, 1, 2}), queryBytes)
+        Dim back As New ClassGBVideoResourcesListFormatReq
+        Assert.True(back.FromBytes(queryBytes))
+        Assert.Equal(queryBytes, back.ToBytes)
+
+        Dim regAck As New ClassGBTerminalRegisterAck With {.SerialNo = 40000, .Result = EnumTerminalRegisterACKResult.成功, .Pwd = "AUTH"}
+        Dim regBack As New ClassGBTerminalRegisterAck
+        Assert.True(regBack.FromBytes(New ClassGBMsgContent With {.Msgbody = regAck.ToBytes}))
+        Assert.Equal(Cat(W(40000), {0}, Gbk.GetBytes("AUTH")), regAck.ToBytes)
+        Assert.Equal("40000 成功 AUTH", $"{regBack.SerialNo} {regBack.Result} {regBack.Pwd}")
+    End Sub
+
+    <Fact>
+    Public Sub Offline_GeneratedPositionParsesBackAndAQuestionFindsItsAnswer()
+        Dim got As String = Nothing
+        AddHandler mgr.recTerminalBasicPositionInfo, Sub(e, p, mc, needAck, batch, b, ori) got = $"{mc.SimCard} {mc.SerialNo} {p.AlertFlag.ToInt} {p.Status.GetPositionStatus} {p.Lat} {p.Lng} {p.Speed} {p.DateBCD}"
+        Dim bpi As New ClassGBBasicPositionInfo With {.Lat = 34760000, .Lng = 113650000, .Speed = 450, .DateBCD = "261215083000"}
+        bpi.AlertFlag.FromInt(2)
+        bpi.Status.FromLong(3, False)
+        Dim body() As Byte = bpi.ToBytes
+        Assert.Equal(28, body.Length)
+        Up(mgr.GenerateBasicPosition(body, Sim, 777))
+        Assert.Equal($"{Sim} 777 2 3 34760000 113650000 450 261215083000", got)
+
+        Dim qd As New ClassGBQuestionDownload
+        qd.Add("去哪里?", New ClassGBTextMsgFlag With {.终端显示器显示 = EnumGBEnableState.启用})
+        qd.AddAnswer(1, "机场")
+        qd.AddAnswer(2, "车站")
+        mgr.CmdQuestionDownload(qd, Sim, itcp, Nothing, Nothing, 0)
+        Dim f As TermFrame = Down()
+        Assert.Equal(Of UShort)(&H8302, f.MsgId)
+        Assert.Equal(Cat({4, 7}, Gbk.GetBytes("去哪里?"), {1}, W(4), Gbk.GetBytes("机场"), {2}, W(4), Gbk.GetBytes("车站")), f.Body)
+        qd.SerialNoForAck = f.Serial
+        Assert.Equal("车站", mgr.CmdGetQuestionAnswer(Cat(W(f.Serial), {2})).AnswerContent)
+        Assert.Null(mgr.CmdGetQuestionAnswer(Cat(W(f.Serial), {2})))
+        Assert.Equal("机场", mgr.CmdGetQuestionAnswer(Cat(W(f.Serial), {1})).AnswerContent)
+    End Sub
 End Class

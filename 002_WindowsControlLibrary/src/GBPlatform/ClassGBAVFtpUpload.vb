@@ -45,8 +45,8 @@ Public Class ClassGBAVFtpUpload
         Dim usernamebyte = ConvertStringToArray(Me.userName)
         Dim passbyte = ConvertStringToArray(Me.pass)
         Dim dirbyte = ConvertStringToArray(Me.ftpDir)
-        ' The fixed fields take 30 bytes. Each encoded string adds its own length.
-        Dim tb(30 + tipbyte.Length + usernamebyte.Length + passbyte.Length + dirbyte.Length - 1) As Byte
+        ' The fixed fields take 31 bytes. Each encoded string adds its own length.
+        Dim tb(31 + tipbyte.Length + usernamebyte.Length + passbyte.Length + dirbyte.Length - 1) As Byte
         Dim j As Integer = 0
         ' Each string has a one-byte length prefix, so its encoded form must stay under 256 bytes.
         ' Strings go in order: ip, user name, password, directory.

@@ -5,8 +5,6 @@ Namespace GBPlatform
 Public Class ClassGBVideoRecordPlaybackReq
     Inherits ClassGBAVRealTransReq
     ' 根据Video资源列表查询结果中的记录方式播放，部标文档2.04-8.1.11
-    Public Property codeStreamType As EnumGBVideoResourceCodeStreamType
-    Public Property dataType As EnumGBVideoTransDataType
 
     Public Property memoryType As EnumGBVideoResourceMemoryType
 
