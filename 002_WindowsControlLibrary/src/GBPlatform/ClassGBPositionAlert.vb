@@ -1,6 +1,6 @@
 Namespace GBPlatform
     Public Class ClassGBPositionAlert
-        Public Property Value As UInteger
+        Private Value As UInteger
 
         Public Function FromInt(ByVal v As Long) As Boolean
             Value = CUInt(v And &HFFFFFFFFL)

@@ -44,12 +44,6 @@ Namespace GBPlatform
             End Try
         End Sub
 
-        Public Sub RemoveConnection(ByVal key As Object)
-            SyncLock buffers
-                buffers.Remove(key)
-            End SyncLock
-        End Sub
-
         Private Function UnEscape(ByVal oriData() As Byte) As Byte()
             Dim r As New List(Of Byte)(oriData.Length)
             Dim i As Integer = 1
