@@ -700,12 +700,12 @@ Public Class ClassGBTerminalMsgManager
                     Dim newMsgBody(mc.Msgbody.Length - 2 - 1) As Byte
                     Array.Copy(mc.Msgbody, 2, newMsgBody, 0, newMsgBody.Length)
                     vehicleControlManager.RemoveSendCmd(originSerialNo)
+                    Dim na As New ClassGBNormalAck
+                    isWrite = na.FromBytes(mc)
                     mc.Msgbody = newMsgBody
 
                     BatchPositionNoAck(mc, oribytes, False, oribytes, EnumGBIsNeedAck.需要确认)
 
-                    Dim na As New ClassGBNormalAck
-                    isWrite = na.FromBytes(mc)
                     If isWrite Then
                         BatchCacheCommand(mc, na)
                     End If
@@ -847,10 +847,10 @@ Public Class ClassGBTerminalMsgManager
                     Dim result As String
                     Select Case msgSubType
                         Case EnumVoiceSubCmd.对讲参数上传
-                            Dim tid As String = GetBCDStr(mc.Msgbody, 10)
+                            Dim tid As String = GetBCDStr(mc.Msgbody, 5, pos)
                             pos += 5
 
-                            Dim uid As String = GetBCDStr(mc.Msgbody, 20)
+                            Dim uid As String = GetBCDStr(mc.Msgbody, 10, pos)
                             pos += 10
 
                             Dim channelId As Byte = mc.Msgbody(pos) '频道号
@@ -1995,7 +1995,7 @@ Public Class ClassGBTerminalMsgManager
         End If
     End Sub
     Public Sub CmdSendAdvMsgToTerminal(ByVal terminalID As String, ByVal itcp As TITCP, ByVal udpServer As ClassUdpServer, ByVal ip As String, ByVal port As Integer, ByVal ackIndex As Byte, ByVal result As EnumACKResult)
-        If (ackIndex < voiceAdvMsgHash.Count - 1) Then
+        If voiceAdvMsgHash.ContainsKey(New KeyValuePair(Of String, Byte)(terminalID, ackIndex)) Then
             '确认前一个成功，则需要发下一个，如果失败，则需要重新发送
             Dim msg() As Byte
             Select Case result
@@ -2048,7 +2048,7 @@ Public Class ClassGBTerminalMsgManager
                         Dim advBlock() As Byte, utf8Block As Byte()
                         utf8Block = CType(advBlockList(i), Byte())
 
-                        ReDim advBlock(utf8Block.Length + 1 + 1 + 1 + 1 - 1)
+                        ReDim advBlock(utf8Block.Length + 1 + 1 + 1 + 2 - 1)
                         Dim advPos As Integer = 0
                         advBlock(advPos) = advType
                         advPos += 1
