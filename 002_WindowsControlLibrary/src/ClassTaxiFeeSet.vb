@@ -1,0 +1,11 @@
+Public Class ClassTaxiFeeSet
+    Public Property dayStartPrice As Decimal
+    Public Property dayPrice As Decimal
+    Public Property dayGBPrice As Decimal
+    Public Property nightStartPrice As Decimal
+    Public Property nightPrice As Decimal
+    Public Property nightStartTime As String = "2300"
+    Public Property nightEndTime As String = "0500"
+    Public Property startDistance As Decimal
+    Public Property distance As Decimal = 1
+End Class
