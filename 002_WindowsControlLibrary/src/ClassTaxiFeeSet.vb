@@ -4,8 +4,8 @@ Public Class ClassTaxiFeeSet
     Public Property dayGBPrice As Decimal
     Public Property nightStartPrice As Decimal
     Public Property nightPrice As Decimal
-    Public Property nightStartTime As String = "2300"
-    Public Property nightEndTime As String = "0500"
+    Public Property nightStartTime As String
+    Public Property nightEndTime As String
     Public Property startDistance As Decimal
-    Public Property distance As Decimal = 1
+    Public Property distance As Decimal
 End Class
