@@ -10,7 +10,7 @@ Public Class ClassGBUPFLinkManager
     Public Sub SetSlaveLinkTcp(itcp As TITCP)
         slaveLinkTITCP = itcp
     End Sub
-    Private _upPlatFormLinkVerifyCode As Integer
+    Private _upPlatFormLinkVerifyCode As UInt32
 
     Private WithEvents generatePwdTimer As New ClassExcuteOnTime(23, Nothing)  'need to generate password every day
     Dim currentAreaAuthorizeCode As String = ""  'password pass in current area
@@ -27,6 +27,7 @@ Public Class ClassGBUPFLinkManager
         mainLinkTITCP = mainLinkTcp
         slaveLinkTITCP = slaveLinkTcp
         _upPlatFormLinkVerifyCode = upPlatformLinkVerifyCode
+        _videoPlatformId = videoPlatformId
         _systemUserinfo = systemUserinfo
         _vehicleInfoHash = vehicleInfoHash
         _videoServerIP = videoServerIp
@@ -87,14 +88,16 @@ Public Class ClassGBUPFLinkManager
         End Try
     End Sub
     Private WithEvents batchRecMsgUpPlatForm As New ClassRecMsgUpPlatForm
+    Private remainBytesHash As New Hashtable
     Dim _isTransitVideoEnabled As Boolean
     Public Sub BatchRecMsg(recData() As Byte, itcp As TITCP, isTransitVideoEnabled As Boolean, dataRecSrc As String)
         Try
             _isTransitVideoEnabled = isTransitVideoEnabled
-            Dim NeedListen() As Byte
-
+            Dim NeedListen() As Byte = remainBytesHash(itcp)
+            If NeedListen IsNot Nothing Then recData = NeedListen.Concat(recData).ToArray
             ReDim NeedListen(-1)
             batchRecMsgUpPlatForm.BatchRecEntirePacket(recData, NeedListen, itcp, dataRecSrc)
+            remainBytesHash(itcp) = NeedListen
         Catch ex As Exception
             My.Application.Log.WriteException(ex, TraceEventType.Critical, "ClassUPFLinkManager_BatchRecMsg")
         End Try
@@ -348,7 +351,7 @@ Public Class ClassGBUPFLinkManager
     ''' 主链路接收链路连接应答，根据应答结果建立或断开主链路
     ''' </summary>
     ''' <param name="verifyCode">应答中包含的verify code</param>
-    Public Function Batch_Rec_UP_CONNECT_RSP(mc As MsgContentPlatform, ByRef verifyCode As Integer) As EnumGBUpPlatformLinkConnectStatus
+    Public Function Batch_Rec_UP_CONNECT_RSP(mc As MsgContentPlatform, ByRef verifyCode As UInt32) As EnumGBUpPlatformLinkConnectStatus
         Try
             Dim linkConnectResult As EnumGBUpPlatformLinkConnectStatus
             linkConnectResult = mc.Msgbody(0)
@@ -762,7 +765,7 @@ Public Class ClassGBUPFLinkManager
             itembytes = infoContentBytes
             Array.Copy(itembytes, 0, b, index, itembytes.Length)
             index += itembytes.Length
-            BatchSendMsg(GBUpPlatFormDataType.UP_PLATFORM_MSG, b, itcp, SendUpSerialNo)
+            Batch_Send_Up_PlatForm_Msg(GBUpPlatformSubDataType.UP_PLATFORM_MSG_POST_QUERY_ACK, b, itcp)
         Catch ex As Exception
             My.Application.Log.WriteException(ex, TraceEventType.Critical, "Batch_Send_Up_PlatForm_Msg_Post_Query_Ack")
         End Try
@@ -777,7 +780,7 @@ Public Class ClassGBUPFLinkManager
             itembytes = ModulePacket.ConvertInt32ToArray(infoID)
             Array.Copy(itembytes, 0, b, index, itembytes.Length)
             index += itembytes.Length
-            BatchSendMsg(GBUpPlatFormDataType.UP_PLATFORM_MSG, b, itcp, SendUpSerialNo)
+            Batch_Send_Up_PlatForm_Msg(GBUpPlatformSubDataType.UP_PLATFORM_MSG_INFO_ACK, b, itcp)
         Catch ex As Exception
             My.Application.Log.WriteException(ex, TraceEventType.Critical, "Batch_Send_Up_PlatForm_Msg_Info_Ack")
         End Try
@@ -1072,9 +1075,9 @@ Public Class ClassGBUPFLinkManager
             '	            1	无符号整数	下发车辆应答时 服务优先级 1-关闭数据上传 2-打开数据上传 3-关闭语音提示 4-打开语音提示 5-点名 6-紧急调度 7-应急疏散 8-抢险救援
             msgPriority = data(index)
             index += 1
-            ' 	            1	无符号整数	信息内容长度，不大于 1024
+            ' 	            4	无符号整数	信息内容长度，不大于 1024
             Dim infoLen As Integer = ModulePacket.GetInt32FromByteArray(data, index)
-            index += 1
+            index += 4
             ' 	            长度	文本		信息内容
             Dim msgBytes(0 To infoLen - 1) As Byte
             Array.Copy(data, index, msgBytes, 0, msgBytes.Length)
@@ -1301,7 +1304,7 @@ Public Class ClassGBUPFLinkManager
                             Case GBUpPlatformSubDataType.DOWN_EXG_MSG_CAR_INFO
                                 '车辆上报静态信息， 第1字节数据类型包括： 0x1: 表示客车、 0x2：货车
                                 Dim rsp As New ClassGBPlatformTrackVehicleInfo
-                                If rsp.FromBytes(pfEXGMSG.SubData) Then
+                                If rsp.FromBytes(pfEXGMSG.SubData) AndAlso rsp.Trans_Type = TransType.道路货物运输 Then
                                     RaiseEvent RecDOWN_EXG_MSG_CAR_INFOTrack(sender, mc, pfEXGMSG, rsp)
                                     logSb.AppendFormat("交换车辆静态信息track", rsp.ToString())
                                 Else
@@ -1409,6 +1412,7 @@ Public Class ClassGBUPFLinkManager
                                 If rsp.FromBytes(pfmsg.SubData) = False Then
                                     Exit Select
                                 End If
+                                rsp.Vno = pfmsg.VehicleNo
                                 With rsp
                                     Dim infostring As String = String.Format("报警督办信息--车牌号：{9}信息来源：{0}，报警类型：{1}，报警时间：{2}，督办ID:{3}，截止时间：{4}，级别：{5}，督办人：{6}，电话：{7}，电子邮件：{8}，回复时请以报警开头",
                                     .WarnSrc, System.Enum.GetName(GetType(EnumGBAlarm), .WarnType), .AlertDate, .SupervisionID, .SupervisionEndTime, System.Enum.GetName(GetType(EnumGBPlatformSuperVisionLevel), .supervisionLevel), .supervisor, .supervisorTel, .supervisorEmail, rsp.Vno)
@@ -1424,7 +1428,6 @@ Public Class ClassGBUPFLinkManager
                                             .MyRemoteHostIP = infostring
                                             .MyRemotePort = rsp.SupervisionID
                                         End With
-                                        rsp.Vno = pfmsg.VehicleNo
                                         RaiseEvent RecDown_WARN_MSG_URGE_TODO_REQ(sender, mc, summsg, rsp)
                                     End If
                                 End With
@@ -1614,8 +1617,8 @@ Public Class ClassGBUPFLinkManager
                                 End If
                         End Select
                     Case GBUpPlatFormDataType.Up_Search_Msg_video
-                    Case GBUpPlatFormDataType.Down_Playback_Msg_video
                     Case GBUpPlatFormDataType.Up_Playback_Msg_video
+                    Case GBUpPlatFormDataType.Down_Playback_Msg_video
                         Dim index As Integer = 0
                         Dim vno As String = ModulePacket.GetStringFromByteArray(.Msgbody, 21, index)
                         index += 21
@@ -1692,16 +1695,6 @@ Public Class ClassGBUPFLinkManager
                                 Dim playMode As EnumGBVideoPlayMode = .Msgbody(index)
                                 RaiseEvent RecDown_Download_Msg_Control(sender, mc, vno, playBySlice, playMode)
 
-                        End Select
-                    Case GBUpPlatFormDataType.Up_Download_Msg_video
-                        Dim index As Integer = 0
-                        Dim vno As String = ModulePacket.GetStringFromByteArray(.Msgbody, 21, index)
-                        index += 21
-                        Dim vcolor As EnumCarColor = .Msgbody(index)
-                        index += 1
-                        Dim subDataType As GBUpPlatformSubDataType = ModulePacket.GetShortFromByteArray(.Msgbody, index)
-                        index += 2
-                        Select Case subDataType
                             Case GBUpPlatformSubDataType.Up_Download_Msg_End_Inform_Ack_video
                                 Dim sessionID As Integer = ModulePacket.GetInt32FromByteArray(.Msgbody,
                                                                                                          index)
@@ -1720,6 +1713,7 @@ Public Class ClassGBUPFLinkManager
 
 
                         End Select
+                    Case GBUpPlatFormDataType.Up_Download_Msg_video
                     Case Else
                         My.Application.Log.WriteEntry("收到未解析：" & System.Enum.GetName(GetType(GBUpPlatFormDataType), mc.MsgID))
 

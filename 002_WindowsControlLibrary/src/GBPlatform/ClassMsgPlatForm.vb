@@ -56,6 +56,9 @@ Public Class ClassRecMsgUpPlatForm
                 '获取出处理过的数据,返回因为不完整等原因未处理的数据
                 remainBytes = New Byte(recBytes.Length - lastEndFlagIndex - 1 - 1) {}
                 Array.Copy(recBytes, lastEndFlagIndex + 1, remainBytes, 0, remainBytes.Length)
+            ElseIf lastStartFlagIndex >= 0 Then
+                remainBytes = New Byte(recBytes.Length - lastStartFlagIndex - 1) {}
+                Array.Copy(recBytes, lastStartFlagIndex, remainBytes, 0, remainBytes.Length)
             End If
         Catch ex As Exception
             ' Errors are logged and not rethrown. Frames already dispatched stay dispatched, and
@@ -101,9 +104,7 @@ Public Class ClassRecMsgUpPlatForm
             Dim mc As MsgContentPlatform = New MsgContentPlatform()
             mc.TITCP = TITCP
             mc.EnCryptFlag = encryptFlag
-            ' CInt on a UInteger above Int32.MaxValue throws OverflowException under Option
-            ' Strict. The catch below then drops the whole packet.
-            mc.EncryptKey = CInt((encryptKey))
+            mc.EncryptKey = encryptKey
             mc.MsgID = CType(msgIDGBUpPlatFormDataType, GBUpPlatFormDataType)
             mc.MsgLen = lenCarryToPlatform
             mc.SerialNo = CUInt((serialNo))
@@ -117,7 +118,7 @@ Public Class ClassRecMsgUpPlatForm
                 ' Only bodies flagged RSA加密 go through ModulePublic.encrypt with the header key.
                 ' All other bodies are stored as received.
                 If mc.EnCryptFlag = EnumGBIsEncrypt.RSA加密 Then
-                    ClassLibraryGB.ModulePublic.encrypt(CUInt(mc.EncryptKey), remainBuff)
+                    ClassLibraryGB.ModulePublic.encrypt(mc.EncryptKey, remainBuff)
                 End If
                 mc.Msgbody = remainBuff
                 RaiseEvent RecEntirePacket(entirePacket, mc, dataRecSrc)
@@ -145,7 +146,7 @@ Public Class MsgContentPlatform
     '发送源头
     Public Property TITCP As New TITCP("MsgContentPlatform")
     Public Property MsgID As GBUpPlatFormDataType
-    Public Property EncryptKey As Integer
+    Public Property EncryptKey As UInteger
     Public Property EnCryptFlag As EnumGBIsEncrypt
     '报文总长度
     Public Property MsgLen As UInt32

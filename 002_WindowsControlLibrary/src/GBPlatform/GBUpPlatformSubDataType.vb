@@ -50,7 +50,7 @@ Namespace GBPlatform
         Down_Playback_Msg_Startup_video = &H9A01
         Down_Playback_Msg_Control_video = &H9A02
         Up_Download_Msg_Startup_Ack_video = &H1B01
-        Up_Download_Msg_End_Inform_Ack_video = &H1B02
+        Up_Download_Msg_End_Inform_Ack_video = &H9B02
         Down_Download_Msg_Startup_video = &H9B01
         Down_Download_Msg_Control_video = &H9B03
     End Enum

@@ -361,7 +361,7 @@ Public Class ClassGBPlatformGNSSData
                 .Vec2 = ModulePacket.GetShortFromByteArray(data, yy)
                 yy += 2
 
-                .Vec3 = ModulePacket.GetInt32FromByteArray(data, yy)
+                .Vec3 = ModulePacket.GetDWordFromByte(data, yy)
                 yy += 4
 
                 .Direction = ModulePacket.GetShortFromByteArray(data, yy)
@@ -370,10 +370,10 @@ Public Class ClassGBPlatformGNSSData
                 .Altitude = ModulePacket.GetShortFromByteArray(data, yy)
                 yy += 2
 
-                .VehicleState = ModulePacket.GetInt32FromByteArray(data, yy)
+                .VehicleState = ModulePacket.GetDWordFromByte(data, yy)
                 yy += 4
 
-                .AlarmState = ModulePacket.GetInt32FromByteArray(data, yy)
+                .AlarmState = ModulePacket.GetDWordFromByte(data, yy)
                 yy += 4
 
             End With
