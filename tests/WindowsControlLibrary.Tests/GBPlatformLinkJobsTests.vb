@@ -40,11 +40,12 @@ Public Class GBPlatformLinkJobsTests
         vehicles("13900000001") = New ClassVehicleInfo With {.VehicleNO = Plate, .CarColor = "2", .CarModel = "11", .Yzbm = "410100",
             .Vsn = 77, .GongSi = "郑州客运", .Owner = "张三", .OwnerId = "410100199001011234", .OwnerMobileTelephone = "13800000000"}
         mgr.Init(mainLink, slaveLink, 0UI, New ClassUserInfo, vehicles, VideoPlatformId, "127.0.0.1", 7000, False)
+        ' The daily code is fired by the test itself, so the 23:00 timer can't send one in the middle of a test.
+        StopTimer(GetField(mgr, "generatePwdTimer"), "checkTimer")
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
         StopTimer(mgr, "myTimerValue")
-        StopTimer(GetField(mgr, "generatePwdTimer"), "checkTimer")
         mainLink.Close()
         slaveLink.Close()
         supMain.Close()
