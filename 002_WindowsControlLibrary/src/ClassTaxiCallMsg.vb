@@ -352,7 +352,7 @@ Public Class ClassTaxiCallPhoneBlackManager
         Return Nothing
     End Function
 
-    Public Function GetList(dbStr As String) As List(Of ClassTaxiCallPhoneBlack) Implements InterfaceSqlCommon(Of ClassTaxiCallPhoneBlack).GetList
+    Public Function GetList(dbStr As String) As List(Of ClassTaxiCallPhoneBlack)
         Try
             Using sqlConn As New SqlConnection(dbStr)
                 sqlConn.Open()
@@ -366,7 +366,7 @@ Public Class ClassTaxiCallPhoneBlackManager
     End Function
 
     '全部的
-    Public Function GetList(sqlConn As SqlConnection) As List(Of ClassTaxiCallPhoneBlack) Implements InterfaceSqlCommon(Of ClassTaxiCallPhoneBlack).GetList
+    Public Function GetList(sqlConn As SqlConnection) As List(Of ClassTaxiCallPhoneBlack)
         Try
 
             Dim s As String = "select * from TaxiCallPhoneBlack "

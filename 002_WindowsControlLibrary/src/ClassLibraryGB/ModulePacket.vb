@@ -129,6 +129,18 @@ Namespace Global.ClassLibraryGB
             Return GetDateBCDStr(b, len, startIndex)
         End Function
 
+        Public Function ConvertDateToBcdFullYear(ByVal d As Date) As Byte()
+            Return GetBCDArray(d.ToString("yyyyMMddHHmmss"))
+        End Function
+
+        Public Function ConvertDateToUtcMs(ByVal d As Date) As Long
+            Return CLng(Math.Floor((d.ToUniversalTime - UtcBase).TotalMilliseconds))
+        End Function
+
+        Public Function GetDateFromUtcMs(ByVal ms As Long) As Date
+            Return UtcBase.AddMilliseconds(ms).ToLocalTime
+        End Function
+
         Public Function ConvertDateToUtc(ByVal d As Date) As Long
             Return CLng(Math.Floor((d.ToUniversalTime - UtcBase).TotalSeconds))
         End Function

@@ -85,6 +85,30 @@ Namespace My
                 Me("highWayUrl") = value
             End Set
         End Property
+
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("")>  _
+        Public Property obsetSmsUrl() As String
+            Get
+                Return CType(Me("obsetSmsUrl"),String)
+            End Get
+            Set
+                Me("obsetSmsUrl") = value
+            End Set
+        End Property
+
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("")>  _
+        Public Property lcqxtSmsUrl() As String
+            Get
+                Return CType(Me("lcqxtSmsUrl"),String)
+            End Get
+            Set
+                Me("lcqxtSmsUrl") = value
+            End Set
+        End Property
     End Class
 End Namespace
 

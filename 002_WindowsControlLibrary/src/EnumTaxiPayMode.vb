@@ -1,0 +1,3 @@
+Public Enum EnumTaxiPayMode As Byte
+    现金交易 = 0
+End Enum
