@@ -364,6 +364,7 @@ Namespace Voice
             Try
                 Dim emptyData As Byte() = New Byte(0) {}
                 System.Array.Resize(emptyData, 0)
+                remainData = emptyData
                 If recBytes.Length >= 21 Then
                     Dim index As Integer = System.Array.IndexOf(recBytes, headFlag)
                     If index >= 0 And recBytes.Length - index >= 21 Then
@@ -379,7 +380,8 @@ Namespace Voice
                         index += 1
                         Dim dataLen As Integer = GetShortFromByteArray(recBytes, index)
                         index += 2
-                        If recBytes.Length < dataLen + index Then
+                        If recBytes.Length < dataLen + index + 1 Then
+                            remainData = recBytes
                             Return
                         End If
                         Dim data As Byte() = New Byte(dataLen - 1) {}
@@ -402,7 +404,7 @@ Namespace Voice
                         RaiseEvent RecErrPacket(recBytes, recBytes, remainData)
                     End If
                 Else
-                    RaiseEvent RecErrPacket(recBytes, recBytes, emptyData)
+                    remainData = recBytes
                 End If
             Catch ex As Exception
                 My.Application.Log.WriteException(ex, TraceEventType.Critical, "ClassVoiceManager_BatchRec:" & BitConverter.ToString(recBytes))
@@ -487,7 +489,7 @@ Namespace Voice
                             Dim endResult As EnumVoiceCmdResult = voiceUserID.EndSpeak(tid, channelID, itcp, writeFile)
                             SendAckCmd(EnumVoiceCmd.结束通话确认, endResult, emptyData, itcp, writeFile, tid)
                         Else
-                            SendAckCmd(EnumVoiceCmd.申请通话确认, EnumVoiceCmdResult.失败_用户不存在, emptyData, itcp, writeFile, tid)
+                            SendAckCmd(EnumVoiceCmd.结束通话确认, EnumVoiceCmdResult.失败_用户不存在, emptyData, itcp, writeFile, tid)
                         End If
 
                     Case EnumVoiceCmd.通话

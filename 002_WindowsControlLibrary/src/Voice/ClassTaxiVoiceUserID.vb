@@ -88,7 +88,7 @@ Namespace Voice
                     .SystemTime = Now
                 End With
                 positionHash.Item(tid) = sm
-                zonesTerminalsManager.BatchZoneJudge(sm)
+                zonesTerminalsManager.BatchZoneJudge(New ClassSendMsg With {.MyTerminalID = tid, .MyRecLongtitude = lng, .MyRecLatitude = lat})
             Catch ex As Exception
                 My.Application.Log.WriteException(ex, TraceEventType.Critical, "ClassTaxiVoiceUserID_ChannelUpdatePosition")
             End Try
