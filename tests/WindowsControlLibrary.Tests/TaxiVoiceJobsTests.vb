@@ -181,4 +181,150 @@ Public Class TaxiVoiceJobsTests
         Assert.NotNull(d1.WaitFor(EnumVoiceCmd.心跳包确认))
         Assert.NotNull(d1.WaitFor(EnumVoiceCmd.申请通话确认))
     End Sub
+
+    Private Shared Function CallHead(ByVal src As EnumAccessDeviceType, ByVal index As Integer, ByVal phone As String, ParamArray rest As Byte()) As Byte()
+        Dim d As New List(Of Byte) From {src, 0}
+        d.AddRange(ClassLibraryGB.ModulePacket.ConvertShortToArray(index))
+        d.Add(phone.Length)
+        d.AddRange(Text.Encoding.ASCII.GetBytes(phone))
+        d.AddRange(rest)
+        Return d.ToArray
+    End Function
+
+    ''' <summary>The transfer device applies, uploads the chunks and ends; gives the call index.</summary>
+    Private Function VoiceCall(ByVal device As VoiceTerminal, ByVal src As EnumAccessDeviceType, ByVal phone As String, ByVal endResult As EnumVoiceCmdResult, ParamArray chunks As Byte()()) As Integer
+        device.Send(EnumVoiceCmd.获取位置信息, CallHead(src, 0, phone, 0))
+        Dim ack = device.WaitFor(EnumVoiceCmd.申请上传叫车语音确认)
+        Assert.Equal(EnumVoiceCmdResult.成功, CType(ack(2), EnumVoiceCmdResult))
+        Dim index As Integer = ack(5) * 256 + ack(6)
+        For Each c In chunks
+            Assert.Equal(EnumVoiceCmdResult.成功, device.Ask(EnumVoiceCmd.上传叫车语音, CallHead(src, index, phone, c), EnumVoiceCmd.上传叫车语音确认))
+        Next
+        Assert.Equal(endResult, device.Ask(EnumVoiceCmd.结束上传叫车语音, CallHead(src, index, phone), EnumVoiceCmd.结束上传叫车语音确认))
+        Return index
+    End Function
+
+    Private Shared Function Grab(ByVal index As Integer, ByVal lng As Double, ByVal lat As Double, ByVal src As EnumAccessDeviceType) As Byte()
+        Dim d As New List(Of Byte)
+        d.AddRange(ClassLibraryGB.ModulePacket.ConvertShortToArray(index))
+        d.AddRange(ClassLibraryGB.ModulePacket.ConvertInt32ToArray(CLng(lng * 100000)))
+        d.AddRange(ClassLibraryGB.ModulePacket.ConvertInt32ToArray(CLng(lat * 100000)))
+        d.AddRange({1, 2, AscW("v"), AscW("1"), src})
+        Return d.ToArray
+    End Function
+
+    Private Shared Function Gbk(ByVal b As IEnumerable(Of Byte)) As String
+        Return Text.Encoding.GetEncoding("GBK").GetString(b.ToArray)
+    End Function
+
+    <Fact>
+    Public Sub VoiceCall_FromTheTransferDeviceGoesToTheDriversChunkByChunk()
+        Dim ends As New BlockingCollection(Of Object())
+        AddHandler host.Manager.TaxiCallVoiceRcvEnd, Sub(o, phone, src, ch, r, id, cid, data, sn) ends.Add({phone, id, cid, data})
+        Dim device = Login(Tid(99), &HFF)
+        Dim d1 = Login(Tid(1), 1)
+        Dim d2 = Login(Tid(2), 2)
+        Dim index = VoiceCall(device, EnumAccessDeviceType.转接器自动发送_语音, "13800000001", EnumVoiceCmdResult.成功_正在转发语音中, {1, 2, 3}, {4, 5})
+        Dim e As Object() = Nothing
+        Assert.True(ends.TryTake(e, 3000))
+        Assert.Equal({"13800000001", CStr(index), Company}, {e(0), CStr(e(1)), e(2)})
+        Assert.Equal({1, 2, 3, 4, 5}, CType(e(3), Byte()).Select(Function(b) CInt(b)))
+        Dim head As Byte() = {EnumAccessDeviceType.转接器自动发送_语音, index \ 256, index Mod 256, 0}
+        For Each d In {d1, d2}
+            Assert.Equal(head.Concat({1, 2, 3}), VoiceTerminal.Body(d.WaitFor(EnumVoiceCmd.叫车语音下发)))
+        Next
+        Assert.Null(device.WaitFor(EnumVoiceCmd.叫车语音下发, 200))
+        d1.Send(EnumVoiceCmd.叫车语音下发, head)
+        Assert.Equal(head.Concat({4, 5}), VoiceTerminal.Body(d1.WaitFor(EnumVoiceCmd.叫车语音下发)))
+        d1.Send(EnumVoiceCmd.叫车语音下发, head)
+        ' d2 never answers: the first chunk comes again every 2 s, and no more after 6 s.
+        Dim t0 As Date = Now
+        Assert.Equal(head.Concat({1, 2, 3}), VoiceTerminal.Body(d2.WaitFor(EnumVoiceCmd.叫车语音下发, 3000)))
+        Assert.NotNull(d2.WaitFor(EnumVoiceCmd.叫车语音下发, 3000))
+        Dim last As Date = Now
+        While d2.WaitFor(EnumVoiceCmd.叫车语音下发, 2500) IsNot Nothing
+            last = Now
+        End While
+        Assert.InRange((last - t0).TotalSeconds, 3, 8)
+        Assert.Null(d1.WaitFor(EnumVoiceCmd.叫车语音下发, 100))
+
+        host.Manager.SetBlackPhoneList(New List(Of ClassTaxiCallPhoneBlack) From {New ClassTaxiCallPhoneBlack With {.tel = "13700000009"}})
+        VoiceCall(device, EnumAccessDeviceType.转接器自动发送_语音, "13700000009", EnumVoiceCmdResult.失败_叫车电话已禁止, {7})
+        Assert.Null(d1.WaitFor(EnumVoiceCmd.叫车语音下发, 500))
+    End Sub
+
+    <Fact>
+    Public Sub VoiceCall_NobodyGrabbingGivesTimeoutNoAnswer()
+        Dim acks As New BlockingCollection(Of Object())
+        AddHandler host.Manager.userCallAckEvent, Sub(o, cd, idx, phone, src, uid, acked, data) acks.Add({idx, phone, acked})
+        Dim device = Login(Tid(99), &HFF)
+        Dim d1 = Login(Tid(1), 1)
+        Dim index = VoiceCall(device, EnumAccessDeviceType.未知, "13800000002", EnumVoiceCmdResult.成功_正在转发语音中, {1})
+        Dim head = VoiceTerminal.Body(d1.WaitFor(EnumVoiceCmd.叫车语音下发)).Take(4).ToArray
+        d1.Send(EnumVoiceCmd.叫车语音下发, head)
+        Dim a As Object() = Nothing
+        Assert.False(acks.TryTake(a, 14000))
+        Assert.True(acks.TryTake(a, 5000))
+        Assert.Equal({CStr(index), "13800000002", "超时无应答"}, {CStr(a(0)), a(1), a(2).ToString})
+    End Sub
+
+    <Fact>
+    Public Sub Grab_FirstDriverWinsTheOthersAreToldAndThePassengerGetsTheSms()
+        Dim acks As New BlockingCollection(Of Object())
+        AddHandler host.Manager.RecDriverAck, Sub(o, tid, vno, phone, idx, cid, callPhone, ackAddr, callSrc, lng, lat) acks.Add({tid, vno, phone, CInt(idx), callPhone, ackAddr})
+        Dim device = Login(Tid(99), &HFF)
+        Dim d1 = Login(Tid(1), 1)
+        Dim d2 = Login(Tid(2), 1)
+        Dim d3 = Login(Tid(3), 2)
+        Dim src = EnumAccessDeviceType.转接器自动发送_语音
+        Dim index = VoiceCall(device, src, "13800000003", EnumVoiceCmdResult.成功_正在转发语音中, {1, 2})
+        ' A second call waits in the queue until the first is grabbed.
+        Dim index2 = VoiceCall(device, src, "13800000004", EnumVoiceCmdResult.成功_正在转发语音中, {3})
+        Assert.NotNull(d3.WaitFor(EnumVoiceCmd.叫车语音下发))
+        Assert.Null(d3.WaitFor(EnumVoiceCmd.叫车语音下发, 500))
+
+        d1.Send(EnumVoiceCmd.司机抢单, Grab(index, 108.964, 34.219, src))
+        Dim win = d1.WaitFor(EnumVoiceCmd.司机抢单确认)
+        Assert.Equal(EnumVoiceCmdResult.成功, CType(win(2), EnumVoiceCmdResult))
+        Dim body = VoiceTerminal.Body(win)
+        Assert.Equal(index, body(0) * 256 + body(1))
+        Assert.Equal("13800000003", Gbk(body.Skip(3).Take(body(2))))
+
+        d2.Send(EnumVoiceCmd.司机抢单, Grab(index, 108.95, 34.26, src))
+        Dim lose = d2.WaitFor(EnumVoiceCmd.司机抢单确认)
+        Assert.Equal(EnumVoiceCmdResult.失败_订单已被抢, CType(lose(2), EnumVoiceCmdResult))
+        body = VoiceTerminal.Body(lose)
+        Assert.Equal("陕A00001", Gbk(body.Skip(3).Take(body(2))))
+
+        Dim told = VoiceTerminal.Body(d3.WaitFor(EnumVoiceCmd.软件坐标系经纬度信息回复))
+        Assert.Equal(index, told(1) * 256 + told(2))
+        Assert.Equal("陕A00001", Gbk(told.Skip(4).Take(told(3))))
+        Dim addr As String = Gbk(told.Skip(5 + told(3)).Take(told(4 + told(3))))
+        Assert.StartsWith("雁塔区大雁塔街道大雁塔 雁塔路", addr)
+        Assert.Null(d1.WaitFor(EnumVoiceCmd.软件坐标系经纬度信息回复, 200))
+
+        Dim a As Object() = Nothing
+        Assert.True(acks.TryTake(a, 3000))
+        Assert.Equal({Tid(1), "陕A00001", "13900000001", CStr(index), "13800000003", addr}, a.Select(Function(x) CStr(x)))
+        Dim sms As String = ""
+        Dim limit As Date = Now.AddSeconds(5)
+        While Now < limit AndAlso Not sms.Contains("13800000003")
+            Threading.Thread.Sleep(100)
+            sms = File.ReadAllText(db.SmsFile)
+        End While
+        Dim sent = Newtonsoft.Json.Linq.JObject.Parse(sms.Split({vbLf}, StringSplitOptions.RemoveEmptyEntries).Last(Function(l) l.Contains("13800000003")))
+        Assert.Equal({"13800000003"}, sent("mobile").Select(Function(m) CStr(m)))
+        Assert.Equal("司机13900000001在" & addr & "接您,车牌陕A00001,雁塔出租02988880001", CStr(sent("content")))
+        Using conn = db.Open(), cmd As New SqlCommand("select rcvPhone, userName, yuJingSite from ZenrirenYujingSms where Doc_Number=@n", conn)
+            cmd.Parameters.AddWithValue("@n", CStr(index))
+            Using r = cmd.ExecuteReader
+                Assert.True(r.Read)
+                Assert.Equal({"13800000003", "陕A00001", Company}, {r(0), r(1), r(2)})
+            End Using
+        End Using
+
+        ' The queued call goes out once the first is grabbed.
+        Dim next2 = VoiceTerminal.Body(d3.WaitFor(EnumVoiceCmd.叫车语音下发))
+        Assert.Equal(index2, next2(1) * 256 + next2(2))
+    End Sub
 End Class
