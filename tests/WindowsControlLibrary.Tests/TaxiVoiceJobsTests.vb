@@ -327,4 +327,103 @@ Public Class TaxiVoiceJobsTests
         Dim next2 = VoiceTerminal.Body(d3.WaitFor(EnumVoiceCmd.叫车语音下发))
         Assert.Equal(index2, next2(1) * 256 + next2(2))
     End Sub
+
+    Private Function AddCallRow(ByVal tcm As ClassTaxiCallMsg) As ClassTaxiCallMsg
+        Using conn = db.Open()
+            Using cmd As New SqlCommand("insert into taxiCallMsg (callPhone, depAddr, destAddr, callType, callDate, yuYueDate, callContent, callSrc, isAcked) values (@p, @d, @t, @ty, @cd, @yd, @c, @s, @a)", conn)
+                cmd.Parameters.AddWithValue("@p", tcm.callPhone)
+                cmd.Parameters.AddWithValue("@d", tcm.depAddr)
+                cmd.Parameters.AddWithValue("@t", tcm.destAddr)
+                cmd.Parameters.AddWithValue("@ty", CByte(tcm.callType))
+                cmd.Parameters.AddWithValue("@cd", tcm.callDate)
+                cmd.Parameters.AddWithValue("@yd", tcm.yuYueDate)
+                cmd.Parameters.AddWithValue("@c", tcm.callContent)
+                cmd.Parameters.AddWithValue("@s", CByte(tcm.callSrc))
+                cmd.Parameters.AddWithValue("@a", CByte(tcm.isAcked))
+                cmd.ExecuteNonQuery()
+            End Using
+            Using cmd As New SqlCommand("select max(sn) from taxiCallMsg", conn)
+                tcm.sn = CInt(cmd.ExecuteScalar)
+            End Using
+        End Using
+        tcm.oprState = EnumDatabaseOprState.添加
+        Return tcm
+    End Function
+
+    Private Function CallRow(ByVal sn As Integer) As Object()
+        Using conn = db.Open(), cmd As New SqlCommand("select callID, depAddr from taxiCallMsg where sn=@sn", conn)
+            cmd.Parameters.AddWithValue("@sn", sn)
+            Using r = cmd.ExecuteReader
+                Assert.True(r.Read)
+                Return {CInt(r(0)), CStr(r(1))}
+            End Using
+        End Using
+    End Function
+
+    <Fact>
+    Public Sub TextCall_GoesToTheCompanysDriversAndTheRowGetsItsIndex()
+        Dim d1 = Login(Tid(1), 1)
+        Dim d2 = Login(Tid(2), 1)
+        Dim booked = AddCallRow(New ClassTaxiCallMsg With {.callPhone = "13800000010", .depAddr = "陕西省西安市雁塔区小寨东路", .destAddr = "钟楼",
+            .callType = EnumTaxiCallType.预约叫车, .callDate = New Date(2026, 1, 1, 8, 0, 0), .yuYueDate = New Date(2026, 12, 20, 9, 30, 0), .callContent = "带行李", .callSrc = EnumAccessDeviceType.Web})
+        Dim nowhere = AddCallRow(New ClassTaxiCallMsg With {.callPhone = "13800000011", .depAddr = "上海市黄浦区南京路", .destAddr = "外滩", .callSrc = EnumAccessDeviceType.Web})
+        host.Manager.BatchTaxiCallMsgTmpAdd(New List(Of ClassTaxiCallMsg) From {booked, nowhere}, False, False)
+        For Each d In {d1, d2}
+            Dim body = VoiceTerminal.Body(d.WaitFor(EnumVoiceCmd.非语音叫车下发))
+            Assert.Equal(EnumAccessDeviceType.Web, CType(body(0), EnumAccessDeviceType))
+            Assert.Equal(CallRow(booked.sn)(0), body(1) * 256 + body(2))
+            Assert.Equal("预约叫车,预约日期:12月20日 09时30分,从小寨东路,到,钟楼,叫车内容:带行李", Gbk(body.Skip(5).Take(body(3) * 256 + body(4))))
+        Next
+        Assert.Equal("小寨东路", CallRow(booked.sn)(1))
+        Assert.Equal(-2, CallRow(nowhere.sn)(0))
+    End Sub
+
+    <Fact>
+    Public Sub TextCall_GrabbedWithoutAnAddressStillTellsTheOthersAndSendsTheSms()
+        SetLibrarySetting("gaoDeUrl", "http://127.0.0.1:1")
+        Dim acks As New BlockingCollection(Of String)
+        AddHandler host.Manager.RecDriverAck, Sub(o, tid, vno, phone, idx, cid, callPhone, ackAddr, callSrc, lng, lat) acks.Add(tid)
+        Dim d1 = Login(Tid(1), 1)
+        Dim d2 = Login(Tid(2), 1)
+        Dim companies = host.Manager.GetCompanyListByDepaddr("陕西省西安市雁塔区", "", "", 0, 0)
+        Dim tcm = AddCallRow(New ClassTaxiCallMsg With {.callPhone = "13800000012", .depAddr = "小寨", .destAddr = "钟楼", .callSrc = EnumAccessDeviceType.微信叫车})
+        Assert.Equal(EnumTaxiCallAckResult.已应答_成功确认, host.Manager.BatchNonVoiceCall(companies(0), tcm, tcm.callPhone, "小寨", "钟楼", False, False, False, "test"))
+        Dim index As Integer = CallRow(tcm.sn)(0)
+        Assert.NotNull(d2.WaitFor(EnumVoiceCmd.非语音叫车下发))
+        d1.Send(EnumVoiceCmd.司机抢单, Grab(index, 108.964, 34.219, EnumAccessDeviceType.微信叫车))
+        Assert.Equal(EnumVoiceCmdResult.成功, CType(d1.WaitFor(EnumVoiceCmd.司机抢单确认)(2), EnumVoiceCmdResult))
+        Dim told = VoiceTerminal.Body(d2.WaitFor(EnumVoiceCmd.软件坐标系经纬度信息回复, 15000))
+        Assert.Equal("陕A00001", Gbk(told.Skip(4).Take(told(3))))
+        Dim a As String = Nothing
+        Assert.True(acks.TryTake(a, 3000))
+        Assert.Equal(Tid(1), a)
+        d2.Send(EnumVoiceCmd.司机抢单, Grab(index, 108.964, 34.219, EnumAccessDeviceType.微信叫车))
+        Assert.Equal(EnumVoiceCmdResult.失败_订单已被抢, CType(d2.WaitFor(EnumVoiceCmd.司机抢单确认)(2), EnumVoiceCmdResult))
+    End Sub
+
+    <Fact>
+    Public Sub TextCall_CancelledByThePassenger()
+        Dim d1 = Login(Tid(1), 1)
+        Dim companies = host.Manager.GetCompanyListByDepaddr("陕西省西安市雁塔区", "", "", 0, 0)
+        Dim cancelled = AddCallRow(New ClassTaxiCallMsg With {.callPhone = "13800000013", .depAddr = "小寨", .destAddr = "钟楼", .callSrc = EnumAccessDeviceType.Web, .isAcked = EnumTaxiCallAckResult.用户取消订单})
+        Assert.Equal(EnumTaxiCallAckResult.用户取消订单, host.Manager.BatchNonVoiceCall(companies(0), cancelled, cancelled.callPhone, "小寨", "钟楼", False, False, False, "test"))
+        Assert.Null(d1.WaitFor(EnumVoiceCmd.非语音叫车下发, 500))
+        Dim ack = New ClassTaxiDriverAckInfoManager().GetAckInfoLastestByCallPhone(db.Sql.ConnectionString, "13800000013")
+        Assert.Equal({CStr(CallRow(cancelled.sn)(0)), Company, ""}, {CStr(ack.callId), ack.companyID, ack.ackTid})
+
+        ' Cancelled after it went out: the grabbing driver is told the passenger cancelled.
+        Dim later = AddCallRow(New ClassTaxiCallMsg With {.callPhone = "13800000014", .depAddr = "小寨", .destAddr = "钟楼", .callSrc = EnumAccessDeviceType.Web})
+        host.Manager.BatchNonVoiceCall(companies(0), later, later.callPhone, "小寨", "钟楼", False, False, False, "test")
+        Dim index As Integer = CallRow(later.sn)(0)
+        Assert.NotNull(d1.WaitFor(EnumVoiceCmd.非语音叫车下发))
+        Using conn = db.Open(), cmd As New SqlCommand("update taxiCallMsg set isAcked=@a where sn=@sn", conn)
+            cmd.Parameters.AddWithValue("@a", CByte(EnumTaxiCallAckResult.用户取消订单))
+            cmd.Parameters.AddWithValue("@sn", later.sn)
+            cmd.ExecuteNonQuery()
+        End Using
+        d1.Send(EnumVoiceCmd.司机抢单, Grab(index, 108.964, 34.219, EnumAccessDeviceType.Web))
+        Dim body = VoiceTerminal.Body(d1.WaitFor(EnumVoiceCmd.乘客取消订单))
+        Assert.Equal(index, body(0) * 256 + body(1))
+        Assert.Equal("乘客取消订单", Gbk(body.Skip(3).Take(body(2))))
+    End Sub
 End Class

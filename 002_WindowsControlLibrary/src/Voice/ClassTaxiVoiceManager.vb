@@ -1194,7 +1194,7 @@ Namespace Voice
                     Dim callChannel As Byte = 0
                     Dim callCString As String = ""
                     With tcm
-                        callCString = String.Format("{0},{3},从{1},到,{2},{4}", .callType, depAddr, dstAddr, IIf(.callType = EnumTaxiCallType.预约叫车, "预约日期:" & .callDate.ToString("MM月dd日 HH时mm分"), ""), IIf(.callContent.Length > 0, "叫车内容:" & .callContent, ""))
+                        callCString = String.Format("{0},{3},从{1},到,{2},{4}", .callType, depAddr, dstAddr, IIf(.callType = EnumTaxiCallType.预约叫车, "预约日期:" & .yuYueDate.ToString("MM月dd日 HH时mm分"), ""), IIf(.callContent.Length > 0, "叫车内容:" & .callContent, ""))
 
                     End With
                     sb.AppendLine(String.Format("生成叫车信息{0}", callCString))
@@ -1298,7 +1298,7 @@ Namespace Voice
                     Dim callChannel As Byte = 0
                     Dim callCString As String = ""
                     With tcm
-                        callCString = String.Format("{0},{3},从{1},到,{2},{4}", .callType, depAddr, dstAddr, IIf(.callType = EnumTaxiCallType.预约叫车, "预约日期:" & .callDate.ToString("MM月dd日 HH时mm分"), ""), IIf(.callContent.Length > 0, "叫车内容:" & .callContent, ""))
+                        callCString = String.Format("{0},{3},从{1},到,{2},{4}", .callType, depAddr, dstAddr, IIf(.callType = EnumTaxiCallType.预约叫车, "预约日期:" & .yuYueDate.ToString("MM月dd日 HH时mm分"), ""), IIf(.callContent.Length > 0, "叫车内容:" & .callContent, ""))
 
                     End With
                     sb.AppendLine(String.Format("生成叫车信息{0}", callCString))
@@ -1683,7 +1683,7 @@ Namespace Voice
 
                     End If
 
-                    If gar.info.ToLower = "ok" Then
+                    If gar IsNot Nothing AndAlso gar.info IsNot Nothing AndAlso gar.info.ToLower = "ok" Then
 
                         With gar.regeocode
                             ackDepAddr = .formatted_address

@@ -8,4 +8,5 @@ INSERT INTO taxicompanyinfo (companyID, centersn, companyName, shortName, servic
 INSERT INTO Vehicle (TerminalID, VehicleNO, Owner, OwnerMobileTelephone) VALUES ('013900000001', N'陕A00001', N'张师傅', '13900000001')
 INSERT INTO Vehicle (TerminalID, VehicleNO, Owner, OwnerMobileTelephone) VALUES ('013900000002', N'陕A00002', N'李师傅', '13900000002')
 INSERT INTO Vehicle (TerminalID, VehicleNO, Owner, OwnerMobileTelephone) VALUES ('013900000003', N'陕A00003', N'王师傅', '13900000003')
+INSERT INTO zipcode (zipCode, cityName, regionName) VALUES ('200001', N'上海市', N'黄浦区')
 GO
