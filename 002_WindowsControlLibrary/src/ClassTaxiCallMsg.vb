@@ -212,10 +212,10 @@ Public Class ClassTaxiCallPhoneBlackManager
             ' see no numbers. A Nothing list leaves the current table as it is.
             blackPhoneHash.Clear()
             For Each BPhone As ClassTaxiCallPhoneBlack In bpl
-                ' Hashtable.Add throws on a duplicate or Nothing tel, which leaves the table only
-                ' partly filled. Clones are stored so later edits to the passed list do not change
+                ' A Nothing tel throws, which leaves the table only partly filled; a duplicate tel
+                ' keeps the last. Clones are stored so later edits to the passed list do not change
                 ' the table.
-                blackPhoneHash.Add(BPhone.tel, BPhone.Clone)
+                blackPhoneHash.Item(BPhone.tel) = BPhone.Clone
             Next
         End If
     End Sub

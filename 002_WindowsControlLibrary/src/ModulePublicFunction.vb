@@ -576,7 +576,10 @@ Public Module ModulePublicFunction
          With My.Computer.FileSystem
             Using fs As New FileStream(memFile, fileMode)
                Dim bf As New Runtime.Serialization.Formatters.Binary.BinaryFormatter
-               bf.Serialize(fs, hs)
+               ' Mono can't serialize a Hashtable.Synchronized wrapper, so a plain copy is written.
+               SyncLock hs.SyncRoot
+                  bf.Serialize(fs, New Hashtable(hs))
+               End SyncLock
             End Using
          End With
          Return True

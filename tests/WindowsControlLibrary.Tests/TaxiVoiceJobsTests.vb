@@ -104,6 +104,11 @@ Public Class TaxiVoiceJobsTests
         Assert.False(m.IsBlackPhone("13700000001"))
         Assert.True(m.IsBlackPhone("13700000002"))
         Assert.Equal(1, bm.DeleteByFlag(db.Sql.ConnectionString, bm.GetClassByPhoneNum(db.Sql.ConnectionString, "13700000002").id))
+        Dim twice As New List(Of ClassTaxiCallPhoneBlack) From {New ClassTaxiCallPhoneBlack With {.tel = "13700000004"}, New ClassTaxiCallPhoneBlack With {.tel = "13700000004"}, New ClassTaxiCallPhoneBlack With {.tel = "13700000005"}}
+        m.SetBlackPhoneList(twice)
+        bm.SetBlackPhoneList(twice)
+        Assert.True(m.IsBlackPhone("13700000005"))
+        Assert.True(bm.IsBlackPhone("13700000005"))
     End Sub
 
     <Fact>
@@ -315,11 +320,11 @@ Public Class TaxiVoiceJobsTests
         Dim sent = Newtonsoft.Json.Linq.JObject.Parse(sms.Split({vbLf}, StringSplitOptions.RemoveEmptyEntries).Last(Function(l) l.Contains("13800000003")))
         Assert.Equal({"13800000003"}, sent("mobile").Select(Function(m) CStr(m)))
         Assert.Equal("司机13900000001在" & addr & "接您,车牌陕A00001,雁塔出租02988880001", CStr(sent("content")))
-        Using conn = db.Open(), cmd As New SqlCommand("select rcvPhone, userName, yuJingSite from ZenrirenYujingSms where Doc_Number=@n", conn)
-            cmd.Parameters.AddWithValue("@n", CStr(index))
+        Using conn = db.Open(), cmd As New SqlCommand("select Doc_Number, userName, yuJingSite from ZenrirenYujingSms where rcvPhone=@p", conn)
+            cmd.Parameters.AddWithValue("@p", "13800000003")
             Using r = cmd.ExecuteReader
                 Assert.True(r.Read)
-                Assert.Equal({"13800000003", "陕A00001", Company}, {r(0), r(1), r(2)})
+                Assert.Equal({CStr(index), "陕A00001", Company}, {r(0), r(1), r(2)})
             End Using
         End Using
 
@@ -425,5 +430,88 @@ Public Class TaxiVoiceJobsTests
         Dim body = VoiceTerminal.Body(d1.WaitFor(EnumVoiceCmd.乘客取消订单))
         Assert.Equal(index, body(0) * 256 + body(1))
         Assert.Equal("乘客取消订单", Gbk(body.Skip(3).Take(body(2))))
+    End Sub
+
+    Private Shared Function Apply(ByVal device As VoiceTerminal, ByVal phone As String, Optional ByVal sortTerm As Byte = 0) As Integer
+        device.Send(EnumVoiceCmd.获取位置信息, CallHead(EnumAccessDeviceType.转接器自动发送_语音, 0, phone, sortTerm))
+        Dim ack = device.WaitFor(EnumVoiceCmd.申请上传叫车语音确认)
+        Return ack(5) * 256 + ack(6)
+    End Function
+
+    <Fact>
+    Public Sub VoiceHash_SavedTwiceKeepsTheLastCallIndexOverARestart()
+        Dim device = Login(Tid(99), &HFF)
+        Apply(device, "13800000020")
+        host.Manager.SaveVoiceHash()
+        Dim last = Apply(device, "13800000021")
+        host.Manager.SaveVoiceHash()
+        Dim m2 As New ClassTaxiVoiceManager(False, SmsModel)
+        m2.INitZipCode(db.Sql.ConnectionString)
+        m2.ReadVoiceHash()
+        Using host2 As New TaxiVoiceHost(m2, db.Sql.ConnectionString), device2 As New VoiceTerminal(host2.Port, Tid(99), Company, &HFF)
+            Assert.Equal(EnumVoiceCmdResult.成功, device2.Ask(EnumVoiceCmd.登陆确认, {}, EnumVoiceCmd.登陆确认))
+            Assert.Equal(last + 1, Apply(device2, "13800000022"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub CallIndexAbove32767_IsUploadedAndGrabbed()
+        Dim memFile = Path.Combine(Path.GetDirectoryName(GetType(ClassTaxiVoiceManager).Assembly.Location), "voiceHash.mem")
+        Dim saved As New Hashtable From {{Company, New ClassTaxiUserIDCallID(Company, 40000)}}
+        Assert.True(ModulePublicFunction.SaveMemFileFromHashtable(memFile, saved, "test"))
+        host.Manager.ReadVoiceHash()
+        Dim device = Login(Tid(99), &HFF)
+        Dim d1 = Login(Tid(1), 1)
+        Dim src = EnumAccessDeviceType.转接器自动发送_语音
+        Dim index = VoiceCall(device, src, "13800000023", EnumVoiceCmdResult.成功_正在转发语音中, {1}, {2})
+        Assert.Equal(40001, index)
+        Dim head = VoiceTerminal.Body(d1.WaitFor(EnumVoiceCmd.叫车语音下发)).Take(4).ToArray
+        d1.Send(EnumVoiceCmd.叫车语音下发, head)
+        Assert.Equal(New Byte() {2}, VoiceTerminal.Body(d1.WaitFor(EnumVoiceCmd.叫车语音下发)).Skip(4).ToArray)
+        d1.Send(EnumVoiceCmd.司机抢单, Grab(index, 108.964, 34.219, src))
+        Assert.Equal(EnumVoiceCmdResult.成功, CType(d1.WaitFor(EnumVoiceCmd.司机抢单确认)(2), EnumVoiceCmdResult))
+    End Sub
+
+    <Fact>
+    Public Sub CarPool_ZoneRequestsCountsHeartbeatTailAndCancel()
+        Using conn = db.Open(), cmd As New SqlCommand("insert into TaxiZone (companyID, infoName, points) values (@c, @n, @p)", conn)
+            cmd.Parameters.AddWithValue("@c", Company)
+            cmd.Parameters.AddWithValue("@n", "1-小寨-拼车区")
+            cmd.Parameters.AddWithValue("@p", "[[108.8,34.1],[109.1,34.1],[109.1,34.4],[108.8,34.4]]")
+            cmd.ExecuteNonQuery()
+        End Using
+        Dim calls As New BlockingCollection(Of EnumAccessDeviceType)
+        AddHandler host.Manager.TaxiCall, Sub(o, phone, s, ch, r, id, cid, data, lng, lat) calls.Add(s)
+        Dim device = Login(Tid(99), &HFF)
+        Dim d1 = Login(Tid(1), 1)
+        Dim d2 = Login(Tid(2), 1)
+        Assert.Equal(EnumVoiceCmdResult.成功, d1.Ask(EnumVoiceCmd.心跳包, Heartbeat(108.95, 34.22), EnumVoiceCmd.心跳包确认))
+        Dim request = Function(cmd As EnumTaxiPinCheRequestCmd, valid As EnumIsValideGps) Heartbeat(108.95, 34.22).Take(8).Prepend(CByte(cmd)).Append(CByte(valid)).ToArray
+        Assert.Equal(EnumVoiceCmdResult.失败, d1.Ask(EnumVoiceCmd.拼车状态请求, request(EnumTaxiPinCheRequestCmd.上车拼车, EnumIsValideGps.有定位), EnumVoiceCmd.拼车状态请求应答))
+        Assert.NotEqual(EnumVoiceCmdResult.成功, d2.Ask(EnumVoiceCmd.拼车状态请求, request(EnumTaxiPinCheRequestCmd.上车拼车, EnumIsValideGps.高精度), EnumVoiceCmd.拼车状态请求应答))
+        Assert.Equal(EnumVoiceCmdResult.成功, d1.Ask(EnumVoiceCmd.拼车状态请求, request(EnumTaxiPinCheRequestCmd.上车拼车, EnumIsValideGps.高精度), EnumVoiceCmd.拼车状态请求应答))
+        Apply(device, "13800000030", AscW("1"))
+        Dim callSrc As EnumAccessDeviceType
+        Assert.True(calls.TryTake(callSrc, 3000))
+        Assert.Equal(EnumAccessDeviceType.电话拼车, callSrc)
+
+        Assert.Equal(EnumVoiceCmdResult.成功, d1.Ask(EnumVoiceCmd.拼车人数_完成上报, {2, 0}, EnumVoiceCmd.拼车人数_完成上报应答))
+        Assert.NotEqual(EnumVoiceCmdResult.成功, d1.Ask(EnumVoiceCmd.拼车状态请求, request(EnumTaxiPinCheRequestCmd.下车退出拼车, EnumIsValideGps.高精度), EnumVoiceCmd.拼车状态请求应答))
+        Assert.Equal(EnumVoiceCmdResult.成功, d1.Ask(EnumVoiceCmd.心跳包, Heartbeat(108.95, 34.22, EnumIsPinCheStatus.在拼车状态, 0), EnumVoiceCmd.心跳包确认))
+        Assert.Equal(EnumVoiceCmdResult.成功, d1.Ask(EnumVoiceCmd.拼车状态请求, request(EnumTaxiPinCheRequestCmd.下车退出拼车, EnumIsValideGps.高精度), EnumVoiceCmd.拼车状态请求应答))
+        Assert.Equal(EnumVoiceCmdResult.成功, d1.Ask(EnumVoiceCmd.心跳包, Heartbeat(108.95, 34.22, EnumIsPinCheStatus.不是拼车状态), EnumVoiceCmd.心跳包确认))
+
+        host.Manager.SendPincheCancelCmd(Company, "13900000001", 300)
+        Dim cancel = d1.WaitFor(EnumVoiceCmd.TITCPSendPincheCancel)
+        Assert.NotNull(cancel)
+        Assert.Equal(300, VoiceTerminal.Body(cancel)(0) * 256 + VoiceTerminal.Body(cancel)(1))
+    End Sub
+
+    <Fact>
+    Public Sub TaxiCallMsg_ToBytesLaysOutTheCall()
+        Dim tcm As New ClassTaxiCallMsg With {.depLng = 108.94512, .depLat = 34.26, .depAddr = "钟楼", .destLng = 108.964, .destLat = 34.219, .destAddr = "大雁塔",
+            .personCount = 2, .callType = EnumTaxiCallType.预约叫车, .yuYueDate = New Date(2026, 12, 20, 9, 30, 5), .xiaoFei = 5, .callID = 40001}
+        Assert.Equal("10-89-45-12-03-42-60-00-04-D6-D3-C2-A5-10-89-64-00-03-42-19-00-06-B4-F3-D1-E3-CB-FE-02-01-20-26-12-20-09-30-05-05-9C-41",
+                     BitConverter.ToString(tcm.ToBytes))
     End Sub
 End Class

@@ -81,7 +81,7 @@ Namespace Voice
             If bpl IsNot Nothing Then
                 blackPhoneHash.Clear()
                 For Each bp As ClassTaxiCallPhoneBlack In bpl
-                    blackPhoneHash.Add(bp.tel, bp.Clone)
+                    blackPhoneHash.Item(bp.tel) = bp.Clone
                 Next
             End If
         End Sub
@@ -146,13 +146,10 @@ Namespace Voice
             Try
                 For Each cvu As ClassTaxiVoiceUserID In voiceHash.Values
                     Try
-                        Dim tuic As ClassTaxiUserIDCallID = lastUserIdCallIdHash.Item(cvu.UserId)
-                        If tuic Is Nothing Then
-                            tuic = New ClassTaxiUserIDCallID(cvu.UserId, cvu.GetCallIndex)
-                            lastUserIdCallIdHash.Add(cvu.UserId, tuic)
-                            My.Application.Log.WriteEntry(String.Format("保存,userID:{0},callIndex:{1}", tuic.UserID, tuic.CallID))
-                        End If
-                        lastDriverAckHash.Add(cvu.UserId, cvu.GetdriverAckRecordHash)
+                        Dim tuic As New ClassTaxiUserIDCallID(cvu.UserId, cvu.GetCallIndex)
+                        lastUserIdCallIdHash.Item(cvu.UserId) = tuic
+                        My.Application.Log.WriteEntry(String.Format("保存,userID:{0},callIndex:{1}", tuic.UserID, tuic.CallID))
+                        lastDriverAckHash.Item(cvu.UserId) = cvu.GetdriverAckRecordHash
                     Catch ex1111 As Exception
                         My.Application.Log.WriteException(ex1111, TraceEventType.Critical, "SaveVoiceHash111")
                     End Try
@@ -529,7 +526,7 @@ Namespace Voice
                             ind += 1
                             ind += 1
                             '判断是否发送拼车重大事件
-                            If data.Length > 13 Then
+                            If data.Length > 14 Then
                                 Dim voiceUserID As ClassTaxiVoiceUserID = voiceHash.Item(userID)
                                 Dim sb As New StringBuilder()
                                 sb.AppendLine("收到拼车状态心跳")
@@ -605,7 +602,7 @@ Namespace Voice
                                 pos += 1
                                 Dim callChannel As Byte = data(pos)
                                 pos += 1
-                                Dim callID As UInt16 = GetShortFromByteArray(data, pos)
+                                Dim callID As UInt16 = GetWordFromByte(data, pos)
                                 pos += 2
                                 Dim callPhoneNumLen As Byte = data(pos)
                                 pos += 1
@@ -653,7 +650,7 @@ Namespace Voice
                                 pos += 1
                                 Dim callChannel As Byte = data(pos)
                                 pos += 1
-                                Dim callID As UInt16 = GetShortFromByteArray(data, pos)
+                                Dim callID As UInt16 = GetWordFromByte(data, pos)
                                 pos += 2
                                 Dim callPhoneNumLen As Byte = data(pos)
                                 pos += 1
@@ -692,7 +689,7 @@ Namespace Voice
                                 pos += 1
                                 Dim callChannel As Byte = data(pos)
                                 pos += 1
-                                Dim callID As UInt16 = GetShortFromByteArray(data, pos)
+                                Dim callID As UInt16 = GetWordFromByte(data, pos)
                                 pos += 2
                                 Dim callPhoneNumLen As Byte = data(pos)
                                 pos += 1
@@ -740,7 +737,7 @@ Namespace Voice
                             Dim pos As Integer = 0
                             Dim callType As Byte = data(pos)
                             pos += 1
-                            Dim index As UInt16 = GetShortFromByteArray(data, pos)
+                            Dim index As UInt16 = GetWordFromByte(data, pos)
                             pos += 2
                             Dim srcCallChannel As Byte = data(pos)
 
@@ -759,7 +756,7 @@ Namespace Voice
                         Dim voiceUserID As ClassTaxiVoiceUserID = voiceHash.Item(userID)
                         If voiceUserID IsNot Nothing Then
                             Dim ind As Integer = 0
-                            Dim callIndex As UInt16 = GetShortFromByteArray(data, ind)
+                            Dim callIndex As UInt16 = GetWordFromByte(data, ind)
                             ind = ind + 2
                             Dim lng As Double = GetDWordFromByte(data, ind)
                             lng = lng / 100000
@@ -807,7 +804,7 @@ Namespace Voice
                         Dim voiceUserID As ClassTaxiVoiceUserID = voiceHash.Item(userID)
                         If voiceUserID IsNot Nothing Then
                             Dim ind As Integer = 0
-                            Dim callIndex As UInt16 = GetShortFromByteArray(data, ind)
+                            Dim callIndex As UInt16 = GetWordFromByte(data, ind)
                             ind = ind + 2
                             Dim lng As Double = GetDWordFromByte(data, ind)
                             lng = lng / 100000
@@ -924,8 +921,7 @@ Namespace Voice
                     If dstTid.Length < 20 Then
                         dstTid = StrDup(20 - dstTid.Length, "0") & dstTid
                     End If
-                    Dim dataB(0) As Byte
-                    dataB(0) = CType(callID, Byte)
+                    Dim dataB As Byte() = ConvertShortToArray(callID)
                     sb.AppendFormat("找到,发送")
                     cvu.SendVoiceMsgToSingle(dstTid, dataB, False, _isWriteFileLog, EnumVoiceCmd.TITCPSendPincheCancel, EnumVoiceCmdResult.成功, sb)
                 Else
