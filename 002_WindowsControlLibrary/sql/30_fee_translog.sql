@@ -12,11 +12,6 @@ CREATE TABLE _Grouping (
     VehicleSN int NOT NULL
 )
 GO
-CREATE TABLE taxiCompanyInfo (
-    companyID nvarchar(50) NOT NULL,
-    fei decimal(18, 2) NOT NULL DEFAULT 0
-)
-GO
 CREATE TABLE TaxiFei (
     TID nvarchar(50) NOT NULL PRIMARY KEY,
     companyId nvarchar(50) NULL,

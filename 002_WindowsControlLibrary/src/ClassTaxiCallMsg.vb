@@ -212,10 +212,10 @@ Public Class ClassTaxiCallPhoneBlackManager
             ' see no numbers. A Nothing list leaves the current table as it is.
             blackPhoneHash.Clear()
             For Each BPhone As ClassTaxiCallPhoneBlack In bpl
-                ' Hashtable.Add throws on a duplicate or Nothing tel, which leaves the table only
-                ' partly filled. Clones are stored so later edits to the passed list do not change
+                ' A Nothing tel throws, which leaves the table only partly filled; a duplicate tel
+                ' keeps the last. Clones are stored so later edits to the passed list do not change
                 ' the table.
-                blackPhoneHash.Add(BPhone.tel, BPhone.Clone)
+                blackPhoneHash.Item(BPhone.tel) = BPhone.Clone
             Next
         End If
     End Sub
@@ -352,7 +352,7 @@ Public Class ClassTaxiCallPhoneBlackManager
         Return Nothing
     End Function
 
-    Public Function GetList(dbStr As String) As List(Of ClassTaxiCallPhoneBlack) Implements InterfaceSqlCommon(Of ClassTaxiCallPhoneBlack).GetList
+    Public Function GetList(dbStr As String) As List(Of ClassTaxiCallPhoneBlack)
         Try
             Using sqlConn As New SqlConnection(dbStr)
                 sqlConn.Open()
@@ -366,7 +366,7 @@ Public Class ClassTaxiCallPhoneBlackManager
     End Function
 
     '全部的
-    Public Function GetList(sqlConn As SqlConnection) As List(Of ClassTaxiCallPhoneBlack) Implements InterfaceSqlCommon(Of ClassTaxiCallPhoneBlack).GetList
+    Public Function GetList(sqlConn As SqlConnection) As List(Of ClassTaxiCallPhoneBlack)
         Try
 
             Dim s As String = "select * from TaxiCallPhoneBlack "

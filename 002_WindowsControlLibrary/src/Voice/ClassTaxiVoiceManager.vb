@@ -81,7 +81,7 @@ Namespace Voice
             If bpl IsNot Nothing Then
                 blackPhoneHash.Clear()
                 For Each bp As ClassTaxiCallPhoneBlack In bpl
-                    blackPhoneHash.Add(bp.tel, bp.Clone)
+                    blackPhoneHash.Item(bp.tel) = bp.Clone
                 Next
             End If
         End Sub
@@ -146,13 +146,10 @@ Namespace Voice
             Try
                 For Each cvu As ClassTaxiVoiceUserID In voiceHash.Values
                     Try
-                        Dim tuic As ClassTaxiUserIDCallID = lastUserIdCallIdHash.Item(cvu.UserId)
-                        If tuic Is Nothing Then
-                            tuic = New ClassTaxiUserIDCallID(cvu.UserId, cvu.GetCallIndex)
-                            lastUserIdCallIdHash.Add(cvu.UserId, tuic)
-                            My.Application.Log.WriteEntry(String.Format("保存,userID:{0},callIndex:{1}", tuic.UserID, tuic.CallID))
-                        End If
-                        lastDriverAckHash.Add(cvu.UserId, cvu.GetdriverAckRecordHash)
+                        Dim tuic As New ClassTaxiUserIDCallID(cvu.UserId, cvu.GetCallIndex)
+                        lastUserIdCallIdHash.Item(cvu.UserId) = tuic
+                        My.Application.Log.WriteEntry(String.Format("保存,userID:{0},callIndex:{1}", tuic.UserID, tuic.CallID))
+                        lastDriverAckHash.Item(cvu.UserId) = cvu.GetdriverAckRecordHash
                     Catch ex1111 As Exception
                         My.Application.Log.WriteException(ex1111, TraceEventType.Critical, "SaveVoiceHash111")
                     End Try
@@ -364,6 +361,7 @@ Namespace Voice
             Try
                 Dim emptyData As Byte() = New Byte(0) {}
                 System.Array.Resize(emptyData, 0)
+                remainData = emptyData
                 If recBytes.Length >= 21 Then
                     Dim index As Integer = System.Array.IndexOf(recBytes, headFlag)
                     If index >= 0 And recBytes.Length - index >= 21 Then
@@ -379,7 +377,8 @@ Namespace Voice
                         index += 1
                         Dim dataLen As Integer = GetShortFromByteArray(recBytes, index)
                         index += 2
-                        If recBytes.Length < dataLen + index Then
+                        If recBytes.Length < dataLen + index + 1 Then
+                            remainData = recBytes
                             Return
                         End If
                         Dim data As Byte() = New Byte(dataLen - 1) {}
@@ -402,7 +401,7 @@ Namespace Voice
                         RaiseEvent RecErrPacket(recBytes, recBytes, remainData)
                     End If
                 Else
-                    RaiseEvent RecErrPacket(recBytes, recBytes, emptyData)
+                    remainData = recBytes
                 End If
             Catch ex As Exception
                 My.Application.Log.WriteException(ex, TraceEventType.Critical, "ClassVoiceManager_BatchRec:" & BitConverter.ToString(recBytes))
@@ -487,7 +486,7 @@ Namespace Voice
                             Dim endResult As EnumVoiceCmdResult = voiceUserID.EndSpeak(tid, channelID, itcp, writeFile)
                             SendAckCmd(EnumVoiceCmd.结束通话确认, endResult, emptyData, itcp, writeFile, tid)
                         Else
-                            SendAckCmd(EnumVoiceCmd.申请通话确认, EnumVoiceCmdResult.失败_用户不存在, emptyData, itcp, writeFile, tid)
+                            SendAckCmd(EnumVoiceCmd.结束通话确认, EnumVoiceCmdResult.失败_用户不存在, emptyData, itcp, writeFile, tid)
                         End If
 
                     Case EnumVoiceCmd.通话
@@ -527,7 +526,7 @@ Namespace Voice
                             ind += 1
                             ind += 1
                             '判断是否发送拼车重大事件
-                            If data.Length > 13 Then
+                            If data.Length > 14 Then
                                 Dim voiceUserID As ClassTaxiVoiceUserID = voiceHash.Item(userID)
                                 Dim sb As New StringBuilder()
                                 sb.AppendLine("收到拼车状态心跳")
@@ -603,7 +602,7 @@ Namespace Voice
                                 pos += 1
                                 Dim callChannel As Byte = data(pos)
                                 pos += 1
-                                Dim callID As UInt16 = GetShortFromByteArray(data, pos)
+                                Dim callID As UInt16 = GetWordFromByte(data, pos)
                                 pos += 2
                                 Dim callPhoneNumLen As Byte = data(pos)
                                 pos += 1
@@ -651,7 +650,7 @@ Namespace Voice
                                 pos += 1
                                 Dim callChannel As Byte = data(pos)
                                 pos += 1
-                                Dim callID As UInt16 = GetShortFromByteArray(data, pos)
+                                Dim callID As UInt16 = GetWordFromByte(data, pos)
                                 pos += 2
                                 Dim callPhoneNumLen As Byte = data(pos)
                                 pos += 1
@@ -690,7 +689,7 @@ Namespace Voice
                                 pos += 1
                                 Dim callChannel As Byte = data(pos)
                                 pos += 1
-                                Dim callID As UInt16 = GetShortFromByteArray(data, pos)
+                                Dim callID As UInt16 = GetWordFromByte(data, pos)
                                 pos += 2
                                 Dim callPhoneNumLen As Byte = data(pos)
                                 pos += 1
@@ -738,7 +737,7 @@ Namespace Voice
                             Dim pos As Integer = 0
                             Dim callType As Byte = data(pos)
                             pos += 1
-                            Dim index As UInt16 = GetShortFromByteArray(data, pos)
+                            Dim index As UInt16 = GetWordFromByte(data, pos)
                             pos += 2
                             Dim srcCallChannel As Byte = data(pos)
 
@@ -757,7 +756,7 @@ Namespace Voice
                         Dim voiceUserID As ClassTaxiVoiceUserID = voiceHash.Item(userID)
                         If voiceUserID IsNot Nothing Then
                             Dim ind As Integer = 0
-                            Dim callIndex As UInt16 = GetShortFromByteArray(data, ind)
+                            Dim callIndex As UInt16 = GetWordFromByte(data, ind)
                             ind = ind + 2
                             Dim lng As Double = GetDWordFromByte(data, ind)
                             lng = lng / 100000
@@ -805,7 +804,7 @@ Namespace Voice
                         Dim voiceUserID As ClassTaxiVoiceUserID = voiceHash.Item(userID)
                         If voiceUserID IsNot Nothing Then
                             Dim ind As Integer = 0
-                            Dim callIndex As UInt16 = GetShortFromByteArray(data, ind)
+                            Dim callIndex As UInt16 = GetWordFromByte(data, ind)
                             ind = ind + 2
                             Dim lng As Double = GetDWordFromByte(data, ind)
                             lng = lng / 100000
@@ -922,8 +921,7 @@ Namespace Voice
                     If dstTid.Length < 20 Then
                         dstTid = StrDup(20 - dstTid.Length, "0") & dstTid
                     End If
-                    Dim dataB(0) As Byte
-                    dataB(0) = CType(callID, Byte)
+                    Dim dataB As Byte() = ConvertShortToArray(callID)
                     sb.AppendFormat("找到,发送")
                     cvu.SendVoiceMsgToSingle(dstTid, dataB, False, _isWriteFileLog, EnumVoiceCmd.TITCPSendPincheCancel, EnumVoiceCmdResult.成功, sb)
                 Else
@@ -1192,7 +1190,7 @@ Namespace Voice
                     Dim callChannel As Byte = 0
                     Dim callCString As String = ""
                     With tcm
-                        callCString = String.Format("{0},{3},从{1},到,{2},{4}", .callType, depAddr, dstAddr, IIf(.callType = EnumTaxiCallType.预约叫车, "预约日期:" & .callDate.ToString("MM月dd日 HH时mm分"), ""), IIf(.callContent.Length > 0, "叫车内容:" & .callContent, ""))
+                        callCString = String.Format("{0},{3},从{1},到,{2},{4}", .callType, depAddr, dstAddr, IIf(.callType = EnumTaxiCallType.预约叫车, "预约日期:" & .yuYueDate.ToString("MM月dd日 HH时mm分"), ""), IIf(.callContent.Length > 0, "叫车内容:" & .callContent, ""))
 
                     End With
                     sb.AppendLine(String.Format("生成叫车信息{0}", callCString))
@@ -1296,7 +1294,7 @@ Namespace Voice
                     Dim callChannel As Byte = 0
                     Dim callCString As String = ""
                     With tcm
-                        callCString = String.Format("{0},{3},从{1},到,{2},{4}", .callType, depAddr, dstAddr, IIf(.callType = EnumTaxiCallType.预约叫车, "预约日期:" & .callDate.ToString("MM月dd日 HH时mm分"), ""), IIf(.callContent.Length > 0, "叫车内容:" & .callContent, ""))
+                        callCString = String.Format("{0},{3},从{1},到,{2},{4}", .callType, depAddr, dstAddr, IIf(.callType = EnumTaxiCallType.预约叫车, "预约日期:" & .yuYueDate.ToString("MM月dd日 HH时mm分"), ""), IIf(.callContent.Length > 0, "叫车内容:" & .callContent, ""))
 
                     End With
                     sb.AppendLine(String.Format("生成叫车信息{0}", callCString))
@@ -1681,7 +1679,7 @@ Namespace Voice
 
                     End If
 
-                    If gar.info.ToLower = "ok" Then
+                    If gar IsNot Nothing AndAlso gar.info IsNot Nothing AndAlso gar.info.ToLower = "ok" Then
 
                         With gar.regeocode
                             ackDepAddr = .formatted_address
