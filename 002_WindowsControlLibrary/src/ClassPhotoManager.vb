@@ -29,7 +29,7 @@ Public Class ClassPhotoManager
         End Try
         DeletePhotoByVsnSystemTime = -1
     End Function
-    Public Sub InsertPhoto(ByVal myTerminalID As String, ByVal photoByte() As Byte, ByVal lng As Decimal, ByVal lat As Decimal, ByVal speed As Short, ByVal cameraNo As Integer, ByVal vsn As Integer, ByVal sqlConn As SqlClient.SqlConnection, ByVal mmType As GBPlatform.EnumGBMultiMediaType, ByVal mmFormat As GBPlatform.EnumGBMultiMediaFormatCode, ByVal mmSource As GBPlatform.EnumGBMutiMediaEventCode)
+    Public Sub InsertPhoto(ByVal myTerminalID As String, ByVal photoByte() As Byte, ByVal lng As Decimal, ByVal lat As Decimal, ByVal speed As Short, ByVal cameraNo As Integer, ByVal vsn As Integer, ByVal sqlConn As SqlClient.SqlConnection, ByVal mmType As EnumMultiMediaType, ByVal mmFormat As GBPlatform.EnumGBMultiMediaFormatCode, ByVal mmSource As GBPlatform.EnumGBMutiMediaEventCode)
         Try
             ' The table and SystemTime both come from the time of insert, not the photo's recDate.
             Dim tblname = GetTableName(Now, EnumTableName.photos, EnumTableStoreType.byMonth)
@@ -268,7 +268,7 @@ Public Class ClassPhotoManager
         timerCheck.Interval = interval
         timerCheck.Start()
     End Sub
-    Public Function GetPhotoSendBytes(ByVal tid As String, ByVal camera As Byte, ByVal imgNo As Byte, ByVal packNo As UInt16, ByVal packData() As Byte, ByVal recDate As Date, ByVal EmptyFlag As EmptyFlag, ByVal lng As Decimal, ByVal lat As Decimal, ByVal speed As UInt16, ByVal mmType As GBPlatform.EnumGBMultiMediaType, ByVal mmFormat As GBPlatform.EnumGBMultiMediaFormatCode, ByVal mmSource As GBPlatform.EnumGBMutiMediaEventCode) As Byte()
+    Public Function GetPhotoSendBytes(ByVal tid As String, ByVal camera As Byte, ByVal imgNo As Byte, ByVal packNo As UInt16, ByVal packData() As Byte, ByVal recDate As Date, ByVal EmptyFlag As EmptyFlag, ByVal lng As Decimal, ByVal lat As Decimal, ByVal speed As UInt16, ByVal mmType As EnumMultiMediaType, ByVal mmFormat As GBPlatform.EnumGBMultiMediaFormatCode, ByVal mmSource As GBPlatform.EnumGBMutiMediaEventCode) As Byte()
         Try
 
             Dim cc As ClassCamera = GetCamera(tid, camera)
@@ -281,7 +281,7 @@ Public Class ClassPhotoManager
             ' index 553.
             Dim sendData(21 + packData.Length + 4 + 4 + 2 - 1 + 8 + 3) As Byte
             Dim tempConvert() As Byte
-            tempConvert = FormatData(tid, 15)
+            tempConvert = ConvertStringToArray(tid, 15)
             Array.Copy(tempConvert, 0, sendData, dataPosition, tempConvert.Length)
             dataPosition += tempConvert.Length
             sendData(dataPosition) = camera
@@ -339,7 +339,7 @@ Public Class ClassPhotoManager
         Return Nothing
     End Function
 
-    Public Function Add(ByVal tid As String, ByVal camera As Integer, ByVal photoSerialNum As Integer, ByVal photoPackNum As Integer, ByVal photoData As Array, ByVal emptyFlag As EmptyFlag, ByVal recDate As Date, ByVal lng As Decimal, ByVal lat As Decimal, ByVal speed As Integer, ByVal mmType As GBPlatform.EnumGBMultiMediaType, ByVal mmFormat As GBPlatform.EnumGBMultiMediaFormatCode, ByVal mmSource As GBPlatform.EnumGBMutiMediaEventCode) As Byte()
+    Public Function Add(ByVal tid As String, ByVal camera As Integer, ByVal photoSerialNum As Integer, ByVal photoPackNum As Integer, ByVal photoData As Array, ByVal emptyFlag As EmptyFlag, ByVal recDate As Date, ByVal lng As Decimal, ByVal lat As Decimal, ByVal speed As Integer, ByVal mmType As EnumMultiMediaType, ByVal mmFormat As GBPlatform.EnumGBMultiMediaFormatCode, ByVal mmSource As GBPlatform.EnumGBMutiMediaEventCode) As Byte()
         Try
             ' A packet made only of the filler byte is ignored. An empty array also counts as
             ' empty, because the loop never runs.

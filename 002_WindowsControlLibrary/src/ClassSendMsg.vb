@@ -15,7 +15,7 @@ Public Class ClassSendMsg
     Public Property SystemTime As Date = Now
     Public Property VehicleSN As Integer
     Public Property Vno As String = ""
-    Public Property Tag As String = ""
+    Public Property Tag As Object = ""
     Public Property srcHexData As String = ""
     Public Property IsValideGpsInfo As EnumIsValideGps = EnumIsValideGps.无效定位
     Public Property IsPowerOn As EnumIsPowerOn = EnumIsPowerOn.熄火

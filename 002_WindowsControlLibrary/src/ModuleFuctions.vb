@@ -99,4 +99,34 @@ Public Module ModuleFuctions
         Next
         Return Nothing
     End Function
+
+    Public Function isSingleDbNull(ByVal record As Object, ByVal name As String) As Single
+        Dim v As Object = GetDbValue(record, name)
+        If v Is Nothing Then Return 0
+        Return CSng(v)
+    End Function
+
+    Public Function isByteDbNull(ByVal record As Object, ByVal name As String) As Byte
+        Dim v As Object = GetDbValue(record, name)
+        If v Is Nothing Then Return 0
+        Return CByte(v)
+    End Function
+
+    Public Function isUshortDbNull(ByVal record As Object, ByVal name As String) As UShort
+        Dim v As Object = GetDbValue(record, name)
+        If v Is Nothing Then Return 0
+        Return CUShort(v)
+    End Function
+
+    Public Function isDateDbNull(ByVal record As Object, ByVal name As String) As Date
+        Dim v As Object = GetDbValue(record, name)
+        If v Is Nothing Then Return Nothing
+        Return CDate(v)
+    End Function
+
+    Public Function isStrDbNullReturnEmpty(ByVal record As Object, ByVal name As String) As String
+        Dim v As Object = GetDbValue(record, name)
+        If v Is Nothing Then Return String.Empty
+        Return CStr(v)
+    End Function
 End Module

@@ -35,7 +35,7 @@ Public Module ModuleSql
         Return Nothing
     End Function
 
-    Private Function GetDbValue(ByVal record As Object, ByVal name As String) As Object
+    Friend Function GetDbValue(ByVal record As Object, ByVal name As String) As Object
         Dim v As Object = record(name)
         If v Is Nothing OrElse IsDBNull(v) Then Return Nothing
         Return v
@@ -59,34 +59,10 @@ Public Module ModuleSql
         Return CDec(v)
     End Function
 
-    Public Function isSingleDbNull(ByVal record As Object, ByVal name As String) As Single
-        Dim v As Object = GetDbValue(record, name)
-        If v Is Nothing Then Return 0
-        Return CSng(v)
-    End Function
-
-    Public Function isByteDbNull(ByVal record As Object, ByVal name As String) As Byte
-        Dim v As Object = GetDbValue(record, name)
-        If v Is Nothing Then Return 0
-        Return CByte(v)
-    End Function
-
-    Public Function isUshortDbNull(ByVal record As Object, ByVal name As String) As UShort
-        Dim v As Object = GetDbValue(record, name)
-        If v Is Nothing Then Return 0
-        Return CUShort(v)
-    End Function
-
     Public Function isBooleanDbNull(ByVal record As Object, ByVal name As String) As Boolean
         Dim v As Object = GetDbValue(record, name)
         If v Is Nothing Then Return False
         Return CBool(v)
-    End Function
-
-    Public Function isDateDbNull(ByVal record As Object, ByVal name As String) As Date
-        Dim v As Object = GetDbValue(record, name)
-        If v Is Nothing Then Return Nothing
-        Return CDate(v)
     End Function
 
     Public Function isVtypeDbNull(ByVal record As Object) As Integer

@@ -1,0 +1,3 @@
+Public Enum EmptyFlag As Byte
+    Empty = 0
+End Enum
