@@ -103,24 +103,12 @@ Namespace GBPlatform
             Return tmpSpc
         End Function
         ''' <summary>
-        ''' Builds 6 bytes from the local clock in the order year, month, day, hour, minute, second.
-        ''' Only the low byte of the year is kept.
+        ''' Builds 6 BCD bytes from the local clock in the order year, month, day, hour, minute, second.
         ''' </summary>
         Private Function CmdBatchClockData() As Array
             Dim data(5) As Byte
             Try
-                Dim i As Integer = 0
-                data(i) = CByte(Now.Year And &HFF)
-                i += 1
-                data(i) = CByte(Now.Month)
-                i += 1
-                data(i) = CByte(Now.Day)
-                i += 1
-                data(i) = CByte(Now.Hour)
-                i += 1
-                data(i) = CByte(Now.Minute)
-                i += 1
-                data(i) = CByte(Now.Second)
+                data = ConvertDateToBcd(Now)
             Catch ex As Exception
                 My.Application.Log.WriteException(ex, TraceEventType.Critical, "CmdBatchClockData")
             End Try
