@@ -9,7 +9,8 @@ CREATE TABLE UserInfo (
 GO
 CREATE TABLE _Grouping (
     CenterSN int NOT NULL,
-    VehicleSN int NOT NULL
+    VehicleSN int NOT NULL,
+    GroupID int NULL
 )
 GO
 CREATE TABLE taxiCompanyInfo (

@@ -88,7 +88,7 @@ Public Class ClassPhotoManager
                 cl.MyRecBytesTotal = .Item("photoindex")
                 cl.Vno = .Item("VehicleNO")
                 cl.VehicleSN = .Item("VehicleSN")
-                cl.MyRemoteHostIP = .Item("GroupName")
+                cl.MyRemoteHostIP = isStrDbNull(reader, "GroupName")
                 cl.altitude = .Item("mmType")
                 cl.MyRecAngel = .Item("mmFormat")
                 cl.MyRemotePort = .Item("mmSource")
@@ -103,7 +103,7 @@ Public Class ClassPhotoManager
     Public Function CmdGetLastPhotoData(ByVal vsn As Integer, ByVal myconn As SqlClient.SqlConnection, ByVal cameraNum As Integer) As ClassSendMsg
         Try
             ' Queries the plain photos table, not a monthly one.
-            Dim sql As String = "select photos.*, Vehicle.VehicleNO from photos  INNER JOIN  Vehicle ON photos.VehicleSN = Vehicle.VehicleSN where photos.vehiclesn= " & vsn
+            Dim sql As String = "select photos.*, Vehicle.VehicleNO, GroupInfo.GroupName from photos  INNER JOIN  Vehicle ON photos.VehicleSN = Vehicle.VehicleSN LEFT JOIN _Grouping ON Vehicle.VehicleSN = _Grouping.VehicleSN LEFT JOIN GroupInfo ON _Grouping.GroupID = GroupInfo.GroupID where photos.vehiclesn= " & vsn
             Dim sqlwhere As String = String.Empty
             Select Case cameraNum
                 ' Camera 0 also matches rows with no camera number. 99 means any camera.
@@ -150,7 +150,7 @@ Public Class ClassPhotoManager
             Dim tableName As String = GetTableName(startTime, EnumTableName.photos, EnumTableStoreType.byMonth)
             ' Both ends are exclusive. The closing quote after endTime is added in each branch
             ' below.
-            Dim sql As String = "select " & tableName & ".*, Vehicle.VehicleNO from " & tableName & " INNER JOIN  Vehicle ON " & tableName & ".VehicleSN = Vehicle.VehicleSN  where " & tableName & ".vehiclesn= " & vsn & " and " & tableName & ".systemTime > '" & startTime & "' and " & tableName & ".systemtime < '" & endTime
+            Dim sql As String = "select " & tableName & ".*, Vehicle.VehicleNO, GroupInfo.GroupName from " & tableName & " INNER JOIN  Vehicle ON " & tableName & ".VehicleSN = Vehicle.VehicleSN LEFT JOIN _Grouping ON Vehicle.VehicleSN = _Grouping.VehicleSN LEFT JOIN GroupInfo ON _Grouping.GroupID = GroupInfo.GroupID where " & tableName & ".vehiclesn= " & vsn & " and " & tableName & ".systemTime > '" & startTime & "' and " & tableName & ".systemtime < '" & endTime
             Dim sqlwhere As String = String.Empty
             Select Case cameraNum
                 Case 0
@@ -201,7 +201,7 @@ Public Class ClassPhotoManager
             Dim tableName As String = GetTableName(startTime, EnumTableName.photos, EnumTableStoreType.byMonth)
             ' No vehicle or time filter is applied. Every row in startTime's month table that
             ' matches the camera is returned.
-            Dim sql As String = "SELECT " & tableName & ".*,Vehicle.VehicleNO  FROM " & tableName & " INNER JOIN  Vehicle ON " & tableName & ".VehicleSN = Vehicle.VehicleSN "
+            Dim sql As String = "SELECT " & tableName & ".*,Vehicle.VehicleNO, GroupInfo.GroupName  FROM " & tableName & " INNER JOIN  Vehicle ON " & tableName & ".VehicleSN = Vehicle.VehicleSN LEFT JOIN _Grouping ON Vehicle.VehicleSN = _Grouping.VehicleSN LEFT JOIN GroupInfo ON _Grouping.GroupID = GroupInfo.GroupID "
             Dim sqlwhere As String = String.Empty
             Select Case cameraNum
                 Case 0
@@ -370,10 +370,9 @@ Public Class ClassPhotoManager
 
             Else
 
-                ' Only a packet whose first byte is not FF and whose second byte is not D8 is
-                ' rejected. Matching either byte of the JPEG start marker starts a new photo. A
+                ' Only a packet starting with the JPEG start marker FF D8 starts a new photo. A
                 ' packet shorter than 2 bytes throws and is dropped through the catch.
-                If photoData(0) <> &HFF And photoData(1) <> &HD8 Then Return Nothing
+                If photoData(0) <> &HFF Or photoData(1) <> &HD8 Then Return Nothing
                 cc = New ClassCamera
                 With cc
                     .CameraNo = camera
