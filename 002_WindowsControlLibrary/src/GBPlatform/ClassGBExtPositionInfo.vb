@@ -134,7 +134,7 @@ Namespace GBPlatform
                         offset += 4
                         Dim weight1 As Decimal = GetInt32FromByteArray(extMsgContent, offset)
                         offset += 4
-                        AddWeightF3(extDeviceID, LoadState, weight, weight1)
+                        AddWeightF3(extDeviceID, LoadState, weight, ADValue)
                     Case EnumExternalDeviceIDF3.双油耗传感器
 
                     Case EnumExternalDeviceIDF3.油耗传感器
@@ -166,7 +166,7 @@ Namespace GBPlatform
                         Dim Z1 As Decimal = GetInt32FromByteArray(extMsgContent, offset) / 1000
                         offset += 4
                         Dim V1 As Decimal = GetInt32FromByteArray(extMsgContent, offset) / 10
-                        VOil = CType(T2, UInt16)
+                        VOil = CType(VOil1, UInt16)
                     Case EnumExternalDeviceIDF3.双油位传感器
 
                 End Select
@@ -194,11 +194,10 @@ Namespace GBPlatform
                     Dim subExtBodyBytes1(len1 - 1) As Byte
                     Array.Copy(body, startIndex, subExtBodyBytes1, 0, subExtBodyBytes1.Length)
                     BatchPositionExt(subExtBodyBytes1, 0, recBytes, srcCmd, oriData)
-                End If
-
+                    startIndex += len1
                 ' The F3 item has no overall length byte. It is a count byte followed by device
                 ' records, and the walk resumes right after the last record.
-                If extInfoID1 = EnumGBExtInfoIDEnum.F3标准外设 Then
+                ElseIf extInfoID1 = EnumGBExtInfoIDEnum.F3标准外设 Then
                     startIndex += 1
                     Dim didCount As Byte = body(startIndex) '设备数量
                     startIndex += 1

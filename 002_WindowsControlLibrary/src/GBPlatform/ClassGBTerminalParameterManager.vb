@@ -72,7 +72,7 @@ Namespace GBPlatform
         Public Sub AddParameter(videoAlert As ClassGBVideoAlert)
             Dim tp As New ClassGBTerminalParameter
             With tp
-                .ParameterID = EnumGBTerminalParameterID.报警屏蔽字
+                .ParameterID = EnumGBTerminalParameterID.视频相关报警屏蔽字
                 .ParameterValue = videoAlert.ToBytes()
             End With
             tpList.Add(tp)

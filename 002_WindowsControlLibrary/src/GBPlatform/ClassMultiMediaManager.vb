@@ -70,7 +70,7 @@ Public Class ClassMultiMediaManager
                         ' Only the 4-byte ID, with no count or list after it, tells the terminal
                         ' that nothing needs resending.
                         Dim resendPacket(3) As Byte
-                        Dim idarray() As Byte = ConvertLongToArray(entireData.ID)
+                        Dim idarray() As Byte = ConvertInt32ToArray(entireData.ID)
                         Array.Copy(idarray, 0, resendPacket, 0, 4)
                         RaiseEvent recNeedResendPacket(resendPacket, entireData, resendPacket) '需重传包回发,重传数组为空
                     Else
@@ -92,9 +92,9 @@ Public Class ClassMultiMediaManager
                     Exit Sub
                 End If
                 Select Case mc.MsgID
-                    Case EnumGBMsgDefine.平台下发多媒体检索包Ack
+                    Case EnumGBMsgDefine.多媒体事件信息上传
                         RaiseEvent recMsgPacket(body, mmd, mc)
-                    Case EnumGBMsgDefine.终端单次多媒体上传
+                    Case EnumGBMsgDefine.多媒体数据上传
                         ' Only text raises an event here. Single-packet photo, audio and video
                         ' uploads are parsed and then dropped.
                         Select Case mmd.MultiMediaType
@@ -126,7 +126,7 @@ Public Class ClassMultiMediaManager
                 ' Layout is the 4-byte ID followed by the resend list. For example, 2 missing
                 ' packets give 4 + 5 = 9 bytes.
                 ReDim resendPacket(arr.Length - 1 + 4)
-                Dim idarray() As Byte = ConvertLongToArray(mmdList.ID)
+                Dim idarray() As Byte = ConvertInt32ToArray(mmdList.ID)
                 Array.Copy(idarray, 0, resendPacket, 0, 4)
                 Array.Copy(arr, 0, resendPacket, 4, arr.Length)
                 RaiseEvent recNeedResendPacket(resendPacket, mmdList, resendPacket)
@@ -278,9 +278,8 @@ Public Class ClassGBMultiMediaData
             ' bytes makes the copies throw, and the result is then Nothing.
             If body.Length > i Then
                 Array.Copy(body, 8, gps, 0, gps.Length)
-                ' The length excludes the final byte of the body. For example, a 100-byte body
-                ' gives 63 data bytes from offset 36 to 98.
-                Array.Resize(dataPart, body.Length - gps.Length - 8 - 1)
+                ' The data runs from offset 36 to the end of the body.
+                Array.Resize(dataPart, body.Length - gps.Length - 8)
                 Array.Copy(body, 8 + gps.Length, dataPart, 0, dataPart.Length)
 
             End If
