@@ -28,7 +28,7 @@ Public Class ClassPlanetDataManager
             '#001在共享模式下，这个函数可能不能完全统计，因为只统计了上个月和本月，此month参数为嵌入值=1 或2，暂没有细节处理
             Dim tableName As String
             Dim myAns As New List(Of ClassSendMsg)
-            Dim daysInMonth As New Date(Now.Year, month, Now.Day)
+            Dim daysInMonth As Date = Now.AddMonths(1 - month)
             tableName = GetTableName(daysInMonth, EnumTableName.planetdata, tableStoreType)
             userName = Replace(userName, "'", "''")
             Dim sqlstr As String
@@ -678,7 +678,7 @@ Public Class ClassPlanetDataManager
         Try
             Dim baseTime As Date = New Date(d.Year, d.Month, 1)
             If tableStoreType = EnumTableStoreType.byDaily Then
-                baseTime = d
+                baseTime = d.Date
             End If
             Dim tableName As String
             tableName = GetTableName(d, EnumTableName.planetdata, tableStoreType)
@@ -897,7 +897,7 @@ Public Class ClassPlanetDataManager
                                         ans.Add(m)
                                     End If
                                 Loop
-                                Return ans
+                                If ans.Count > 0 Then Return ans
                             End With
                         End Using
                     Next
@@ -974,12 +974,12 @@ Public Class ClassPlanetDataManager
                 Case EnumTableStoreType.byDaily
                     Dim baseDay As Integer = 0
                     If baseTime.Month = Now.Month Then
-                        baseDay = baseTime.Day
+                        baseDay = Now.Day
                     Else
                         baseDay = System.DateTime.DaysInMonth(baseTime.Year, baseTime.Month)
                     End If
-                    For i As Integer = baseDay To baseTime.Day + 1 Step -1
-                        Dim everyBaseTime As Date = DateAdd(DateInterval.Day, i - baseDay, baseTime)
+                    For i As Integer = baseTime.Day To baseDay
+                        Dim everyBaseTime As Date = DateAdd(DateInterval.Day, i - baseTime.Day, baseTime)
                         Dim tableName As String
                         tableName = GetTableName(everyBaseTime, EnumTableName.planetdata, tableStoreType)
                         sqlstr = "SELECT  top " & TopNum & "  " & tableName & ".*, Vehicle.VehicleNO, Vehicle.TerminalID" & _
@@ -1002,7 +1002,7 @@ Public Class ClassPlanetDataManager
                                         ans.Add(m)
                                     End If
                                 Loop
-                                Return ans
+                                If ans.Count > 0 Then Return ans
                             End With
                         End Using
                     Next

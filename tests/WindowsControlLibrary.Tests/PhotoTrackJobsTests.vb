@@ -53,6 +53,82 @@ Public Class PhotoTrackJobsTests
             Assert.Null(pm.CmdGetLastPhotoData(1, conn, 5))
         End Using
     End Sub
+    Private ReadOnly madeTables As New HashSet(Of String)
+
+    Private Sub Point(ByVal conn As SqlConnection, ByVal vsn As Integer, ByVal t As Date, ByVal speed As Integer, ByVal powerOn As Boolean)
+        For Each tbl In {GetTableName(t, EnumTableName.planetdata, EnumTableStoreType.byMonth), GetTableName(t, EnumTableName.planetdata, EnumTableStoreType.byDaily)}
+            If tbl.Length > 12 AndAlso madeTables.Add(tbl) Then MakeDayTable(conn, tbl)
+            Using cmd As New SqlCommand("INSERT INTO " & tbl & " (VehicleSN, SystemTime, IsNavigation, PlanetTime, Longitude, Latitude, Speed, Direction, oil, BigLongitude, BigLatitude, mile, LoadedOn, PowerOn, temp, altitude, voltage) VALUES (@v, @t, 1, @t, 113.5, 34.5, @s, 90, 1, 113.51, 34.51, 2, 0, @p, 20, 100, 12)", conn)
+                cmd.Parameters.AddWithValue("@v", vsn)
+                cmd.Parameters.AddWithValue("@t", t)
+                cmd.Parameters.AddWithValue("@s", speed)
+                cmd.Parameters.AddWithValue("@p", powerOn)
+                cmd.ExecuteNonQuery()
+            End Using
+        Next
+    End Sub
+
+    Private Shared Sub MakeDayTable(ByVal conn As SqlConnection, ByVal tbl As String)
+        Using cmd As New SqlCommand("CREATE TABLE " & tbl & " (VehicleSN int NOT NULL, SystemTime datetime NULL, IsNavigation bit NULL, PlanetTime datetime NULL, Longitude decimal(12, 6) NULL, Latitude decimal(12, 6) NULL, Speed tinyint NULL, Direction smallint NULL, AreaName nvarchar(500) NULL, oil real NULL, BigLongitude decimal(12, 6) NULL, BigLatitude decimal(12, 6) NULL, mile real NULL, LoadedOn bit NULL, PowerOn bit NULL, temp real NULL, altitude smallint NULL, voltage real NULL)", conn)
+            cmd.ExecuteNonQuery()
+        End Using
+    End Sub
+
+    Private Shared Function Times(ByVal l As IEnumerable(Of ClassSendMsg)) As String
+        If l Is Nothing Then Return "Nothing"
+        Return String.Join(",", l.Select(Function(m) $"{m.MyTerminalID}@{m.MyRecDate:MMdd-HHmm}"))
+    End Function
+
+    <Fact>
+    Public Sub Tracks_RangesOverTwoMonthsOrDaysAndPointsAroundABaseTime()
+        Dim pd As New ClassPlanetDataManager
+        Dim cs As String = db.Sql.ConnectionString
+        Dim m0 As Date = New Date(Now.Year, Now.Month, 1)
+        Dim d1 As Date = m0.AddDays(-1)
+        Dim today As Date = Now.Date
+        Dim tick As TimeSpan = TimeSpan.FromTicks((Now - today).Ticks \ 4)
+        Using conn = db.Open()
+            Point(conn, 1, d1.AddHours(22), 30, True)
+            Point(conn, 1, d1.AddHours(23), 30, True)
+            Point(conn, 1, m0.AddHours(1), 0, False)
+            Point(conn, 1, m0.AddHours(2), 30, False)
+            Point(conn, 2, m0.AddHours(1.5), 30, True)
+            Point(conn, 2, today + tick, 30, True)
+            Point(conn, 2, today + tick + tick, 30, True)
+            Point(conn, 2, today + tick + tick + tick, 30, True)
+            For Each tbl In {GetTableName(m0.AddDays(1), EnumTableName.planetdata, EnumTableStoreType.byDaily)}
+                If madeTables.Add(tbl) Then MakeDayTable(conn, tbl)
+            Next
+            Using cmd As New SqlCommand("INSERT INTO UserInfo (UserName, Centersn) VALUES (N'admin', 1)", conn)
+                cmd.ExecuteNonQuery()
+            End Using
+        End Using
+        Dim f = Function(t As Date) t.ToString("MMdd-HHmm")
+        Dim err As String = ""
+        Dim expected As String = $"T0001@{f(d1.AddHours(22))},T0001@{f(d1.AddHours(23))},T0001@{f(m0.AddHours(1))},T0001@{f(m0.AddHours(2))}"
+        For Each kind In {EnumTableStoreType.byMonth, EnumTableStoreType.byDaily}
+            Assert.Equal(expected, Times(pd.GetPlanetDataByVehicleSn(1, cs, d1.AddHours(21), m0.AddHours(3), err, True, False, True, kind)))
+            Assert.Equal($"T0001@{f(d1.AddHours(22))},T0001@{f(d1.AddHours(23))},T0001@{f(m0.AddHours(2))}", Times(pd.GetPlanetDataByVehicleSn(1, cs, d1.AddHours(21), m0.AddHours(3), err, False, False, True, kind)))
+            Assert.Equal($"T0001@{f(d1.AddHours(22))},T0001@{f(d1.AddHours(23))},T0001@{f(m0.AddHours(1))},T0002@{f(m0.AddHours(1.5))},T0001@{f(m0.AddHours(2))}", Times(pd.GetPlanetDataByTidList("T0001,T0002", cs, d1.AddHours(21), m0.AddHours(3), err, True, False, True, kind)))
+        Next
+        Assert.Equal(5, pd.GetAllVehiclesPlanetdataInByCentersn(cs, d1.AddHours(21), m0.AddHours(3), EnumTableStoreType.byMonth).Count)
+
+        Using conn = db.Open()
+            Assert.Equal($"T0001@{f(m0.AddHours(1))}", Times(pd.GetLastTopPlanetDataByTerminalid("T0001", conn, err, False, 2, m0.AddHours(1.5), False, EnumTableStoreType.byMonth)))
+            Assert.Equal($"T0001@{f(m0.AddHours(2))},T0001@{f(m0.AddHours(1))}", Times(pd.GetLastTopPlanetDataByTerminalid("T0001", conn, err, False, 2, m0.AddDays(1).AddHours(12), False, EnumTableStoreType.byDaily)))
+        End Using
+        Assert.Equal($"T0001@{f(m0.AddHours(1))},T0001@{f(m0.AddHours(2))}", Times(pd.GetTopPlanetDataByTerminalid("T0001", cs, err, False, 2, m0.AddHours(0.5), False, EnumTableStoreType.byMonth)))
+        Assert.Equal($"T0001@{f(d1.AddHours(23))}", Times(pd.GetTopPlanetDataByTerminalid("T0001", cs, err, False, 2, d1.AddHours(22.5), False, EnumTableStoreType.byDaily)))
+        Assert.Equal($"T0002@{f(today + tick + tick)},T0002@{f(today + tick + tick + tick)}", Times(pd.GetTopPlanetDataByTerminalid("T0002", cs, err, False, 2, today + tick + TimeSpan.FromSeconds(1), False, EnumTableStoreType.byDaily)))
+        Assert.Equal($"T0002@{f(today + tick + tick + tick)}", Times({pd.GetLastValidPlanetDataByTerminalid("T0002", cs, err, False, EnumTableStoreType.byDaily)}))
+
+        Dim counts = Function(month As Integer) String.Join(",", pd.GetAllVehiclesPlanetdataCountInByCentersn(cs, month, "admin", EnumTableStoreType.byMonth).OrderBy(Function(m) m.Vno).Select(Function(m) $"{m.Vno} {m.MySendInfoSeq} {m.VehicleSN}"))
+        Assert.Equal("豫A10001 13900000001 2,豫A10002 13900000002 4", counts(1))
+        Assert.Equal("豫A10001 13900000001 2", counts(2))
+
+        Dim acc = pd.GetAccChangeList(pd.GetPlanetDataByVehicleSn(1, cs, d1.AddHours(21), m0.AddHours(3), err, True, False, True, EnumTableStoreType.byMonth))
+        Assert.Equal($"{f(d1.AddHours(22))} {3 * 3600},{f(m0.AddHours(1))} 3600", String.Join(",", acc.Select(Function(m) $"{f(m.MyRecDate)} {m.LastAccStateTime}")))
+    End Sub
 End Class
 
 Public Class PhotoPacketJobsTests
