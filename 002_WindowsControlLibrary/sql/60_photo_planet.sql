@@ -534,3 +534,57 @@ CREATE TABLE planetdata12 (
     voltage real NULL
 )
 GO
+CREATE TABLE taxiCallUserinfo (
+    phone nvarchar(50) NOT NULL,
+    userType int NULL
+)
+GO
+CREATE PROCEDURE GetOfflineVehicleReportByCentersn
+    @centersn int
+AS
+BEGIN
+    SELECT Vehicle.* FROM Vehicle INNER JOIN _Grouping ON Vehicle.VehicleSN = _Grouping.VehicleSN
+        LEFT JOIN PlanetData ON Vehicle.VehicleSN = PlanetData.VehicleSN
+    WHERE _Grouping.CenterSN = @centersn AND (PlanetData.SystemTime IS NULL OR DATEDIFF(day, PlanetData.SystemTime, GETDATE()) > 0)
+    ORDER BY Vehicle.VehicleSN
+END
+GO
+CREATE PROCEDURE GetOnlineVehicleReportByCentersn
+    @centersn int
+AS
+BEGIN
+    SELECT PlanetData.*, Vehicle.TerminalID, Vehicle.VehicleNO FROM PlanetData INNER JOIN Vehicle ON PlanetData.VehicleSN = Vehicle.VehicleSN
+        INNER JOIN _Grouping ON Vehicle.VehicleSN = _Grouping.VehicleSN
+    WHERE _Grouping.CenterSN = @centersn AND DATEDIFF(day, PlanetData.SystemTime, GETDATE()) = 0
+    ORDER BY Vehicle.VehicleSN
+END
+GO
+CREATE PROCEDURE GetLastPlanetDataWithVNOByUsername
+    @userName nvarchar(50)
+AS
+BEGIN
+    SELECT PlanetData.*, Vehicle.VehicleNO, Vehicle.TerminalID FROM PlanetData INNER JOIN Vehicle ON PlanetData.VehicleSN = Vehicle.VehicleSN
+        INNER JOIN _Grouping ON Vehicle.VehicleSN = _Grouping.VehicleSN INNER JOIN UserInfo ON _Grouping.CenterSN = UserInfo.Centersn
+    WHERE UserInfo.UserName = @userName
+    ORDER BY Vehicle.VehicleSN
+END
+GO
+CREATE PROCEDURE GetLastPlanetDataWithVNO
+    @csn int
+AS
+BEGIN
+    SELECT PlanetData.*, Vehicle.VehicleNO, Vehicle.TerminalID FROM PlanetData INNER JOIN Vehicle ON PlanetData.VehicleSN = Vehicle.VehicleSN
+        INNER JOIN _Grouping ON Vehicle.VehicleSN = _Grouping.VehicleSN
+    WHERE _Grouping.CenterSN = @csn
+    ORDER BY Vehicle.VehicleSN
+END
+GO
+CREATE PROCEDURE GetLastPlanetData
+    @csn int
+AS
+BEGIN
+    SELECT PlanetData.* FROM PlanetData INNER JOIN _Grouping ON PlanetData.VehicleSN = _Grouping.VehicleSN
+    WHERE _Grouping.CenterSN = @csn
+    ORDER BY PlanetData.VehicleSN
+END
+GO

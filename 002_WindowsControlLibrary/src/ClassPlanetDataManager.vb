@@ -1815,7 +1815,7 @@ Public Class ClassPlanetDataManager
                     rm.Vno = .Item("vehicleno")
                 End If
                 If isContainsSimNo Then
-                    rm.MyProtocolNo = .Item("simno")
+                    rm.MySendInfoSeq = .Item("simno")
                 End If
                 rm.MyRecLongtitude = rm.MyRecLongtitude.ToString("f6")
                 rm.MyRecLatitude = rm.MyRecLatitude.ToString("f6")

@@ -99,9 +99,6 @@ Public Class PhotoTrackJobsTests
             For Each tbl In {GetTableName(m0.AddDays(1), EnumTableName.planetdata, EnumTableStoreType.byDaily)}
                 If madeTables.Add(tbl) Then MakeDayTable(conn, tbl)
             Next
-            Using cmd As New SqlCommand("INSERT INTO UserInfo (UserName, Centersn) VALUES (N'admin', 1)", conn)
-                cmd.ExecuteNonQuery()
-            End Using
         End Using
         Dim f = Function(t As Date) t.ToString("MMdd-HHmm")
         Dim err As String = ""
@@ -128,6 +125,41 @@ Public Class PhotoTrackJobsTests
 
         Dim acc = pd.GetAccChangeList(pd.GetPlanetDataByVehicleSn(1, cs, d1.AddHours(21), m0.AddHours(3), err, True, False, True, EnumTableStoreType.byMonth))
         Assert.Equal($"{f(d1.AddHours(22))} {3 * 3600},{f(m0.AddHours(1))} 3600", String.Join(",", acc.Select(Function(m) $"{f(m.MyRecDate)} {m.LastAccStateTime}")))
+    End Sub
+    <Fact>
+    Public Sub Latest_ByTidVnoListsNearbyCentreAndUpdate()
+        Dim pd As New ClassPlanetDataManager
+        Dim cs As String = db.Sql.ConnectionString
+        Using conn = db.Open()
+            For Each row In {New Object() {1, Now, 113.5, 34.5}, New Object() {2, Now.AddDays(-2), 113.6, 34.6}}
+                Using cmd As New SqlCommand("INSERT INTO PlanetData (VehicleSN, SystemTime, IsNavigation, PlanetTime, Longitude, Latitude, Speed, Direction, oil, BigLongitude, BigLatitude, mile, LoadedOn, PowerOn, temp, altitude, voltage) VALUES (@v, @t, 1, @t, @x, @y, 30, 90, 1, @x, @y, 2, 0, 1, 20, 100, 12)", conn)
+                    cmd.Parameters.AddWithValue("@v", row(0))
+                    cmd.Parameters.AddWithValue("@t", row(1))
+                    cmd.Parameters.AddWithValue("@x", row(2))
+                    cmd.Parameters.AddWithValue("@y", row(3))
+                    cmd.ExecuteNonQuery()
+                End Using
+            Next
+        End Using
+        Dim err As String = ""
+        Dim show = Function(l As IEnumerable(Of ClassSendMsg)) If(l Is Nothing, "Nothing", String.Join(",", l.Select(Function(m) $"{m.MyTerminalID}/{m.Vno}/{m.MySendInfoSeq}/{m.MyRecLongtitude:0.00}")))
+        Assert.Equal("T0001///113.50", show({pd.GetLastPlanetdataByTid(cs, "T0001")}))
+        Assert.Equal("T0001//13900000001/113.50,T0002//13900000002/113.60", show(pd.GetLastPlanetdataByTidLike(cs, 5, "T000%", True)))
+        Assert.Equal("T0002/豫A10002/豫A10002/113.60", show({pd.GetLastPlanetDataByTerminalid("0002", cs, err, False)}))
+        Assert.Equal("T0002/豫A10002/豫A10002/113.60", show({pd.GetLastPlanetDataByVehicleNo("豫A10002", cs, err, False)}))
+        Assert.Equal("T0001/豫A10001/豫A10001/113.50,T0002/豫A10002/豫A10002/113.60", show(pd.GetLastPlanetDataByVehicleSnList("1,2", cs, err, False)))
+        Assert.Equal("T0001/豫A10001/豫A10001/113.50,T0002/豫A10002/豫A10002/113.60", show(pd.GetLastPlanetDataByVnoList("10001,10002", cs, err, False)))
+        Assert.Equal("/豫A10001/豫A10001/113.50", show(pd.GetNearbySMlist(cs, 113.5, 34.5, 1)))
+        Assert.Equal("/豫A10001/豫A10001/113.50", show(pd.GetNearbySMlistForNetCall(cs, 113.5, 34.5, 1, True)))
+        Assert.Equal(1, pd.UpdateLastPlanetdataByVsn(cs, 114.25, 35.25, 2))
+        Assert.Equal("T0002/豫A10002/豫A10002/114.25", show({pd.GetLastPlanetDataByVehicleSn(2, cs, Now, err, False)}))
+
+        Assert.Equal({"豫A10002", "豫A10003"}, pd.GetOfflineVehicleReportByCentersn(1, cs).Select(Function(v) v.VehicleNO).ToArray)
+        Assert.Equal("T0001/豫A10001//113.50", show(pd.GetOnlineVehicleReportByCentersn(1, cs)))
+        Assert.Equal("T0001/豫A10001/豫A10001/113.50,T0002/豫A10002/豫A10002/114.25", show(pd.GetLastPlanetDataByUsernameWithVno("admin", cs, err, False)))
+        Assert.Equal("T0001/豫A10001/豫A10001/113.50,T0002/豫A10002/豫A10002/114.25", show(pd.GetLastPlanetDataByCentersnWithVnoNoVsn(1, cs, err, False)))
+        Assert.Equal("1/豫A10001/豫A10001/113.50,2/豫A10002/豫A10002/114.25", show(pd.GetLastPlanetDataByCentersnWithVno(1, cs, err, False)))
+        Assert.Equal("1///113.50,2///114.25", show(pd.GetLastPlanetDataByCentersn(1, cs, err, False)))
     End Sub
 End Class
 
