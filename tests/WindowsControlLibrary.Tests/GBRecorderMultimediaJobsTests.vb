@@ -224,6 +224,14 @@ Public Class GBRecorderMultimediaJobsTests
         Dim cut = tpm.QueryTerminalParameterACK(New ClassGBMsgContent With {.Msgbody = Cat({0, 42, 2}, items.Take(9 + 7).ToArray)}, crc)
         Assert.Equal({"心跳发送间隔"}, cut.Select(Function(t) t.ParameterID.ToString).ToArray)
         Assert.Equal(0, crc.GetCrcListCount)
+
+        Dim video As New ClassGBTerminalParameterManager
+        video.AddParameter(New ClassGBVideoAnalysisAlertSet With {.loadPersonCount = 40, .pilaoGate = 60})
+        video.AddParameter(New ClassGBSpecialAlertRecordParameterSet)
+        video.AddParameter(New ClassGBVideoParameterSet)
+        sent = CType(video.GetTerminalParameterForSend(Sim, Nothing), Byte())
+        Assert.Equal(New Byte() {3, 0, 0, 0, &H7B, 2, 40, 60, 0, 0, 0, &H79, 3, 20, 5, 1, 0, 0, 0, &H75, 21}, sent.Take(21).ToArray)
+        Assert.Equal(21 + 21, sent.Length)
     End Sub
     Private Shared Function Pos28(ByVal lat As Integer, ByVal time As String) As Byte()
         Return Cat({0, 0, 0, 0, 0, 0, 0, 3}, {CByte(lat >> 24), CByte((lat >> 16) And &HFF), CByte((lat >> 8) And &HFF), CByte(lat And &HFF)}, {6, &HC6, &H3A, &H50, 0, 9, 0, 40, 0, 90}, Bcd(time))
