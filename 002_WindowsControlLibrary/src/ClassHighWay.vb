@@ -128,8 +128,8 @@ Public Class ClassHighWayBlockInfoManager
             If Me.hwList.Count > 0 Then
                 ' The counter is 0 after BatchGetHighWayInfo resets it, so this requests block 0
                 ' and then points at block 1.
-                BatchGetHighWayDetailInfo(Me.hwList(Me.totalHighwayInfoCOunt).block_id)
                 Me.totalHighwayInfoCOunt += 1
+                BatchGetHighWayDetailInfo(Me.hwList(Me.totalHighwayInfoCOunt - 1).block_id)
             End If
         Catch ex As Exception
             My.Application.Log.WriteException(ex, TraceEventType.Critical, "ClassHighWayBlockInfoManager_recHighWayTotalInfo")
@@ -172,8 +172,8 @@ Public Class ClassHighWayBlockInfoManager
                 ' the index of the next block to request, so equal to hwList.Count means every
                 ' block has answered.
                 If totalHighwayInfoCOunt < hwList.Count Then
-                    BatchGetHighWayDetailInfo(hwList(totalHighwayInfoCOunt).block_id)
                     totalHighwayInfoCOunt += 1
+                    BatchGetHighWayDetailInfo(hwList(totalHighwayInfoCOunt - 1).block_id)
                 Else
                     ' Each detail response is an array, so the fragments arrive as
                     ' "[{a}][{b}]"; replacing "][" with "," turns them into one

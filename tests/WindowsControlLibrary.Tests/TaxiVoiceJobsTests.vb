@@ -328,8 +328,11 @@ Public Class TaxiVoiceJobsTests
             End Using
         End Using
 
-        ' The queued call goes out once the first is grabbed.
-        Dim next2 = VoiceTerminal.Body(d3.WaitFor(EnumVoiceCmd.叫车语音下发))
+        ' The queued call goes out once the first is grabbed; the first call's chunk may still be resent to d3 before it.
+        Dim next2 As Byte()
+        Do
+            next2 = VoiceTerminal.Body(d3.WaitFor(EnumVoiceCmd.叫车语音下发))
+        Loop While next2(1) * 256 + next2(2) = index
         Assert.Equal(index2, next2(1) * 256 + next2(2))
     End Sub
 
