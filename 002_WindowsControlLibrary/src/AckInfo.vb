@@ -24,7 +24,7 @@ Public Enum AckInfo
     AckOverspeedOk = 22
     AckModeSelectOk = 23
     AckPhoneSetOk = 24
-    AckLedOpenCloseOk = 25
+    AckLedOpenCloseOk = 48
     AckLedMsgBoxDeleteOk = 26
     AckLedTimeOk = 27
     AckLedLightOk = 28

@@ -1,5 +1,6 @@
 <Serializable()>
 Public Class ClassSendMsg
+    Implements IDisposable
     Public Property MyTerminalID As String = ""
     Public Property MyProtocolNo As AckInfo = AckInfo.None
     Public Property MyRemoteHostIP As String = ""
@@ -50,4 +51,7 @@ Public Class ClassSendMsg
     Public Overrides Function ToString() As String
         Return String.Format("{0},{1},{2},{3},{4},{5},{6},{7},{8},{9}", MyTerminalID, MyProtocolNo, MyRecDate.ToString("yyyy-MM-dd HH:mm:ss"), MyRecLongtitude, MyRecLatitude, MyRecSpeed, MyRecAngel, IsValideGpsInfo, IsPowerOn, IsLoadOn)
     End Function
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+    End Sub
 End Class

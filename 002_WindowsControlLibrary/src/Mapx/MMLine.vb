@@ -27,7 +27,7 @@ Namespace Mapx
             Try
                 If arr Is Nothing OrElse arr.Length <= startIndex Then Return False
                 Dim pts As New List(Of MMapPoint)
-                For Each t As JToken In JArray.Parse(arr(startIndex))
+                For Each t As JToken In JArray.Parse(System.Web.HttpUtility.UrlDecode(arr(startIndex)))
                     If t.Type = JTokenType.Array Then
                         pts.Add(New MMapPoint(CDbl(t(0)), CDbl(t(1))))
                     Else

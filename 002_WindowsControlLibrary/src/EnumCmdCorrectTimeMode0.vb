@@ -1,0 +1,4 @@
+Public Enum EnumCmdCorrectTimeMode0
+    Query = 0
+    CorrectTime = 1
+End Enum

@@ -1,0 +1,3 @@
+Public Enum EnumCmdCorrectTimeMode2 As Byte
+    subMode = 0
+End Enum

@@ -1,0 +1,3 @@
+Public Enum EnumCmdCutMode
+    cmd = 0
+End Enum

@@ -1,0 +1,3 @@
+Public Enum EnumComControlType
+    comControlType = 0
+End Enum

@@ -1,0 +1,3 @@
+Public Enum EnumDefaultTtsContent
+    dftTts = 0
+End Enum

@@ -1,0 +1,3 @@
+Public Enum EnumDistanceMode
+    mode = 0
+End Enum

@@ -1,0 +1,3 @@
+Public Enum EnumDriveLongTimeAlertOprMode
+    mode = 0
+End Enum

@@ -1,0 +1,3 @@
+Public Enum EnumListenType
+    subCmd = 0
+End Enum

@@ -1,0 +1,3 @@
+Public Enum EnumMsgOprMode As Byte
+    action = 0
+End Enum

@@ -1,0 +1,3 @@
+Public Enum EnumMultiMediaEnCodeType2
+    photoType = 0
+End Enum

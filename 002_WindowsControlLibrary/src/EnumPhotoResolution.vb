@@ -1,0 +1,3 @@
+Public Enum EnumPhotoResolution
+    photoResolution = 0
+End Enum

@@ -1,0 +1,3 @@
+Public Enum EnumQueryCommand
+    subCmd = 0
+End Enum

@@ -1,0 +1,3 @@
+Public Enum EnumSleepMode
+    subCmd = 0
+End Enum

@@ -1,0 +1,3 @@
+Public Enum EnumTransDataMode
+    transDataMode = 0
+End Enum

@@ -1,0 +1,3 @@
+Public Enum EnumVehicleOpr
+    opr = 0
+End Enum
