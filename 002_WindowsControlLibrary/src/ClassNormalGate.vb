@@ -676,8 +676,7 @@ Public Class ClassNormalGate
                         ' is passed as csn, and v is filled from field 4 on.
                         Dim opr As EnumVehicleOpr = logArr(3)
                         Dim v As New ClassVehicleInfo
-                        v.FromStr(logArr, 4)
-                        If v Is Nothing Then
+                        If Not v.FromStr(logArr, 4) Then
                             Exit Select
                         End If
                         RaiseEvent RecCommCmdVehicle(logArr, opr, v, RecCmdSn)
@@ -772,7 +771,7 @@ Public Class ClassNormalGate
                         ' 5.
                         Dim transArray As Byte() = ModulePacket.ConvertHexStringToArray1(realData)
                         realData = System.Text.Encoding.GetEncoding("GBK").GetString(transArray)
-                        realData.Replace("，", ",")
+                        realData = realData.Replace("，", ",")
                         Dim transDataMode As EnumTransDataMode = logArr(4)
                         Dim transDataFormat As EnumTransDataFormat = logArr(5)
                         Dim transDataType As GBPlatform.EnumGBDataTransType = logArr(6)
