@@ -512,6 +512,8 @@ Public Class ClassBatchTangCi
                                 .zoneName = ""
                                 .lng = beginSm.MyRecLongtitude
                                 .lat = beginSm.MyRecLatitude
+                                .endLng = endSm.MyRecLongtitude
+                                .endLat = endSm.MyRecLatitude
                             End With
                             eiList.Add(newEi)
                         End If
@@ -553,7 +555,7 @@ Public Class ClassBatchTangCi
                             .totalSize = 0
                             .totalTime = DateDiff(DateInterval.Minute, ldEnd.outDate, ldFst.inDate)
                             .unloadDate = ldEnd.outDate
-                            .unLoadSite = ldEnd.zoneName
+                            .unLoadSite = ldEnd.endZoneName
                             .vehicleNo = vi.VehicleNO
                             ' The weight is scaled down by 1000 and rounded to two decimals. Later
                             ' thresholds compare against this scaled value.
@@ -861,6 +863,8 @@ Public Class ClassBatchTangCi
                                 .zoneName = ""
                                 .lng = beginSm.MyRecLongtitude
                                 .lat = beginSm.MyRecLatitude
+                                .endLng = endSm.MyRecLongtitude
+                                .endLat = endSm.MyRecLatitude
                             End With
                             eiList.Add(newEi)
                         End If
@@ -901,7 +905,7 @@ Public Class ClassBatchTangCi
                             .totalSize = 0
                             .totalTime = DateDiff(DateInterval.Minute, ldEnd.outDate, ldFst.inDate)
                             .unloadDate = ldEnd.outDate
-                            .unLoadSite = ldEnd.zoneName
+                            .unLoadSite = ldEnd.endZoneName
                             .vehicleNo = vi.VehicleNO
                             Dim weight1 As Decimal = (.logDetails.Max(Function(ldt As ClassTransLogDetails) ldt.inWeight)) / 1000
                             Dim weight2 As Decimal = (.logDetails.Max(Function(ldt As ClassTransLogDetails) ldt.outWeight)) / 1000
@@ -910,8 +914,8 @@ Public Class ClassBatchTangCi
                             .weight = IIf(weight1 > weight2, weight1, weight2)
                             .loadLng = ldFst.lng
                             .loadLat = ldFst.lat
-                            .unloadLat = ldEnd.lat
-                            .unloadLng = ldEnd.lng
+                            .unloadLat = ldEnd.endLat
+                            .unloadLng = ldEnd.endLng
                             Dim tempSmList As List(Of ClassSendMsg) = smList.Select(Of ClassSendMsg)(Function(tmpsm As ClassSendMsg) tmpsm).Where(Function(tmpsm As ClassSendMsg) tmpsm.MyRecDate >= ld.inDate And tmpsm.MyRecDate <= ld.outDate).ToList
                             ' With moving readings the distance covers only the detail's own time
                             ' span. Otherwise it covers every 反转 reading.
@@ -1180,8 +1184,6 @@ Public Class ClassBatchTangCi
                             .totalSize = 0
                             .totalTime = DateDiff(DateInterval.Minute, ldEnd.outDate, ldFst.inDate)
                             .unloadDate = ldEnd.outDate
-                            ' The unload site comes from endZoneName here, while the other methods
-                            ' use zoneName.
                             .unLoadSite = ldEnd.endZoneName
                             .vehicleNo = vi.VehicleNO
                             Dim weight1 As Decimal = (.logDetails.Max(Function(ldt As ClassTransLogDetails) ldt.inWeight)) / 1000
