@@ -20,18 +20,18 @@ Public Class BatchTangCiJobsTests
         tc = New ClassBatchTangCi(fixture.Sql.ConnectionString, New ClassAddrManager)
     End Sub
 
-    Private Shared Function At(ByVal i As Integer) As Date
-        Return T0.AddSeconds(30 * i)
+    Private Shared Function At(ByVal i As Integer, Optional ByVal stepSeconds As Integer = 30) As Date
+        Return T0.AddSeconds(stepSeconds * i)
     End Function
 
     ''' <summary>
-    ''' One loaded run, a reading every 30 s: 0-3 empty at A, 4-6 loading (10, 20, 30 t), n moving
+    ''' One loaded run, a reading every stepSeconds: 0-3 empty at A, 4-6 loading (10, 20, 30 t), n moving
     ''' readings A to B at 30 t, two loaded at B, then 满载 while tipping (15 t, 1 t) and three empty.
     ''' </summary>
-    Private Shared Function Run(ByVal n As Integer, Optional ByVal flat As Boolean = False) As List(Of ClassSendMsg)
+    Private Shared Function Run(ByVal n As Integer, Optional ByVal flat As Boolean = False, Optional ByVal stepSeconds As Integer = 30) As List(Of ClassSendMsg)
         Dim list As New List(Of ClassSendMsg)
         Dim add = Sub(lng As Double, lat As Double, speed As Single, weight As Double, state As EnumLoadOnState)
-                      list.Add(New ClassSendMsg With {.MyTerminalID = "T1", .MyRecDate = At(list.Count), .MyRecLongtitude = lng, .MyRecLatitude = lat,
+                      list.Add(New ClassSendMsg With {.MyTerminalID = "T1", .MyRecDate = At(list.Count, stepSeconds), .MyRecLongtitude = lng, .MyRecLatitude = lat,
                           .MyRecSpeed = speed, .weight = If(flat, 30000, weight), .IsLoadOn = state, .IsValideGpsInfo = EnumIsValideGps.高精度})
                   End Sub
         For i = 1 To 4 : add(ALng, ALat, 0, 1000, EnumLoadOnState.反转) : Next
@@ -86,7 +86,9 @@ Public Class BatchTangCiJobsTests
     End Sub
 
     <Fact>
-    Public Sub ShortRun_KeptOver30SecondsDroppedUnder600ByLoadState()
+    Public Sub ShortRuns_30SecondMinimumFromWeight_600FromLoadState()
+        Assert.Single(tc.BatchZoneAlertNoAlertSet(vi, Run(3, False, 5), New List(Of MMLine)))
+        Assert.Empty(tc.BatchZoneAlertNoAlertSet(vi, Run(3, False, 4), New List(Of MMLine)))
         Assert.Single(tc.BatchZoneAlertNoAlertSet(vi, Run(10), New List(Of MMLine)))
         Assert.Empty(tc.BatchZoneAlertWithLoadOn(vi, Run(10), New List(Of MMLine)))
     End Sub
