@@ -536,7 +536,11 @@ CREATE TABLE planetdata12 (
 GO
 CREATE TABLE taxiCallUserinfo (
     phone nvarchar(50) NOT NULL,
-    userType int NULL
+    userType int NULL,
+    companyID nvarchar(20) NOT NULL DEFAULT '',
+    reviewStatus tinyint NOT NULL DEFAULT 0,
+    userName nvarchar(50) NOT NULL DEFAULT '',
+    vno nvarchar(50) NOT NULL DEFAULT ''
 )
 GO
 CREATE PROCEDURE GetOfflineVehicleReportByCentersn

@@ -427,7 +427,7 @@ Public Class ClassPlanetDataManager
     ''' <param name="err"></param>
     ''' <returns></returns>
     ''' <remarks></remarks>
-    Public Function GetPlanetDataByVehicleSn(ByVal vsn As Integer, ByVal dbStr As String, ByVal startDate As Date, ByVal endDate As Date, ByRef err As String, ByVal downZero As Boolean, ByVal isReal As Boolean, ByVal isContainsInvalid As Boolean, ByVal tableStoreType As ModulePublicFunction.EnumTableStoreType) As List(Of ClassSendMsg)
+    Public Function GetPlanetDataByVehicleSn(ByVal vsn As Integer, ByVal dbStr As String, ByVal startDate As Date, ByVal endDate As Date, Optional ByRef err As String = "", Optional ByVal downZero As Boolean = False, Optional ByVal isReal As Boolean = False, Optional ByVal isContainsInvalid As Boolean = True, Optional ByVal tableStoreType As ModulePublicFunction.EnumTableStoreType = ModulePublicFunction.EnumTableStoreType.byMonth) As List(Of ClassSendMsg)
         Try
             Using sqlConn As New SqlClient.SqlConnection(dbStr)
                 sqlConn.Open()

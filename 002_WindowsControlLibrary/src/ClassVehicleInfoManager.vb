@@ -384,7 +384,7 @@ Public Class ClassVehicleInfoManager
 
 
     Public Function GetVehicleInfoByVno(ByVal vno As String, ByVal dbStr As String, _
-                                        ByVal forceUpdateFromDB As Boolean, ByVal isContainsGroup As Boolean, ByVal csn As Integer) As ClassVehicleInfo
+                                        ByVal forceUpdateFromDB As Boolean, Optional ByVal isContainsGroup As Boolean = False, Optional ByVal csn As Integer = 0) As ClassVehicleInfo
         Try
             ' The cache is keyed by VehicleNO as read from the database, while the query trims
             ' vno. A vno with surrounding spaces therefore misses the cache and is served from the
@@ -464,7 +464,7 @@ Public Class ClassVehicleInfoManager
         Return Nothing
     End Function
     Public Function GetVehicleInfoByTid(ByVal tid As String, ByVal dbStr As String, _
-                                        ByVal forceUpdateFromDB As Boolean, ByVal isContainsGroup As Boolean, ByVal csn As Integer) As ClassVehicleInfo
+                                        Optional ByVal forceUpdateFromDB As Boolean = False, Optional ByVal isContainsGroup As Boolean = False, Optional ByVal csn As Integer = 0) As ClassVehicleInfo
         Try
             ' Cache keys are the trimmed TerminalID, so a tid with surrounding spaces never hits
             ' the cache.

@@ -228,5 +228,19 @@ Namespace Global.ClassLibraryGB
             Next
             Return r
         End Function
+
+        Public Function GetDateFromBCDStr(ByVal b() As Byte, ByVal startIndex As Integer) As Date
+            Return Date.ParseExact(GetDateBCDStr(b, 7, startIndex), "yyyyMMddHHmmss", Globalization.CultureInfo.InvariantCulture)
+        End Function
+
+        Public Function ConvertSingleToArray(ByVal v As Single) As Byte()
+            Dim r As Byte() = BitConverter.GetBytes(v)
+            If BitConverter.IsLittleEndian Then Array.Reverse(r)
+            Return r
+        End Function
+
+        Public Function GetDistanceFromSmList(ByVal smList As List(Of Global.WindowsControlLibrary.ClassSendMsg)) As Decimal
+            Return CDec(Global.WindowsControlLibrary.Mapx.ModuleMapx.GetDistance(smList))
+        End Function
     End Module
 End Namespace

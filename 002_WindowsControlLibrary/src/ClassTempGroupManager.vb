@@ -1,0 +1,2 @@
+Public Class ClassTempGroupManager
+End Class
