@@ -4,7 +4,8 @@
 -- ClassWorkDaySetManager and ZenriRen.ClassZenrirenWeatherAlertUserManager.
 CREATE TABLE UserInfo (
     UserName nvarchar(50) NOT NULL,
-    Centersn int NOT NULL
+    Centersn int NOT NULL,
+    BelongsTo int NOT NULL DEFAULT 0
 )
 GO
 CREATE TABLE _Grouping (

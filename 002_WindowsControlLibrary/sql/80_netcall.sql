@@ -86,6 +86,7 @@ CREATE TABLE TaxiCallAckSms (
     companyName nvarchar(100) NOT NULL DEFAULT '',
     ackAddr nvarchar(200) NOT NULL DEFAULT '',
     createDate datetime NOT NULL DEFAULT GETDATE(),
-    result tinyint NOT NULL DEFAULT 0
+    result tinyint NOT NULL DEFAULT 0,
+    companyID nvarchar(20) NOT NULL DEFAULT ''
 )
 GO

@@ -578,7 +578,11 @@ Public Module ModulePublicFunction
                Dim bf As New Runtime.Serialization.Formatters.Binary.BinaryFormatter
                ' Mono can't serialize a Hashtable.Synchronized wrapper, so a plain copy is written.
                SyncLock hs.SyncRoot
-                  bf.Serialize(fs, New Hashtable(hs))
+                  Dim plain As New Hashtable(hs)
+                  For Each de As DictionaryEntry In hs
+                     If TypeOf de.Value Is Hashtable AndAlso CType(de.Value, Hashtable).IsSynchronized Then plain(de.Key) = New Hashtable(CType(de.Value, Hashtable))
+                  Next
+                  bf.Serialize(fs, plain)
                End SyncLock
             End Using
          End With

@@ -14,6 +14,9 @@ Public Class ClassAndroidUdpCompanyManager
         Dim NewHash As Hashtable = ReadMemFile2Hashtable(companyHashFile)
         If NewHash IsNot Nothing Then
             ' If the file cannot be read into a table, the current table is kept.
+            For Each am As ClassAndroidUdpCompany In NewHash.Values
+                AddHandler am.NeedSendTimeOut, AddressOf NeedSendTimeOut
+            Next
             comanyHash = NewHash
         End If
     End Sub
@@ -80,8 +83,8 @@ Public Class ClassAndroidUdpCompany
             '这是隐藏的字段所以使用_
             ._callIndex = CUShort(info.GetValue("_callIndex", GetType(UInt16)))
             .callIndexSync = DirectCast(info.GetValue("callIndexSync", GetType(Object)), Object)
-            .callIndexHash = DirectCast(info.GetValue("callIndexHash", GetType(Hashtable)), Hashtable)
-            .driverClientHash = DirectCast(info.GetValue("driverClientHash", GetType(Hashtable)), Hashtable)
+            .callIndexHash = Hashtable.Synchronized(DirectCast(info.GetValue("callIndexHash", GetType(Hashtable)), Hashtable))
+            .driverClientHash = Hashtable.Synchronized(DirectCast(info.GetValue("driverClientHash", GetType(Hashtable)), Hashtable))
         End With
 
     End Sub
@@ -106,8 +109,9 @@ Public Class ClassAndroidUdpCompany
             info.AddValue("companyId", .companyId)
             info.AddValue("_callIndex", ._callIndex)
             info.AddValue("callIndexSync", .callIndexSync)
-            info.AddValue("callIndexHash", .callIndexHash)
-            info.AddValue("driverClientHash", .driverClientHash)
+            ' Mono can't serialize a Hashtable.Synchronized wrapper, so plain copies are written.
+            info.AddValue("callIndexHash", New Hashtable(.callIndexHash))
+            info.AddValue("driverClientHash", New Hashtable(.driverClientHash))
         End With
 
     End Sub
@@ -140,11 +144,11 @@ Public Class ClassAndroidUdpCompany
                     ' age.
                     If DateDiff(DateInterval.Second, cm.callDate, Now) > 80 Then
                         Select Case cm.isAcked
-                            Case EnumTaxiCallAckResult.超时无应答
+                            Case EnumTaxiCallAckResult.未知_失败
                                 removeList.Add(cm.callID)
                                 My.Application.Log.WriteEntry(String.Format("检查超时：{0}", cm.ToString))
                                 Exit Select
-                            Case EnumTaxiCallAckResult.已应答_成功确认, EnumTaxiCallAckResult.开始服务
+                            Case EnumTaxiCallAckResult.已应答_成功确认, EnumTaxiCallAckResult.开始服务, EnumTaxiCallAckResult.失败_正在接乘客途中, EnumTaxiCallAckResult.失败_订单已结束
                                 Exit Select
                             Case EnumTaxiCallAckResult.客户取消
                                 Exit Select
@@ -351,6 +355,7 @@ Public Class ClassAndroidUdpCompany
                 ' passengerTid and callID are set after the copy, so they override any values
                 ' copied from tcm.
                 CopyClassValue(tcm, ccm)
+                ccm.isAcked = EnumTaxiCallAckResult.未知_失败
                 ccm.passengerTid = passengerTid
                 ccm.callID = callID
                 callIndexHash.Add(callID, ccm)

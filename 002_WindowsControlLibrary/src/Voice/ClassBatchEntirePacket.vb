@@ -15,7 +15,7 @@ Public Class ClassBatchEntirePacket
         Try
             Dim index As Integer = 0
             While index < recBytes.Length
-                Dim headerLength As Integer = headBytes.Length + 5
+                Dim headerLength As Integer = headBytes.Length + 6
                 If recBytes.Length - index < headerLength OrElse recBytes(index) <> headBytes(0) OrElse recBytes(index + 1) <> headBytes(1) Then Exit While
                 Dim tidLength As Integer = recBytes(index + headerLength - 1)
                 Dim lengthIndex As Integer = index + headerLength + tidLength

@@ -512,6 +512,10 @@ Public Class ClassTaxiNetCallServer
 
                                 Dim dtNightEnd As Date = New Date(Now.Year, Now.Month, Now.Day, nightEndHour, nightEndMinute, 0)
                                 dtNightEnd = DateAdd(DateInterval.Day, 1, dtNightEnd)
+                                If DateAndTime.Now < DateAdd(DateInterval.Day, -1, dtNightEnd) Then
+                                    dtNightStart = DateAdd(DateInterval.Day, -1, dtNightStart)
+                                    dtNightEnd = DateAdd(DateInterval.Day, -1, dtNightEnd)
+                                End If
 
                                 Dim juli As Decimal = IIf(distance > tfs.startDistance, distance - tfs.startDistance, 0)
                                 Select Case _userLocationNum
@@ -823,7 +827,7 @@ Public Class ClassTaxiNetCallServer
                         Dim auucm As ClassAndroidUdpClientCallMsg = companyInfo.GetCallHash(callIndex)
                         If Not auucm Is Nothing Then
                             auucm.netCallState = cmd
-                            SendCommandToTer(EnumAppUdpCmd.通知订单已取消, GetNormalAckBytes(sn, cancelReason), auucm.callPhone, deviceType, cuserType)
+                            SendCommandToTer(EnumAppUdpCmd.通知订单已取消, GetNormalAckBytes(callIndex, cancelReason), auucm.callPhone, deviceType, cuserType)
 
 
                             SendCommandAckToTer(EnumAppUdpCmd.应答司机取消叫车, ip, port, tidImei, deviceType, cuserType, GetNormalAckBytes(sn, EnumTaxiCallAckResult.已应答_成功确认), sn)
