@@ -219,6 +219,7 @@ Public Module SqlRewriter
     Public Function Rewrite(src As List(Of Tok), varTypes As Dictionary(Of String, String)) As List(Of Tok)
         If src.Count > 1 AndAlso src(0).Isw("CREATE") AndAlso src(1).Isw("TABLE") Then Return New List(Of Tok) From {New Tok(TokKind.Raw, CreateTable(src))}
         Dim t As New List(Of Tok)(src)
+        NestJoins(t)
         Dim ddl = t.Count > 0 AndAlso t(0).Isw("CREATE", "ALTER", "DROP")
         Dim o As New List(Of Tok), limits As New Dictionary(Of Integer, String), depth = 0, inSet = False
         Dim first = If(t.Count > 0, t(0).Text.ToUpperInvariant(), "")
@@ -344,6 +345,35 @@ Public Module SqlRewriter
         ApplyColumnTypes(o, varTypes)
         Return o
     End Function
+
+    ''' <summary>A JOIN B JOIN C ON c1 ON c2 (a join whose ON follows another join's) becomes A JOIN (B JOIN C ON c1) ON c2, which SQLite reads.</summary>
+    Private Sub NestJoins(t As List(Of Tok))
+        Dim i = 0
+        Do While i < t.Count - 2
+            Dim tableEnd = i + 2
+            If tableEnd < t.Count AndAlso t(tableEnd).IsName AndAlso Not t(tableEnd).Isw("ON", "INNER", "LEFT", "RIGHT", "FULL", "CROSS", "JOIN", "WHERE", "AS") Then tableEnd += 1
+            If t(i).Isw("JOIN") AndAlso t(i + 1).IsName AndAlso tableEnd < t.Count AndAlso t(tableEnd).Isw("INNER", "LEFT", "RIGHT", "FULL", "CROSS", "JOIN") Then
+                Dim pending = 1, depth = 0
+                For k = tableEnd To t.Count - 1
+                    If t(k).IsOp("(") Then
+                        depth += 1
+                    ElseIf t(k).IsOp(")") Then
+                        depth -= 1
+                    ElseIf depth = 0 AndAlso t(k).Isw("JOIN") Then
+                        pending += 1
+                    ElseIf depth = 0 AndAlso t(k).Isw("ON") Then
+                        If pending = 1 Then
+                            t.Insert(k, New Tok(TokKind.Op, ")"))
+                            t.Insert(i + 1, New Tok(TokKind.Op, "("))
+                            Exit For
+                        End If
+                        pending -= 1
+                    End If
+                Next
+            End If
+            i += 1
+        Loop
+    End Sub
 
     ''' <summary>UPDATE t SET ... FROM joins WHERE ... becomes UPDATE t SET ... WHERE rowid IN (SELECT t.rowid FROM joins WHERE ...).</summary>
     Private Function UpdateFrom(o As List(Of Tok)) As List(Of Tok)

@@ -445,10 +445,12 @@ Public Class NetCallJobsTests
         Dim d1 As NetCallApp = Driver(Drv1)
         Dim p As NetCallApp = App("13900000001", EnumAccessDeviceType.网约车安卓乘客端)
         Dim firm As ClassAndroidUdpCompany = server.companyManager.GetAndroidUdpComany(Company)
+        Dim finished As Integer = Trip(d1, p)
+        Finish(d1, p, finished)
         Dim grabbed As Integer = PassengerCall(p).Word(3)
         Grab(d1, grabbed)
         Dim unanswered As Integer = PassengerCall(p).Word(3)
-        For Each i In {grabbed, unanswered}
+        For Each i In {finished, grabbed, unanswered}
             firm.GetCallHash(CUShort(i)).callDate = Now.AddSeconds(-90)
         Next
         Dim told As AppFrame = p.WaitFor(EnumAppUdpCmd.应答乘客呼叫出租车, Function(f) f.Word(3) = unanswered AndAlso f.Content(2) = EnumTaxiCallAckResult.超时无应答, 15000)
@@ -456,5 +458,23 @@ Public Class NetCallJobsTests
         Threading.Thread.Sleep(7000)
         Assert.Null(firm.GetCallHash(CUShort(unanswered)))
         Assert.NotNull(firm.GetCallHash(CUShort(grabbed)))
+        Assert.NotNull(firm.GetCallHash(CUShort(finished)))
+    End Sub
+    <Fact>
+    Public Sub Grab_AMapDown_TheAckOrderIsStillRaisedWithoutAnAddress()
+        Dim closed As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        closed.Start()
+        SetLibrarySetting("gaoDeUrl", "http://127.0.0.1:" & CType(closed.LocalEndpoint, Net.IPEndPoint).Port)
+        closed.Stop()
+        Dim addr As String = Nothing
+        AddHandler server.RecDriverAckOrder, Sub(s, pos, ci, result, vno, auccm, dt, driverAddr, di, ti) addr = driverAddr
+        Dim d1 As NetCallApp = Driver(Drv1)
+        Dim p As NetCallApp = App("13900000010", EnumAccessDeviceType.网约车安卓乘客端)
+        Assert.Equal(EnumTaxiCallAckResult.已应答_成功确认, CType(Grab(d1, PassengerCall(p).Word(3)).Content(2), EnumTaxiCallAckResult))
+        Dim limit As Date = Now.AddSeconds(20)
+        While addr Is Nothing AndAlso Now < limit
+            Threading.Thread.Sleep(100)
+        End While
+        Assert.Equal("", addr)
     End Sub
 End Class

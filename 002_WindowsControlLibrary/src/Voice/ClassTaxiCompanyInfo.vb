@@ -110,7 +110,7 @@ Public Class ClassTaxiCompanyInfo
     Public Function FromStr(ByVal recArr() As String) As Boolean
         ' Null or short input returns False without changing the record. Non-numeric date, fee or
         ' flag fields throw from the conversions instead of returning False.
-        If recArr Is Nothing OrElse recArr.Length < 14 Then Return False
+        If recArr Is Nothing OrElse recArr.Length < 15 Then Return False
         Dim i As Integer
         With Me
             i = 0

@@ -381,7 +381,7 @@ Public Class ClassTaxiNetCallServer
                                 My.Application.Log.WriteEntry(String.Format("去查地址准备发送短信到{0},lng:{1},lat:{2}", auccm.callPhone, pos.MyRecLongtitude, pos.MyRecLatitude))
                             End If
 
-                            If dr.info.ToLower = "ok" Then
+                            If dr.info IsNot Nothing AndAlso dr.info.ToLower = "ok" Then
                                 Dim rc As regeocode = dr.regeocode
                                 smsContent = rc.formatted_address
 

@@ -46,6 +46,8 @@ Namespace Voice
                 If tmpPc IsNot Nothing Then
                     pinCheHash.Remove(pc.terminalID)
                     pinCheHash.Add(pc.terminalID, pc)
+                    Dim oldList As List(Of String) = pinCheHashByZone.Item(tmpPc.zoneIndex)
+                    If oldList IsNot Nothing AndAlso tmpPc.zoneIndex <> pc.zoneIndex Then oldList.Remove(pc.terminalID)
                 Else
                     pinCheHash.Add(pc.terminalID, pc)
                 End If
@@ -219,6 +221,7 @@ Namespace Voice
 
     End Class
 
+    <Serializable()>
     Public Class ClassTaxiPinChe
         Public Sub New()
 
