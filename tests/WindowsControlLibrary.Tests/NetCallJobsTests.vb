@@ -426,6 +426,7 @@ Public Class NetCallJobsTests
         Assert.NotNull(d1.WaitFor(EnumAppUdpCmd.应答定位信息上传, Function(f) f.Word(0) = sn))
         Assert.Null(d1.WaitFor(EnumAppUdpCmd.通知司机有乘客叫车, Nothing, 300))
         Dim push2 As AppFrame = d2.WaitFor(EnumAppUdpCmd.通知司机有乘客叫车)
+        Dim waiting As Integer = PassengerCall(p).Word(3)
 
         server.SaveCmdHash()
         server.SaveCompanyHash()
@@ -437,6 +438,10 @@ Public Class NetCallJobsTests
             d2b.Send(EnumAppUdpCmd.定位信息上传, Pos(Lng, Lat, 0))
             Assert.Equal(push2.Content, d2b.WaitFor(EnumAppUdpCmd.通知司机有乘客叫车, Function(f) f.Sn = push2.Sn).Content)
             Assert.Equal(EnumTaxiCallAckResult.已应答_成功确认, CType(Grab(d2b, callIndex).Content(2), EnumTaxiCallAckResult))
+            Dim pb As NetCallApp = App(p.Tid, EnumAccessDeviceType.网约车安卓乘客端, h)
+            Assert.True(PassengerCall(pb).Word(3) > waiting)
+            restarted.companyManager.GetAndroidUdpComany(Company).GetCallHash(CUShort(waiting)).callDate = Now.AddSeconds(-90)
+            Assert.NotNull(pb.WaitFor(EnumAppUdpCmd.应答乘客呼叫出租车, Function(f) f.Word(3) = waiting AndAlso f.Content(2) = EnumTaxiCallAckResult.超时无应答, 15000))
         End Using
     End Sub
 
@@ -455,7 +460,10 @@ Public Class NetCallJobsTests
         Next
         Dim told As AppFrame = p.WaitFor(EnumAppUdpCmd.应答乘客呼叫出租车, Function(f) f.Word(3) = unanswered AndAlso f.Content(2) = EnumTaxiCallAckResult.超时无应答, 15000)
         Assert.NotNull(told)
-        Threading.Thread.Sleep(7000)
+        Dim limit As Date = Now.AddSeconds(15)
+        While firm.GetCallHash(CUShort(unanswered)) IsNot Nothing AndAlso Now < limit
+            Threading.Thread.Sleep(100)
+        End While
         Assert.Null(firm.GetCallHash(CUShort(unanswered)))
         Assert.NotNull(firm.GetCallHash(CUShort(grabbed)))
         Assert.NotNull(firm.GetCallHash(CUShort(finished)))
