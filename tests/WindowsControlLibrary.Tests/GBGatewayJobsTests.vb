@@ -41,33 +41,9 @@ Public Class GBGatewayJobsTests
         Public Body As Byte()
     End Class
 
-    Private Shared Function Bcd(ByVal s As String) As Byte()
-        Dim r(s.Length \ 2 - 1) As Byte
-        For i As Integer = 0 To r.Length - 1
-            r(i) = Convert.ToByte(s.Substring(2 * i, 2), 16)
-        Next
-        Return r
-    End Function
-
-    Private Shared Function W(ByVal v As Integer) As Byte()
-        Return New Byte() {CByte((v >> 8) And &HFF), CByte(v And &HFF)}
-    End Function
-
-    Private Shared Function DW(ByVal v As Long) As Byte()
-        Return New Byte() {CByte((v >> 24) And &HFF), CByte((v >> 16) And &HFF), CByte((v >> 8) And &HFF), CByte(v And &HFF)}
-    End Function
-
-    Private Shared Function Cat(ParamArray parts()() As Byte) As Byte()
-        Dim r As New List(Of Byte)
-        For Each p In parts
-            r.AddRange(p)
-        Next
-        Return r.ToArray
-    End Function
-
     Private Function Frame(ByVal msgId As Integer, ByVal body() As Byte, Optional ByVal badChecksum As Boolean = False) As Byte()
         serial = CUShort(serial + 1)
-        Dim data As List(Of Byte) = Cat(W(msgId), W(body.Length), Bcd(Sim), W(serial), body).ToList
+        Dim data As List(Of Byte) = CatBytes(WordBytes(msgId), WordBytes(body.Length), BcdBytes(Sim), WordBytes(serial), body).ToList
         Dim cs As Byte = 0
         For Each b In data
             cs = cs Xor b
@@ -88,7 +64,7 @@ Public Class GBGatewayJobsTests
     End Function
 
     Private Shared Function Position(ByVal alarm As Long, ByVal status As Long, ByVal lat As Long, ByVal lng As Long, ByVal speed As Integer, ByVal time As String) As Byte()
-        Return Cat(DW(alarm), DW(status), DW(lat), DW(lng), W(12), W(speed), W(90), Bcd(time))
+        Return CatBytes(DWordBytes(alarm), DWordBytes(status), DWordBytes(lat), DWordBytes(lng), WordBytes(12), WordBytes(speed), WordBytes(90), BcdBytes(time))
     End Function
 
     ' The terminal writes on its socket; the host reads the gateway side and hands each read to BatchRecData.
@@ -188,27 +164,27 @@ Public Class GBGatewayJobsTests
             z.Write(t, 0, t.Length)
         End Using
         Dim zipped() As Byte = gz.ToArray.Skip(10).ToArray
-        Dim taxiTail() As Byte = Cat(Encoding.ASCII.GetBytes("A12345"), Encoding.ASCII.GetBytes("YY01".PadRight(16, ChrW(0))), Encoding.ASCII.GetBytes("ZG02".PadRight(19, ChrW(0))),
-                                     Bcd("2612150800"), Bcd("0830"), Bcd("000123"), Bcd("0045"), Bcd("000020"), Bcd("0130"), Bcd("000456"), DW(7), {1}, {0})
-        Up(Frame(&H100, Cat(W(41), W(100), Gbk.GetBytes("MAKER"), Gbk.GetBytes("MODEL-X".PadRight(20, ChrW(0))), Gbk.GetBytes("T000001"), {1}, Gbk.GetBytes("豫A12345"))),
+        Dim taxiTail() As Byte = CatBytes(Encoding.ASCII.GetBytes("A12345"), Encoding.ASCII.GetBytes("YY01".PadRight(16, ChrW(0))), Encoding.ASCII.GetBytes("ZG02".PadRight(19, ChrW(0))),
+                                     BcdBytes("2612150800"), BcdBytes("0830"), BcdBytes("000123"), BcdBytes("0045"), BcdBytes("000020"), BcdBytes("0130"), BcdBytes("000456"), DWordBytes(7), {1}, {0})
+        Up(Frame(&H100, CatBytes(WordBytes(41), WordBytes(100), Gbk.GetBytes("MAKER"), Gbk.GetBytes("MODEL-X".PadRight(20, ChrW(0))), Gbk.GetBytes("T000001"), {1}, Gbk.GetBytes("豫A12345"))),
            Frame(&H102, Gbk.GetBytes("AUTH-01")),
            Frame(&H2, {}),
-           Frame(&H1, Cat(W(7), W(&H8103), {0})),
+           Frame(&H1, CatBytes(WordBytes(7), WordBytes(&H8103), {0})),
            Frame(&H200, pos1),
-           Frame(&H704, Cat(W(2), {0}, W(28), Position(1, 1, 1, 2, 3, "261215070000"), W(28), Position(0, 2, 4, 5, 6, "261215071000"))),
-           Frame(&H201, Cat(W(5), pos1)),
-           Frame(&H702, Cat({1}, Bcd("261215080000"), {0}, {4}, Gbk.GetBytes("张三"), Gbk.GetBytes("ZGZ0001".PadRight(20, ChrW(0))), {4}, Gbk.GetBytes("交通"), Bcd("20301231"))),
-           Frame(&H702, Cat({4}, Gbk.GetBytes("李四"), Gbk.GetBytes("ID0002".PadRight(20, ChrW(0))), Gbk.GetBytes("CERT0002".PadRight(40, ChrW(0))), {4}, Gbk.GetBytes("运管"))),
-           Frame(&H701, Cat(DW(4), Gbk.GetBytes("运单"))),
-           Frame(&HB05, Cat(pos1, Position(0, 3, 34770000, 113660000, 0, "261215083000"), DW(11), DW(22), {1}, {0, 0}, DW(33), taxiTail)),
-           Frame(&H901, Cat(DW(zipped.Length), zipped)),
-           Frame(&H900, Cat({&H41}, {&H7E, &H7D, 1})),
-           Frame(&HF005, Cat({1}, Gbk.GetBytes("你好"))),
-           Frame(&HF002, Cat({6}, {1})),
-           Frame(&HF002, Cat({0}, Bcd("0139123456"), Bcd("00000000000000000777"), {3, 1, 4, 0, 9}, Gbk.GetBytes("127.0.0.1"), W(9000))),
-           Frame(&H1205, Cat(W(9), DW(1), {2}, Bcd("261215080000"), Bcd("261215090000"), DW(0), DW(4), {2}, {1}, {1}, DW(1000))),
-           Frame(&H1005, Cat(Bcd("261215080000"), Bcd("261215090000"), W(5), W(3))),
-           Frame(&H1206, Cat(W(12), {0})),
+           Frame(&H704, CatBytes(WordBytes(2), {0}, WordBytes(28), Position(1, 1, 1, 2, 3, "261215070000"), WordBytes(28), Position(0, 2, 4, 5, 6, "261215071000"))),
+           Frame(&H201, CatBytes(WordBytes(5), pos1)),
+           Frame(&H702, CatBytes({1}, BcdBytes("261215080000"), {0}, {4}, Gbk.GetBytes("张三"), Gbk.GetBytes("ZGZ0001".PadRight(20, ChrW(0))), {4}, Gbk.GetBytes("交通"), BcdBytes("20301231"))),
+           Frame(&H702, CatBytes({4}, Gbk.GetBytes("李四"), Gbk.GetBytes("ID0002".PadRight(20, ChrW(0))), Gbk.GetBytes("CERT0002".PadRight(40, ChrW(0))), {4}, Gbk.GetBytes("运管"))),
+           Frame(&H701, CatBytes(DWordBytes(4), Gbk.GetBytes("运单"))),
+           Frame(&HB05, CatBytes(pos1, Position(0, 3, 34770000, 113660000, 0, "261215083000"), DWordBytes(11), DWordBytes(22), {1}, {0, 0}, DWordBytes(33), taxiTail)),
+           Frame(&H901, CatBytes(DWordBytes(zipped.Length), zipped)),
+           Frame(&H900, CatBytes({&H41}, {&H7E, &H7D, 1})),
+           Frame(&HF005, CatBytes({1}, Gbk.GetBytes("你好"))),
+           Frame(&HF002, CatBytes({6}, {1})),
+           Frame(&HF002, CatBytes({0}, BcdBytes("0139123456"), BcdBytes("00000000000000000777"), {3, 1, 4, 0, 9}, Gbk.GetBytes("127.0.0.1"), WordBytes(9000))),
+           Frame(&H1205, CatBytes(WordBytes(9), DWordBytes(1), {2}, BcdBytes("261215080000"), BcdBytes("261215090000"), DWordBytes(0), DWordBytes(4), {2}, {1}, {1}, DWordBytes(1000))),
+           Frame(&H1005, CatBytes(BcdBytes("261215080000"), BcdBytes("261215090000"), WordBytes(5), WordBytes(3))),
+           Frame(&H1206, CatBytes(WordBytes(12), {0})),
            Frame(&H108, {0, 1}),
            Frame(&H2, {}, badChecksum:=True))
 
@@ -241,14 +217,14 @@ Public Class GBGatewayJobsTests
     Public Sub Downlink_FramesReachTheTerminalOverTcpUdpAndTheTerminalManager()
         AddHandler mgr.recTerminalRegMsg, Sub(o, cr, mc) mgr.TerminalRegisterACK(mc, New ClassGBTerminalRegisterAck With {.SerialNo = mc.SerialNo, .Result = EnumTerminalRegisterACKResult.成功, .Pwd = "KEY~}"})
         AddHandler mgr.recTerminalHeart, Sub(o, mc) mgr.SendNormalACKToTerminal(mc, mc.SerialNo, mc.MsgID, EnumACKResult.成功_确认)
-        Up(Frame(&H100, Cat(W(41), W(100), Gbk.GetBytes("MAKER"), New Byte(19) {}, Gbk.GetBytes("T000001"), {1}, Gbk.GetBytes("A1"))), Frame(&H2, {}), Frame(&H4, {}))
+        Up(Frame(&H100, CatBytes(WordBytes(41), WordBytes(100), Gbk.GetBytes("MAKER"), New Byte(19) {}, Gbk.GetBytes("T000001"), {1}, Gbk.GetBytes("A1"))), Frame(&H2, {}), Frame(&H4, {}))
         Dim f As TermFrame = Down()
         Assert.Equal(Of UShort)(&H8100, f.MsgId)
         Assert.Equal(Sim, f.SimCard)
-        Assert.Equal(Cat(W(1), {0}, Gbk.GetBytes("KEY~}")), f.Body)
+        Assert.Equal(CatBytes(WordBytes(1), {0}, Gbk.GetBytes("KEY~}")), f.Body)
         f = Down()
         Assert.Equal(Of UShort)(&H8001, f.MsgId)
-        Assert.Equal(Cat(W(2), W(2), {0}), f.Body)
+        Assert.Equal(CatBytes(WordBytes(2), WordBytes(2), {0}), f.Body)
         f = Down()
         Assert.Equal(Of UShort)(&H8004, f.MsgId)
         Dim sent As Date = Date.ParseExact(BitConverter.ToString(f.Body).Replace("-", ""), "yyMMddHHmmss", Nothing)
@@ -273,7 +249,7 @@ Public Class GBGatewayJobsTests
         mgr.CmdPositionTrack(Sim, itcp, Nothing, Nothing, 0, 30, 3600)
         f = Down()
         Assert.Equal(Of UShort)(&H8202, f.MsgId)
-        Assert.Equal(Cat(W(30), DW(3600)), f.Body)
+        Assert.Equal(CatBytes(WordBytes(30), DWordBytes(3600)), f.Body)
 
         Dim udpPort As Integer
         Using udpPeer As New UdpClient(New IPEndPoint(IPAddress.Loopback, 0))
@@ -298,12 +274,12 @@ Public Class GBGatewayJobsTests
         mgr.CmdRecordMultiMedia(Sim, tm, crc, EnumRecordAction.开始录音, 60, EnumSaveFlag.保存, EnumSampleRate._8K)
         f = Down()
         Assert.Equal(Of UShort)(&H8804, f.MsgId)
-        Assert.Equal(Cat({1}, W(60), {1, 0}), f.Body)
+        Assert.Equal(CatBytes({1}, WordBytes(60), {1, 0}), f.Body)
         Assert.Equal(1, crc.GetCrcListCount)
     End Sub
 
     Private Function Ack(ByVal f As TermFrame) As Byte()
-        Return Frame(&H1, Cat(W(f.Serial), W(f.MsgId), {0}))
+        Return Frame(&H1, CatBytes(WordBytes(f.Serial), WordBytes(f.MsgId), {0}))
     End Function
 
     <Fact>
@@ -325,7 +301,7 @@ Public Class GBGatewayJobsTests
         Assert.Equal(cut.Serial, again.Serial)
         Assert.Equal(cut.Body, again.Body)
 
-        Up(Frame(&H500, Cat(W(cut.Serial), Position(0, 0, 1, 2, 3, "261215080001"))))
+        Up(Frame(&H500, CatBytes(WordBytes(cut.Serial), Position(0, 0, 1, 2, 3, "261215080001"))))
         again = Down()
         Assert.Equal(Of UShort)(&H8201, again.MsgId)
         Assert.Equal(query.Serial, again.Serial)
@@ -357,7 +333,7 @@ Public Class GBGatewayJobsTests
     End Sub
 
     Private Function AdAck(ByVal f As TermFrame, ByVal result As Byte) As Byte()
-        Return Frame(&HF001, Cat(W(f.Serial), W(f.MsgId), {result}, {f.Body(0)}, {f.Body(2)}))
+        Return Frame(&HF001, CatBytes(WordBytes(f.Serial), WordBytes(f.MsgId), {result}, {f.Body(0)}, {f.Body(2)}))
     End Function
 
     <Fact>
@@ -386,13 +362,13 @@ Public Class GBGatewayJobsTests
 
         mgr.CmdSendAdvMsgToTerminal(EnumAdvType.文本信息, "第二条", Sim, itcp, Nothing, Nothing, 0, "")
         Dim second As TermFrame = Down()
-        Assert.Equal(Cat({1, 1, 0}, W(9), Encoding.UTF8.GetBytes("第二条")), second.Body)
+        Assert.Equal(CatBytes({1, 1, 0}, WordBytes(9), Encoding.UTF8.GetBytes("第二条")), second.Body)
         Up(AdAck(second, 0))
 
         mgr.CmdSendAdvMsgToTerminal(EnumAdvType.电话通知, "甲,乙", Sim, itcp, Nothing, Nothing, 0, "")
         For i As Integer = 0 To 1
             Dim f As TermFrame = Down()
-            Assert.Equal(Cat({2, 1, 0}, W(2), Gbk.GetBytes(If(i = 0, "甲", "乙")), {CByte(EnumAdvExtProperty.存储位置), 2}, W(i)), f.Body)
+            Assert.Equal(CatBytes({2, 1, 0}, WordBytes(2), Gbk.GetBytes(If(i = 0, "甲", "乙")), {CByte(EnumAdvExtProperty.存储位置), 2}, WordBytes(i)), f.Body)
             Up(AdAck(f, 0))
         Next
         Assert.True(NoMoreDown())
@@ -412,7 +388,7 @@ Public Class GBGatewayJobsTests
         Dim bad() As Byte = Frame(&H900, {&H41, 9}, badChecksum:=True)
         Dim cut As Integer = Array.IndexOf(a, CByte(&H7D), 1) + 1
         Up(a.Take(cut).ToArray, a.Skip(cut).Concat(b).Concat(c.Take(3)).ToArray, c.Skip(3).Concat(bad).ToArray)
-        Up(Cat(a, b, c))
+        Up(CatBytes(a, b, c))
         Assert.Equal(New String() {"1 7E-7D-7E", "2 7D-02", "3 01", "1 7E-7D-7E", "2 7D-02", "3 01"}, bodies.ToArray)
         Assert.Equal(1, errors)
     End Sub
@@ -425,20 +401,20 @@ Public Class GBGatewayJobsTests
         ftp.positionAlertFlag.FromInt(5)
         ftp.videoAlertFlag.视频信号遮挡报警 = EnumGBIsBitAlert.是
         ftp.SetExecuteCondition(EnumGBAVExecuteCondition.LAN)
-        Assert.Equal(Cat({8}, Gbk.GetBytes("10.1.1.1"), W(21), {1}, Gbk.GetBytes("u"), {2}, Gbk.GetBytes("pw"), {2}, Gbk.GetBytes("/v"), {1},
-                         Bcd("261215080000"), Bcd("261215090000"), DW(2), DW(5), {2, 2, 1, 2}), ftp.ToBytes)
+        Assert.Equal(CatBytes({8}, Gbk.GetBytes("10.1.1.1"), WordBytes(21), {1}, Gbk.GetBytes("u"), {2}, Gbk.GetBytes("pw"), {2}, Gbk.GetBytes("/v"), {1},
+                         BcdBytes("261215080000"), BcdBytes("261215090000"), DWordBytes(2), DWordBytes(5), {2, 2, 1, 2}), ftp.ToBytes)
 
         Dim playback As New ClassGBVideoRecordPlaybackReq With {.serverIp = "10.1.1.2", .tcpPort = 7000, .udpPort = 7001, .logicalChannelID = EnumGBAVLogicalChannelID.驾驶员,
             .dataType = EnumGBVideoTransDataType.视频, .codeStreamType = EnumGBVideoResourceCodeStreamType.子码流, .memoryType = EnumGBVideoResourceMemoryType.灾备存储器,
             .playBackMode = EnumGBVideoPlayBackMode.快进回放, .playSpeed = EnumGBVideoPlaySpeed.四倍, .startTime = t0, .endTime = t0.AddMinutes(5)}
-        Assert.Equal(Cat({8}, Gbk.GetBytes("10.1.1.2"), W(7000), W(7001), {1, 1, 2, 2, 1, 3}, Bcd("261215080000"), Bcd("261215080500")), playback.ToBytes)
+        Assert.Equal(CatBytes({8}, Gbk.GetBytes("10.1.1.2"), WordBytes(7000), WordBytes(7001), {1, 1, 2, 2, 1, 3}, BcdBytes("261215080000"), BcdBytes("261215080500")), playback.ToBytes)
 
         Dim query As New ClassGBVideoResourcesListFormatReq With {.logicalChannelID = 3, .startTime = t0, .endTime = t0.AddDays(1), .resourceType = EnumGBVideoResourceType.音频,
             .codeStreamType = EnumGBVideoResourceCodeStreamType.主码流, .memoryType = EnumGBVideoResourceMemoryType.灾备存储器}
         query.positionAlertFlag.FromInt(&H80000001L)
         query.videoAlertFlag.视频信号丢失报警 = EnumGBIsBitAlert.是
         Dim queryBytes() As Byte = query.ToBytes
-        Assert.Equal(Cat({3}, Bcd("261215080000"), Bcd("261216080000"), DW(1), DW(&H80000001L), {1, 1, 2}), queryBytes)
+        Assert.Equal(CatBytes({3}, BcdBytes("261215080000"), BcdBytes("261216080000"), DWordBytes(1), DWordBytes(&H80000001L), {1, 1, 2}), queryBytes)
         Dim back As New ClassGBVideoResourcesListFormatReq
         Assert.True(back.FromBytes(queryBytes))
         Assert.Equal(queryBytes, back.ToBytes)
@@ -446,7 +422,7 @@ Public Class GBGatewayJobsTests
         Dim regAck As New ClassGBTerminalRegisterAck With {.SerialNo = 40000, .Result = EnumTerminalRegisterACKResult.成功, .Pwd = "AUTH"}
         Dim regBack As New ClassGBTerminalRegisterAck
         Assert.True(regBack.FromBytes(New ClassGBMsgContent With {.Msgbody = regAck.ToBytes}))
-        Assert.Equal(Cat(W(40000), {0}, Gbk.GetBytes("AUTH")), regAck.ToBytes)
+        Assert.Equal(CatBytes(WordBytes(40000), {0}, Gbk.GetBytes("AUTH")), regAck.ToBytes)
         Assert.Equal("40000 成功 AUTH", $"{regBack.SerialNo} {regBack.Result} {regBack.Pwd}")
     End Sub
 
@@ -469,10 +445,10 @@ Public Class GBGatewayJobsTests
         mgr.CmdQuestionDownload(qd, Sim, itcp, Nothing, Nothing, 0)
         Dim f As TermFrame = Down()
         Assert.Equal(Of UShort)(&H8302, f.MsgId)
-        Assert.Equal(Cat({4, 7}, Gbk.GetBytes("去哪里?"), {1}, W(4), Gbk.GetBytes("机场"), {2}, W(4), Gbk.GetBytes("车站")), f.Body)
+        Assert.Equal(CatBytes({4, 7}, Gbk.GetBytes("去哪里?"), {1}, WordBytes(4), Gbk.GetBytes("机场"), {2}, WordBytes(4), Gbk.GetBytes("车站")), f.Body)
         qd.SerialNoForAck = f.Serial
-        Assert.Equal("车站", mgr.CmdGetQuestionAnswer(Cat(W(f.Serial), {2})).AnswerContent)
-        Assert.Null(mgr.CmdGetQuestionAnswer(Cat(W(f.Serial), {2})))
-        Assert.Equal("机场", mgr.CmdGetQuestionAnswer(Cat(W(f.Serial), {1})).AnswerContent)
+        Assert.Equal("车站", mgr.CmdGetQuestionAnswer(CatBytes(WordBytes(f.Serial), {2})).AnswerContent)
+        Assert.Null(mgr.CmdGetQuestionAnswer(CatBytes(WordBytes(f.Serial), {2})))
+        Assert.Equal("机场", mgr.CmdGetQuestionAnswer(CatBytes(WordBytes(f.Serial), {1})).AnswerContent)
     End Sub
 End Class

@@ -83,16 +83,8 @@ Public Class GBPlatformLinkJobsTests
         End Function
     End Class
 
-    Private Shared Function W(ByVal v As Integer) As Byte()
-        Return New Byte() {CByte((v >> 8) And &HFF), CByte(v And &HFF)}
-    End Function
-
-    Private Shared Function DW(ByVal v As Long) As Byte()
-        Return New Byte() {CByte((v >> 24) And &HFF), CByte((v >> 16) And &HFF), CByte((v >> 8) And &HFF), CByte(v And &HFF)}
-    End Function
-
     Private Shared Function QW(ByVal v As Long) As Byte()
-        Return DW(v >> 32).Concat(DW(v And &HFFFFFFFFL)).ToArray
+        Return DWordBytes(v >> 32).Concat(DWordBytes(v And &HFFFFFFFFL)).ToArray
     End Function
 
     Private Shared Function DWv(ByVal b() As Byte, ByVal i As Integer) As UInteger
@@ -104,14 +96,6 @@ Public Class GBPlatformLinkJobsTests
         Dim b() As Byte = Gbk.GetBytes(s)
         Array.Copy(b, r, Math.Min(len, b.Length))
         Return r
-    End Function
-
-    Private Shared Function Cat(ParamArray parts()() As Byte) As Byte()
-        Dim r As New List(Of Byte)
-        For Each p In parts
-            r.AddRange(p)
-        Next
-        Return r.ToArray
     End Function
 
     Private Shared Function Crc(ByVal data As IEnumerable(Of Byte)) As Integer
@@ -139,8 +123,8 @@ Public Class GBPlatformLinkJobsTests
     Private Function Frame(ByVal msgId As Integer, ByVal body() As Byte, Optional ByVal key As UInteger = 0UI) As Byte()
         serial += 1UI
         Dim b() As Byte = If(key <> 0UI, StdEncrypt(key, body), body)
-        Dim data As New List(Of Byte)(Cat(DW(26 + b.Length), DW(serial), W(msgId), DW(CenterId), {1, 0, 0}, {CByte(If(key <> 0UI, 1, 0))}, DW(key), b))
-        data.AddRange(W(Crc(data)))
+        Dim data As New List(Of Byte)(CatBytes(DWordBytes(26 + b.Length), DWordBytes(serial), WordBytes(msgId), DWordBytes(CenterId), {1, 0, 0}, {CByte(If(key <> 0UI, 1, 0))}, DWordBytes(key), b))
+        data.AddRange(WordBytes(Crc(data)))
         Dim r As New List(Of Byte) From {&H5B}
         For Each x In data
             Select Case x
@@ -156,11 +140,11 @@ Public Class GBPlatformLinkJobsTests
     End Function
 
     Private Shared Function VehBody(ByVal subType As Integer, ByVal data() As Byte, Optional ByVal plateNo As String = Plate) As Byte()
-        Return Cat(Str(plateNo, 21), {2}, W(subType), DW(data.Length), data)
+        Return CatBytes(Str(plateNo, 21), {2}, WordBytes(subType), DWordBytes(data.Length), data)
     End Function
 
     Private Shared Function Gnss(ByVal lng As Double, ByVal lat As Double, Optional ByVal state As Long = 3) As Byte()
-        Return Cat({0, 15, 12, 7, 234, 17, 30, 5}, DW(CLng(lng * 1000000.0)), DW(CLng(lat * 1000000.0)), W(60), W(58), DW(1234), W(90), W(110), DW(state), DW(0))
+        Return CatBytes({0, 15, 12, 7, 234, 17, 30, 5}, DWordBytes(CLng(lng * 1000000.0)), DWordBytes(CLng(lat * 1000000.0)), WordBytes(60), WordBytes(58), DWordBytes(1234), WordBytes(90), WordBytes(110), DWordBytes(state), DWordBytes(0))
     End Function
 
     ' The superior writes on its socket; the host reads the lower platform's side and hands each read to BatchRecMsg.
@@ -226,7 +210,7 @@ Public Class GBPlatformLinkJobsTests
         Assert.Equal("pw123456", Gbk.GetString(req.Body, 4, 8))
         Assert.Equal("127.0.0.1", Gbk.GetString(req.Body, 12, 32).TrimEnd(ChrW(0)))
         Assert.Equal(9000, req.Body(44) * 256 + req.Body(45))
-        Down(supMain, mainLink, Frame(&H1002, Cat({0}, DW(verifyCode))))
+        Down(supMain, mainLink, Frame(&H1002, CatBytes({0}, DWordBytes(verifyCode))))
     End Sub
 
     <Fact>
@@ -234,11 +218,11 @@ Public Class GBPlatformLinkJobsTests
         Dim results As New List(Of EnumGBDownPlatformConnectRsp)
         AddHandler mgr.RecDOWN_CONNECT_REQ, Sub(s, mc, r) results.Add(r)
         ConnectAndLogIn(&H1020304UI)
-        Down(supSlave, slaveLink, Frame(&H9001, DW(&H1020305)))
+        Down(supSlave, slaveLink, Frame(&H9001, DWordBytes(&H1020305)))
         Dim rsp As PFrame = Up(supSlave)
         Assert.Equal(&H9002, rsp.MsgId)
         Assert.Equal(New Byte() {1}, rsp.Body)
-        Down(supSlave, slaveLink, Frame(&H9001, DW(&H1020304)))
+        Down(supSlave, slaveLink, Frame(&H9001, DWordBytes(&H1020304)))
         rsp = Up(supSlave)
         Assert.Equal(&H9002, rsp.MsgId)
         Assert.Equal(New Byte() {0}, rsp.Body)
@@ -257,7 +241,7 @@ Public Class GBPlatformLinkJobsTests
         Dim results As New List(Of EnumGBDownPlatformConnectRsp)
         AddHandler mgr.RecDOWN_CONNECT_REQ, Sub(s, mc, r) results.Add(r)
         ConnectAndLogIn(&H8765ABCDUI)
-        Down(supSlave, slaveLink, Frame(&H9001, DW(&H8765ABCDL)))
+        Down(supSlave, slaveLink, Frame(&H9001, DWordBytes(&H8765ABCDL)))
         Assert.Equal(New Byte() {0}, Up(supSlave).Body)
         Assert.Equal({EnumGBDownPlatformConnectRsp.成功}, results.ToArray)
     End Sub
@@ -283,7 +267,7 @@ Public Class GBPlatformLinkJobsTests
         AddHandler mgr.RecDOWN_EXG_MSG_CAR_LOCATION, Sub(s, mc, ex, g) got.Add(g)
         Dim f1 As Byte() = Frame(&H9200, VehBody(&H9202, Gnss(113.65, 34.76)))
         Dim f2 As Byte() = Frame(&H9200, VehBody(&H9202, Gnss(113.5, 34.5)))
-        Down(supSlave, slaveLink, Cat(f1, f2))
+        Down(supSlave, slaveLink, CatBytes(f1, f2))
         Assert.Equal(2, got.Count)
         Dim f3 As Byte() = Frame(&H9200, VehBody(&H9202, Gnss(113.25, 34.25)))
         Down(supSlave, slaveLink, f3.Take(30).ToArray)
@@ -332,7 +316,7 @@ Public Class GBPlatformLinkJobsTests
         Assert.Equal(34.76, sm.MyRecLatitude, 4)
         Assert.Equal(Plate, sm.Vno)
 
-        Down(supSlave, slaveLink, Frame(&H9200, VehBody(&H9203, Cat({2}, Gnss(113.1, 34.1), Gnss(113.2, 34.2)))))
+        Down(supSlave, slaveLink, Frame(&H9200, VehBody(&H9203, CatBytes({2}, Gnss(113.1, 34.1), Gnss(113.2, 34.2)))))
         Assert.Equal(2, hist.Count)
         Assert.Equal(113.2, hist(1).lng, 4)
 
@@ -407,8 +391,8 @@ Public Class GBPlatformLinkJobsTests
 
     Private Shared Function PlatformMsg(ByVal subType As Integer, ByVal objectType As Byte, ByVal infoId As UInteger, ByVal text As String) As Byte()
         Dim t() As Byte = Gbk.GetBytes(text)
-        Dim d() As Byte = Cat({objectType}, Str("410100000001", 12), DW(infoId), DW(t.Length), t)
-        Return Cat(W(subType), DW(d.Length), d)
+        Dim d() As Byte = CatBytes({objectType}, Str("410100000001", 12), DWordBytes(infoId), DWordBytes(t.Length), t)
+        Return CatBytes(WordBytes(subType), DWordBytes(d.Length), d)
     End Function
 
     <Fact>
@@ -430,12 +414,12 @@ Public Class GBPlatformLinkJobsTests
         Assert.Equal(502, infos(0).MyRemotePort)
         Dim ack As PFrame = Up(supMain)
         Assert.Equal(&H1300, ack.MsgId)
-        Assert.Equal(Cat(W(&H1302), DW(4), DW(502)), ack.Body)
+        Assert.Equal(CatBytes(WordBytes(&H1302), DWordBytes(4), DWordBytes(502)), ack.Body)
 
         mgr.Batch_Send_Up_PlatForm_Msg_Post_Query_Ack(mainLink, 501UI, "2", EnumGBUpPlatFormMsgPostQueryACKObjectType.当前连接的下级平台, "410100000001")
         Dim pq As PFrame = Up(supMain)
         Assert.Equal(&H1300, pq.MsgId)
-        Assert.Equal(Cat(W(&H1301), DW(22), {1}, Str("410100000001", 12), DW(501), DW(1), Gbk.GetBytes("2")), pq.Body)
+        Assert.Equal(CatBytes(WordBytes(&H1301), DWordBytes(22), {1}, Str("410100000001", 12), DWordBytes(501), DWordBytes(1), Gbk.GetBytes("2")), pq.Body)
     End Sub
 
     ' --- job 5: alarms ---
@@ -453,7 +437,7 @@ Public Class GBPlatformLinkJobsTests
         AddHandler mgr.RecDown_WARN_MSG_INFORM_TIPS, Sub(s, mc, sm) tips.Add(sm)
         AddHandler mgr.RecDown_WARN_MSG_EXG_INFORM, Sub(s, mc, sm) exg.Add(sm)
         Dim t As Long = ClassLibraryGB.ModulePacket.ConvertDateToUtc(New Date(2026, 12, 15, 17, 0, 0))
-        Dim urgeData() As Byte = Cat({1}, W(1), QW(t), DW(9001), QW(t + 3600), {0}, Str("李四", 16), Str("0371-5555", 20), Str("ls@example.com", 32))
+        Dim urgeData() As Byte = CatBytes({1}, WordBytes(1), QW(t), DWordBytes(9001), QW(t + 3600), {0}, Str("李四", 16), Str("0371-5555", 20), Str("ls@example.com", 32))
         Down(supSlave, slaveLink, Frame(&H9400, VehBody(&H9401, urgeData)))
         Assert.Contains("车牌号：" & Plate & "信息来源", urge.Single.MyRemoteHostIP)
         Assert.Contains("督办ID:9001", urge(0).MyRemoteHostIP)
@@ -461,8 +445,8 @@ Public Class GBPlatformLinkJobsTests
         Assert.Equal(Plate, urgeReq.Vno)
         Assert.Equal("ls@example.com", urgeReq.supervisorEmail)
         Dim tip() As Byte = Gbk.GetBytes("前方拥堵")
-        Down(supSlave, slaveLink, Frame(&H9400, VehBody(&H9402, Cat({1}, W(14), QW(t), DW(tip.Length), tip))))
-        Down(supSlave, slaveLink, Frame(&H9400, VehBody(&H9403, Cat({3}, W(1), QW(t), DW(tip.Length), tip))))
+        Down(supSlave, slaveLink, Frame(&H9400, VehBody(&H9402, CatBytes({1}, WordBytes(14), QW(t), DWordBytes(tip.Length), tip))))
+        Down(supSlave, slaveLink, Frame(&H9400, VehBody(&H9403, CatBytes({3}, WordBytes(1), QW(t), DWordBytes(tip.Length), tip))))
         Assert.Contains("车牌号：" & Plate, tips.Single.MyRemoteHostIP)
         Assert.Contains("报警内容：前方拥堵", tips(0).MyRemoteHostIP)
         Assert.Contains("震动报警", tips(0).MyRemoteHostIP)
@@ -470,11 +454,11 @@ Public Class GBPlatformLinkJobsTests
         Assert.Contains("超速报警", exg(0).MyRemoteHostIP)
 
         mgr.Batch_Send_Up_Warn_Msg_Urge_Todo_ACK(Plate, EnumCarColor.黑色, mainLink, 9001UI, EnumGBUpPlatformWarnMsgUrgeTodoAckResult.已处理完毕)
-        Assert.Equal(Cat(DW(9001), {1}), UpSub(supMain, &H1400, &H1401).SubData)
+        Assert.Equal(CatBytes(DWordBytes(9001), {1}), UpSub(supMain, &H1400, &H1401).SubData)
         mgr.Batch_Send_Up_Warn_Msg_ADPT_INFO(Plate, EnumCarColor.黑色, mainLink, "超速", EnumGBUpPlatformWarnMsgADPTInfoWarnSrc.车载终端, EnumGBAlarm.超速报警, New Date(2026, 12, 15, 17, 0, 0), 77UI)
-        Assert.Equal(Cat({1}, W(1), QW(t), DW(77), DW(4), Gbk.GetBytes("超速")), UpSub(supMain, &H1400, &H1402).SubData)
+        Assert.Equal(CatBytes({1}, WordBytes(1), QW(t), DWordBytes(77), DWordBytes(4), Gbk.GetBytes("超速")), UpSub(supMain, &H1400, &H1402).SubData)
         mgr.Batch_Send_Up_Warn_Msg_ADPT_Todo_INFO(Plate, EnumCarColor.黑色, mainLink, 77UI, EnumGBUpPlatformWarnMsgUrgeTodoAckResult.处理中)
-        Assert.Equal(Cat(DW(77), {0}), UpSub(supMain, &H1400, &H1403).SubData)
+        Assert.Equal(CatBytes(DWordBytes(77), {0}), UpSub(supMain, &H1400, &H1403).SubData)
     End Sub
 
     ' --- job 6: control ---
@@ -484,7 +468,7 @@ Public Class GBPlatformLinkJobsTests
         Dim ctrl As ClassGBPlatformExgMsg = Nothing
         AddHandler mgr.RecDOWN_CTRL_MSG, Sub(s, mc, ex) ctrl = ex
         Dim text() As Byte = Gbk.GetBytes("请靠边停车")
-        Down(supSlave, slaveLink, Frame(&H9500, VehBody(&H9503, Cat(DW(31), {2}, DW(text.Length), text))))
+        Down(supSlave, slaveLink, Frame(&H9500, VehBody(&H9503, CatBytes(DWordBytes(31), {2}, DWordBytes(text.Length), text))))
         Assert.Equal(Plate, ctrl.VehicleNo)
         Assert.Equal(CType(&H9503, GBUpPlatformSubDataType), ctrl.SubDataType)
 
@@ -502,7 +486,7 @@ Public Class GBPlatformLinkJobsTests
         mgr.Batch_Slave_Rec_Down_Ctrl_Msg_Take_Travel_Req({&H8}, slaveLink, cmd)
         Assert.Equal(CType(8, EnumGBTrackRecordControlCmd), cmd)
         Dim em As ClassGBTerminalControl = mgr.Batch_Slave_Rec_Down_Ctrl_Msg_Emergency_Monitoring_Req(
-            Cat(Str("AUTH01", 10), Str("cmnet", 20), Str("user", 49), Str("pass", 22), Str("10.0.0.9", 32), W(7001), W(7002), QW(1765000000L)), slaveLink)
+            CatBytes(Str("AUTH01", 10), Str("cmnet", 20), Str("user", 49), Str("pass", 22), Str("10.0.0.9", 32), WordBytes(7001), WordBytes(7002), QW(1765000000L)), slaveLink)
         Assert.Equal({"AUTH01", "cmnet", "user", "pass", "10.0.0.9"}, {em.监控平台鉴权码, em.拨号点名称, em.拨号用户名, em.拨号密码, em.地址})
         Assert.Equal({7001US, 7002US}, {em.TCP端口, em.UDP端口})
         Assert.Equal(1765000000L, em.连接到指定服务器结束时间)
@@ -512,11 +496,11 @@ Public Class GBPlatformLinkJobsTests
         Dim photo() As Byte = {&HFF, &HD8, &H5B, &HFF, &HD9}
         mgr.Batch_Send_Up_Ctrl_Msg_Take_Photo_ACK(Plate, EnumCarColor.黑色, EnumGBUpPlatformPhotoRspFlag.完成拍照, Gnss(113.65, 34.76), 3, CType(2, EnumResolution), CType(0, EnumGBMultiMediaFormatCode), photo, mainLink)
         Dim ph As Byte() = UpSub(supMain, &H1500, &H1502).SubData
-        Assert.Equal(Cat({1}, Gnss(113.65, 34.76), {3}, DW(5), {2, 0}, photo), ph)
+        Assert.Equal(CatBytes({1}, Gnss(113.65, 34.76), {3}, DWordBytes(5), {2, 0}, photo), ph)
         mgr.Batch_Send_Up_Ctrl_Msg_Text_Info_ACK(Plate, EnumCarColor.黑色, EnumGBUPPlatformCtrlMsgTextInfoACK.下发成功, 31UI, mainLink)
-        Assert.Equal(Cat(DW(31), {0}), UpSub(supMain, &H1500, &H1503).SubData)
+        Assert.Equal(CatBytes(DWordBytes(31), {0}), UpSub(supMain, &H1500, &H1503).SubData)
         mgr.Batch_Send_Up_Ctrl_Msg_TAKE_TRAVEL_ACK(Plate, EnumCarColor.黑色, CType(8, EnumGBTrackRecordControlCmd), "AB", mainLink)
-        Assert.Equal(Cat({8}, DW(2), Gbk.GetBytes("AB")), UpSub(supMain, &H1500, &H1504).SubData)
+        Assert.Equal(CatBytes({8}, DWordBytes(2), Gbk.GetBytes("AB")), UpSub(supMain, &H1500, &H1504).SubData)
         mgr.Batch_Send_Up_Ctrl_Msg__EMERGENCY_MONITORING_ACK(Plate, EnumCarColor.黑色, EnumGBUpPlatformCtrlMsgEmergencyMonitoringACK.无该车辆, mainLink)
         Assert.Equal({CByte(1)}, UpSub(supMain, &H1500, &H1505).SubData)
     End Sub
@@ -536,7 +520,7 @@ Public Class GBPlatformLinkJobsTests
     ' --- job 8: video ---
 
     Private Shared Function RealVideoReq(ByVal code As String) As Byte()
-        Return VehBody(&H9801, Cat({1, 0}, Str(code, 64), Gnss(113.65, 34.76)))
+        Return VehBody(&H9801, CatBytes({1, 0}, Str(code, 64), Gnss(113.65, 34.76)))
     End Function
 
     Private Function FireDailyCode() As String
@@ -570,25 +554,25 @@ Public Class GBPlatformLinkJobsTests
         Down(supSlave, slaveLink, Frame(&H9800, RealVideoReq("")))
         Assert.Equal(1, starts.Count)
         Dim ok As PFrame = UpSub(supMain, &H1800, &H1801)
-        Assert.Equal(Cat({0}, Str("127.0.0.1", 32), W(7000)), ok.SubData)
+        Assert.Equal(CatBytes({0}, Str("127.0.0.1", 32), WordBytes(7000)), ok.SubData)
 
         Dim req As New ClassGBVideoResourcesListFormatReq With {.logicalChannelID = 2, .startTime = New Date(2026, 12, 15, 8, 0, 0), .endTime = New Date(2026, 12, 15, 9, 0, 0)}
-        Down(supSlave, slaveLink, Frame(&H9900, VehBody(&H9902, Cat(req.ToBytesUtc, Str("", 64)))))
+        Down(supSlave, slaveLink, Frame(&H9900, VehBody(&H9902, CatBytes(req.ToBytesUtc, Str("", 64)))))
         Assert.Equal(New Date(2026, 12, 15, 9, 0, 0), lists.Single.endTime)
         Dim la As PFrame = UpSub(supMain, &H1900, &H1902)
-        Assert.Equal(Cat({0}, DW(0)), la.SubData)
+        Assert.Equal(CatBytes({0}, DWordBytes(0)), la.SubData)
 
-        Dim pb() As Byte = Cat({3, 0, 0, 0}, QW(ClassLibraryGB.ModulePacket.ConvertDateToUtc(New Date(2026, 12, 15, 8, 0, 0))), QW(0))
-        Down(supSlave, slaveLink, Frame(&H9A00, VehBody(&H9A01, Cat(pb, Str("", 64)))))
+        Dim pb() As Byte = CatBytes({3, 0, 0, 0}, QW(ClassLibraryGB.ModulePacket.ConvertDateToUtc(New Date(2026, 12, 15, 8, 0, 0))), QW(0))
+        Down(supSlave, slaveLink, Frame(&H9A00, VehBody(&H9A01, CatBytes(pb, Str("", 64)))))
         Assert.Equal(3, playbacks.Single.logicalChannelID)
         Assert.Equal(New Date(2026, 12, 15, 8, 0, 0), playbacks(0).startTime)
         Dim pa As PFrame = UpSub(supMain, &H1A00, &H1A01)
-        Assert.Equal(Cat(Str("127.0.0.1", 32), W(7000), {0}), pa.SubData)
+        Assert.Equal(CatBytes(Str("127.0.0.1", 32), WordBytes(7000), {0}), pa.SubData)
 
         Dim ret As New ClassGBVideoResourcesListFormatRet With {.logicalChannelID = 4, .fileSize = 1048576UI}
-        Down(supSlave, slaveLink, Frame(&H9B00, VehBody(&H9B01, Cat(ret.ToBytesUtc, Str("", 64)))))
+        Down(supSlave, slaveLink, Frame(&H9B00, VehBody(&H9B01, CatBytes(ret.ToBytesUtc, Str("", 64)))))
         Assert.Equal(1048576UI, CType(downloads.Single, ClassGBVideoResourcesListFormatRet).fileSize)
-        Down(supSlave, slaveLink, Frame(&H9B00, VehBody(&H9B02, Cat({0}, W(12)))))
+        Down(supSlave, slaveLink, Frame(&H9B00, VehBody(&H9B02, CatBytes({0}, WordBytes(12)))))
         Assert.Equal({12US}, endAcks)
 
         Down(supSlave, slaveLink, True, Frame(&H9800, RealVideoReq("")))
@@ -662,7 +646,7 @@ Public Class GBPlatformLinkJobsTests
         Assert.Equal({0, 0, 0, 9, 1, 44, 1}, dt.ToBytes.Select(Function(b) CInt(b)))
         Assert.Equal({1, 4, 0, 0, 1, 44}, New ClassExtPositionInfoMsg(CType(1, EnumGBExtInfoIDEnum), 4, 300).ToBytes.Select(Function(b) CInt(b)))
 
-        Dim item() As Byte = Cat({0, 2, 1}, DW(1), DW(3), DW(34760000), DW(113650000), W(100), W(600), W(90), {&H26, &H12, &H15, &H17, &H30, 5})
+        Dim item() As Byte = CatBytes({0, 2, 1}, DWordBytes(1), DWordBytes(3), DWordBytes(34760000), DWordBytes(113650000), WordBytes(100), WordBytes(600), WordBytes(90), {&H26, &H12, &H15, &H17, &H30, 5})
         Dim mm As New ClassGBMultiMediaSearchAckBasic
         Assert.True(mm.FromBytes(item, 0, "13900000001", False))
         Assert.Equal(31, item.Length)

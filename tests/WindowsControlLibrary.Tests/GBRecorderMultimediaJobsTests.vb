@@ -26,24 +26,12 @@ Public Class GBRecorderMultimediaJobsTests
         listener.Stop()
     End Sub
 
-    Private Shared Function Cat(ParamArray parts()() As Byte) As Byte()
-        Dim r As New List(Of Byte)
-        For Each p In parts
-            r.AddRange(p)
-        Next
-        Return r.ToArray
-    End Function
-
     Private Shared Function Xor8(ByVal b As IEnumerable(Of Byte)) As Byte
         Dim x As Byte = 0
         For Each v In b
             x = x Xor v
         Next
         Return x
-    End Function
-
-    Private Shared Function Bcd(ByVal s As String) As Byte()
-        Return Enumerable.Range(0, s.Length \ 2).Select(Function(i) Convert.ToByte(s.Substring(2 * i, 2), 16)).ToArray
     End Function
 
     ' Reads one 7E frame from the terminal's socket, unescapes it and checks the checksum; returns msg id, sim and body.
@@ -72,8 +60,8 @@ Public Class GBRecorderMultimediaJobsTests
     End Function
 
     Private Shared Function RecorderFrame(ByVal head As Byte(), ByVal cmd As Byte, ByVal data As Byte(), Optional ByVal bad As Boolean = False) As Byte()
-        Dim f As Byte() = Cat(head, {cmd, CByte(data.Length >> 8), CByte(data.Length And &HFF), 0}, data)
-        Return Cat(f, {If(bad, CByte(Xor8(f) Xor 1), Xor8(f))})
+        Dim f As Byte() = CatBytes(head, {cmd, CByte(data.Length >> 8), CByte(data.Length And &HFF), 0}, data)
+        Return CatBytes(f, {If(bad, CByte(Xor8(f) Xor 1), Xor8(f))})
     End Function
 
     <Fact>
@@ -83,8 +71,8 @@ Public Class GBRecorderMultimediaJobsTests
         tm.UpDateVehicle(Sim, itcp, EnumIsValideGps.有定位, EnumTerminalLoginMode.普通通知, "113.65", "34.76")
         Dim mc As New ClassGBMsgContent With {.SimCard = Sim, .TITCP = itcp}
         Dim crc As New ClassCrcSendByte(20)
-        Dim vin As Byte() = Cat(Gbk.GetBytes("LSVAA4180E2000001"), Gbk.GetBytes("豫A12345"), New Byte(3) {}, Gbk.GetBytes("小型汽车"), New Byte(3) {})
-        Dim driver As Byte() = Cat({0, 4, &HD2}, Gbk.GetBytes("410100198001011234"))
+        Dim vin As Byte() = CatBytes(Gbk.GetBytes("LSVAA4180E2000001"), Gbk.GetBytes("豫A12345"), New Byte(3) {}, Gbk.GetBytes("小型汽车"), New Byte(3) {})
+        Dim driver As Byte() = CatBytes({0, 4, &HD2}, Gbk.GetBytes("410100198001011234"))
         Dim expected As New List(Of Tuple(Of Integer, Byte()))
         For Each viaTid In {True, False}
             Dim before As Date = Now.AddSeconds(-1)
@@ -98,11 +86,11 @@ Public Class GBRecorderMultimediaJobsTests
             Assert.Equal(Xor8(f.Item3.Skip(1).Take(12)), f.Item3(13))
 
             If viaTid Then rm.CmdTrackRecordGatherUpdata(Sim, tm, crc, 3600) Else rm.CmdTrackRecordGatherUpdata(mc, crc, 3600)
-            expected.Add(Tuple.Create(&H8701, Cat({&HC3}, RecorderFrame({&HAA, &H75}, &HC3, {0, &HE, &H10}))))
+            expected.Add(Tuple.Create(&H8701, CatBytes({&HC3}, RecorderFrame({&HAA, &H75}, &HC3, {0, &HE, &H10}))))
             If viaTid Then rm.CmdTrackRecordGatherUpdata(Sim, tm, crc, "LSVAA4180E2000001", "豫A12345", "小型汽车") Else rm.CmdTrackRecordGatherUpdata(mc, crc, "LSVAA4180E2000001", "豫A12345", "小型汽车")
-            expected.Add(Tuple.Create(&H8701, Cat({&H82}, RecorderFrame({&HAA, &H75}, &H82, vin))))
+            expected.Add(Tuple.Create(&H8701, CatBytes({&H82}, RecorderFrame({&HAA, &H75}, &H82, vin))))
             If viaTid Then rm.CmdTrackRecordGatherUpdata(Sim, tm, crc, "1234", "410100198001011234") Else rm.CmdTrackRecordGatherUpdata(mc, crc, "1234", "410100198001011234")
-            expected.Add(Tuple.Create(&H8701, Cat({&H81}, RecorderFrame({&HAA, &H75}, &H81, driver))))
+            expected.Add(Tuple.Create(&H8701, CatBytes({&H81}, RecorderFrame({&HAA, &H75}, &H81, driver))))
             If viaTid Then rm.CmdTrackRecordGatherUpdata(Sim, tm, crc, CType(5, EnumGBTrackRecordControlCmd)) Else rm.CmdTrackRecordGatherUpdata(mc, crc, CType(5, EnumGBTrackRecordControlCmd))
             expected.Add(Tuple.Create(&H8700, New Byte() {5}))
             For Each e In expected
@@ -118,11 +106,11 @@ Public Class GBRecorderMultimediaJobsTests
     <Fact>
     Public Sub RecorderUpload_SplitsFramesAndRecordParsersReadGBT19056Records()
         Dim speeds As Byte() = Enumerable.Range(1, 60).Select(Function(v) CByte(v)).ToArray
-        Dim good1 As Byte() = RecorderFrame({&H55, &H7A}, 5, Cat(Bcd("2612150800"), speeds))
-        Dim bad As Byte() = RecorderFrame({&H55, &H7A}, 2, Bcd("261215083000"), True)
-        Dim good2 As Byte() = RecorderFrame({&H55, &H7A}, 2, Bcd("261215083000"))
+        Dim good1 As Byte() = RecorderFrame({&H55, &H7A}, 5, CatBytes(BcdBytes("2612150800"), speeds))
+        Dim bad As Byte() = RecorderFrame({&H55, &H7A}, 2, BcdBytes("261215083000"), True)
+        Dim good2 As Byte() = RecorderFrame({&H55, &H7A}, 2, BcdBytes("261215083000"))
         Dim up As New ClassTrackRecorderGatherDataUpload
-        Assert.True(up.FromBytes(Cat({0, 9, 5}, {1, 2}, good1, bad, good2)))
+        Assert.True(up.FromBytes(CatBytes({0, 9, 5}, {1, 2}, good1, bad, good2)))
         Assert.Equal(Of UShort)(9, up.AckSerialNo)
         Assert.Equal(5, CInt(up.Cmd))
         Dim rm As New ClassTrackRecorderManager
@@ -133,17 +121,17 @@ Public Class GBRecorderMultimediaJobsTests
         Assert.Equal({"ok 5 72", "bad 2 13", "ok 2 13"}, got.ToArray)
         Assert.False(New ClassTrackRecorderGatherDataUpload().FromBytes({0, 1}))
 
-        Dim blocks = rm.CmdGetTrackRecorderSpeedBlock(Cat(Bcd("2612150800"), speeds, Bcd("2612150900"), speeds, {1, 2}))
+        Dim blocks = rm.CmdGetTrackRecorderSpeedBlock(CatBytes(BcdBytes("2612150800"), speeds, BcdBytes("2612150900"), speeds, {1, 2}))
         Assert.Equal(2, blocks.Count)
         Assert.Equal(New Date(2026, 12, 15, 9, 0, 0), blocks(1).StartTime)
         Assert.Equal(speeds, blocks(1).Speeds.ToArray)
-        Dim over = rm.CmdGetTrackRecorderSingleDriverOverTime(Cat(Gbk.GetBytes("410100198001011234"), Bcd("2612150800"), Bcd("2612151215")))
+        Dim over = rm.CmdGetTrackRecorderSingleDriverOverTime(CatBytes(Gbk.GetBytes("410100198001011234"), BcdBytes("2612150800"), BcdBytes("2612151215")))
         Assert.Equal("410100198001011234 261215080000 261215121500", String.Join(";", over.Select(Function(o) $"{o.DriverID} {o.StartTime:yyMMddHHmmss} {o.EndTime:yyMMddHHmmss}")))
-        Dim miles = rm.CmdGetTrackRecorderMileData(Cat({0, 4, &HD2}, Bcd("2612150800")))
+        Dim miles = rm.CmdGetTrackRecorderMileData(CatBytes({0, 4, &HD2}, BcdBytes("2612150800")))
         Assert.Equal(123.4F, miles.Single.Mile)
         Assert.Equal(3600, rm.CmdGetTrackRecorderVehicleSpecification({0, &HE, &H10}))
         Dim issue As New ClassTrackRecorderIssueDataBlock
-        Assert.True(issue.FromBytes(Cat(Bcd("261215083059"), {60, &H80, 55, 0})))
+        Assert.True(issue.FromBytes(CatBytes(BcdBytes("261215083059"), {60, &H80, 55, 0})))
         Assert.Equal(New Date(2026, 12, 15, 8, 30, 59), issue.StopTime)
         Assert.Equal("60 启用;55 禁用", String.Join(";", issue.SpeedAndStatus.Select(Function(s) $"{s.Speed} {s.Status.ZhiDongXinHao}")))
     End Sub
@@ -179,17 +167,17 @@ Public Class GBRecorderMultimediaJobsTests
     Public Sub PositionReport_NestedF3AndNumberedItemsAreReadOnce()
         Dim head As Byte() = Header(New ClassGBExtPositionInfo).ToBytes
         Dim DW = Function(v As Integer) New Byte() {CByte((v >> 24) And &HFF), CByte((v >> 16) And &HFF), CByte((v >> 8) And &HFF), CByte(v And &HFF)}
-        Dim nested As Byte() = Cat({&H83, 4}, DW(1000), {&H90, 2, 1, 2})
-        Dim load As Byte() = Cat(DW(1), DW(321), DW(15), DW(0), DW(9))
-        Dim level As Byte() = Cat(DW(2), DW(1234), DW(0), DW(0), DW(0), DW(253), DW(0), DW(0))
-        Dim q = Parse(Cat(head, {&H80, CByte(nested.Length)}, nested, {&HF3, 2, 1, CByte(load.Length)}, load, {7, CByte(level.Length)}, level, {&H85, 2, 0, 60}))
+        Dim nested As Byte() = CatBytes({&H83, 4}, DWordBytes(1000), {&H90, 2, 1, 2})
+        Dim load As Byte() = CatBytes(DWordBytes(1), DWordBytes(321), DWordBytes(15), DWordBytes(0), DWordBytes(9))
+        Dim level As Byte() = CatBytes(DWordBytes(2), DWordBytes(1234), DWordBytes(0), DWordBytes(0), DWordBytes(0), DWordBytes(253), DWordBytes(0), DWordBytes(0))
+        Dim q = Parse(CatBytes(head, {&H80, CByte(nested.Length)}, nested, {&HF3, 2, 1, CByte(load.Length)}, load, {7, CByte(level.Length)}, level, {&H85, 2, 0, 60}))
         Assert.Equal("1000 60 123", $"{q.vMile} {q.VSpeed} {q.VOil}")
         Assert.Equal({CType(1, EnumGBAlarm), CType(2, EnumGBAlarm)}, q.extAlertList.ToArray)
         Assert.Equal("1 1 1500 321", String.Join(";", q.weightF3.Select(Function(w) $"{w.sensorId} {CInt(w.loadStatus)} {w.weight} {w.ad}")))
 
-        q = Parse(Cat(head, {&H11, 5, 1}, DW(5), {&H12, 6, 2}, DW(6), {0}, {&H13, 7}, DW(7), {0, 30, 0},
-                      {&H14, 4}, DW(&H20), {&H15, 4}, DW(5), {&H16, 4}, DW(2), {&H17, 2, 0, 1},
-                      {&H18, 3, 0, 5, 2}, {&HB0, 4}, DW(123456), {&HE4, 5, 1, 20, 30, 40, 50}))
+        q = Parse(CatBytes(head, {&H11, 5, 1}, DWordBytes(5), {&H12, 6, 2}, DWordBytes(6), {0}, {&H13, 7}, DWordBytes(7), {0, 30, 0},
+                      {&H14, 4}, DWordBytes(&H20), {&H15, 4}, DWordBytes(5), {&H16, 4}, DWordBytes(2), {&H17, 2, 0, 1},
+                      {&H18, 3, 0, 5, 2}, {&HB0, 4}, DWordBytes(123456), {&HE4, 5, 1, 20, 30, 40, 50}))
         Assert.Equal("1,5 2,0,6 30,7,0", $"{q.OverSpeedExtendInfo} {q.RegionRoadAlert} {q.RoadDriveTimeAlert}")
         Assert.Equal(EnumGBIsBitAlert.是, q.videoAlert.异常驾驶行为报警)
         Assert.Equal("第1 3 通道产生视频信号丢失报警", q.videoLostAlert)
@@ -208,20 +196,20 @@ Public Class GBRecorderMultimediaJobsTests
         tpm.AddParameterControlEquipment(EnumGBTerminalParameterID.设置外加热设备参数, True, 10, 40, 5)
         tpm.AddParameterZhenDong(EnumGBTerminalParameterID.设置震动报警阀值, 1.5, -1.5, 2, 0.5, 0.25, -0.5)
         Dim sent As Byte() = CType(tpm.GetTerminalParameterForSend(Sim, Nothing), Byte())
-        Dim items As Byte() = Cat({0, 0, 0, 1, 4, 0, 0, 0, 30}, {0, 0, 0, &H13, 9}, Gbk.GetBytes("127.0.0.1"), {0, 0, 0, &H31, 2, 1, &HF4}, {0, 0, 0, &H84, 1, 3},
+        Dim items As Byte() = CatBytes({0, 0, 0, 1, 4, 0, 0, 0, 30}, {0, 0, 0, &H13, 9}, Gbk.GetBytes("127.0.0.1"), {0, 0, 0, &H31, 2, 1, &HF4}, {0, 0, 0, &H84, 1, 3},
                                   {0, 0, 0, &H20, 4, 0, 0, 0, 1}, {0, 0, 0, &H7A, 4, 0, 0, 0, 1}, {0, 0, &HF0, 0, 4, 1, 10, 40, 5},
                                   {0, 0, &HF0, 1, 12, 0, &H80, 0, &H40, 8, &H80, 1, &H80, 9, &H80, 2, 0})
-        Assert.Equal(Cat({8}, items), sent)
+        Assert.Equal(CatBytes({8}, items), sent)
 
         Dim crc As New ClassCrcSendByte(10)
         crc.Add({1}, Nothing, EnumGBMsgDefine.查询终端参数, 41)
         crc.Add({2}, Nothing, EnumGBMsgDefine.查询终端参数, 42)
-        Dim got = tpm.QueryTerminalParameterACK(New ClassGBMsgContent With {.Msgbody = Cat({0, 41, 8}, items)}, crc)
+        Dim got = tpm.QueryTerminalParameterACK(New ClassGBMsgContent With {.Msgbody = CatBytes({0, 41, 8}, items)}, crc)
         Assert.Equal(1, crc.GetCrcListCount)
         Assert.Equal({"心跳发送间隔,30秒", "主服务器地址,127.0.0.1", "电子围栏半径,500m", "车辆颜色,黑色", "位置汇报策略," & [Enum].GetName(GetType(EnumGBPositonUpType), 1),
                       "视频相关报警屏蔽字,1", "设置外加热设备参数,外设开关状态:1 加热时长:10 温度上限:40 温度下限:5", "设置震动报警阀值,警戒值 X轴:128 Y轴:64 Z轴:-128 报警值 X轴:384 Y轴:-384 Z轴:512 "},
                      got.Select(Function(t) t.GetIDStr(t.ParameterID, CType(t.ParameterValue, Byte()), items)).ToArray)
-        Dim cut = tpm.QueryTerminalParameterACK(New ClassGBMsgContent With {.Msgbody = Cat({0, 42, 2}, items.Take(9 + 7).ToArray)}, crc)
+        Dim cut = tpm.QueryTerminalParameterACK(New ClassGBMsgContent With {.Msgbody = CatBytes({0, 42, 2}, items.Take(9 + 7).ToArray)}, crc)
         Assert.Equal({"心跳发送间隔"}, cut.Select(Function(t) t.ParameterID.ToString).ToArray)
         Assert.Equal(0, crc.GetCrcListCount)
 
@@ -234,7 +222,7 @@ Public Class GBRecorderMultimediaJobsTests
         Assert.Equal(21 + 21, sent.Length)
     End Sub
     Private Shared Function Pos28(ByVal lat As Integer, ByVal time As String) As Byte()
-        Return Cat({0, 0, 0, 0, 0, 0, 0, 3}, {CByte(lat >> 24), CByte((lat >> 16) And &HFF), CByte((lat >> 8) And &HFF), CByte(lat And &HFF)}, {6, &HC6, &H3A, &H50, 0, 9, 0, 40, 0, 90}, Bcd(time))
+        Return CatBytes({0, 0, 0, 0, 0, 0, 0, 3}, {CByte(lat >> 24), CByte((lat >> 16) And &HFF), CByte((lat >> 8) And &HFF), CByte(lat And &HFF)}, {6, &HC6, &H3A, &H50, 0, 9, 0, 40, 0, 90}, BcdBytes(time))
     End Function
 
     <Fact>
@@ -248,10 +236,10 @@ Public Class GBRecorderMultimediaJobsTests
         Dim up = Sub(sim As String, total As Integer, no As Integer, body As Byte())
                      mm.BatchMuitmediaDataUpload(body, New ClassGBMsgContent With {.MsgID = EnumGBMsgDefine.多媒体数据上传, .SimCard = sim, .IsSplit = EnumGBIsPacketSplit.长消息需分包, .SubPacketTotal = total, .SubPacketSerialNo = no}, False)
                  End Sub
-        Dim first As Byte() = Cat({1, 2, 3, 4, 0, 0, 1, 2}, Pos28(34760000, "261215083000"), {&HFF, &HD8, 1, 2})
+        Dim first As Byte() = CatBytes({1, 2, 3, 4, 0, 0, 1, 2}, Pos28(34760000, "261215083000"), {&HFF, &HD8, 1, 2})
         up("013900000001", 3, 2, {9, 9})
         up("013900000001", 3, 1, first)
-        up("013900000002", 2, 1, Cat({0, 0, 0, 7, 0, 0, 0, 1}, Pos28(1, "261215083000"), {&HFF, &HD8}))
+        up("013900000002", 2, 1, CatBytes({0, 0, 0, 7, 0, 0, 0, 1}, Pos28(1, "261215083000"), {&HFF, &HD8}))
         up("013900000001", 3, 3, {5, &HFF, &HD9})
         up("013900000001", 3, 3, {5, &HFF, &HD9})
         up("013900000001", 3, 2, {3, 4})
@@ -265,7 +253,7 @@ Public Class GBRecorderMultimediaJobsTests
         Dim shot As New ClassMultiMediaTakePhoto With {.ChannelID = 1, .TakeCmd = 3, .TakeInterval = 10, .SaveFlag = EnumSaveFlag.保存, .Resolution = EnumResolution._640x480, .Quality = 5, .Brightness = 128, .Contrast = 64, .Saturateness = 32, .Chroma = 16}
         Assert.Equal(New Byte() {1, 0, 3, 0, 10, 1, 2, 5, 128, 64, 32, 16}, CType(shot.ToBytes, Byte()))
         Dim search As New ClassMultiMediaSearchACk
-        search.CmdBatchMultiMediaSearchACK(Cat({0, 9, 0, 2}, {0, 1, 4}, Pos28(11, "261215080000"), {1, 2, 1}, Pos28(22, "261215090000")), Sim, False)
+        search.CmdBatchMultiMediaSearchACK(CatBytes({0, 9, 0, 2}, {0, 1, 4}, Pos28(11, "261215080000"), {1, 2, 1}, Pos28(22, "261215090000")), Sim, False)
         Assert.Equal(Of UShort)(9, search.AckSerialNo)
         Assert.Equal({"图片 1 门开拍照 11 261215080000", "音频 2 定时动作 22 261215090000"}, search.SearchList.Select(Function(m) $"{m.MultiMediaType} {m.ChannelID} {m.ActionType} {m.Position.Lat} {m.Position.DateBCD}").ToArray)
     End Sub
