@@ -125,8 +125,6 @@ Public Module ModuleFuctions
     End Function
 
     Public Function isStrDbNullReturnEmpty(ByVal record As Object, ByVal name As String) As String
-        Dim v As Object = GetDbValue(record, name)
-        If v Is Nothing Then Return String.Empty
-        Return CStr(v)
+        Return isStrDbNull(record, name)
     End Function
 End Module

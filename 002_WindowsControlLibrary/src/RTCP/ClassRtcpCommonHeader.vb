@@ -86,6 +86,32 @@ Public Class ClassRtcpSdesItem
 	Public Property itemLen As Integer
 	Public Property content As String = ""
 
+	''' <summary>
+	''' Reads count SDES chunks from index on: each an SSRC (kept in ssrc), then items up to an END
+	''' byte, padded to 32 bits; an item is a type byte, a length byte, then up to 255 content bytes.
+	''' </summary>
+	Public Shared Function ReadChunks(data As Byte(), ByRef index As Integer, count As Integer, ByRef ssrc As Integer) As List(Of ClassRtcpSdesItem)
+		Dim itemList As New List(Of ClassRtcpSdesItem)
+		For i1 As Integer = 0 To count - 1
+			ssrc = ModulePacket.GetInt32FromByteArray(data, index)
+			index += 4
+			Do While data(index) <> IANA_RTCP_SDES.RTCP_SDES_END
+				Dim sdesItem As New ClassRtcpSdesItem
+				With sdesItem
+					.itemType = CType(data(index), IANA_RTCP_SDES)
+					index += 1
+					.itemLen = data(index)
+					index += 1
+					.content = System.Text.Encoding.UTF8.GetString(data, index, .itemLen)
+					index += .itemLen
+				End With
+				itemList.Add(sdesItem)
+			Loop
+			index = (index \ 4 + 1) * 4
+		Next
+		Return itemList
+	End Function
+
 	Public Overrides Function ToString() As String
 		Dim tmp = Me
 		Dim re = String.Format("itemType:{0},itemLen:{1},content:{2}", tmp.itemType, tmp.itemLen, tmp.content)
@@ -236,27 +262,7 @@ Public Class ClassRtcpManager
                     Console.WriteLine(String.Format("rec RR ,ssrc:{0}, rtcpBasic.rc:{1},reportList:{2}", ssrc, rtcpBasic.rc, sb.ToString()))
                 Case IANA_RTCP_TYPE.RTCP_SDES
                     Dim ssrc As Integer
-                    Dim itemList As New List(Of ClassRtcpSdesItem)
-                    ' rc is the number of chunks: an SSRC, then items up to an END byte, padded to
-                    ' 32 bits; each item is a type byte, a length byte, then up to 255 content bytes.
-                    For i1 As Integer = 0 To rtcpBasic.rc - 1
-                        ssrc = ModulePacket.GetInt32FromByteArray(recDataByte, dataIndex)
-                        dataIndex += 4
-                        Do While recDataByte(dataIndex) <> IANA_RTCP_SDES.RTCP_SDES_END
-                            Dim sdesItem As New ClassRtcpSdesItem
-                            With sdesItem
-                                .itemType = CType(recDataByte(dataIndex), IANA_RTCP_SDES)
-                                dataIndex += 1
-                                .itemLen = recDataByte(dataIndex)
-                                dataIndex += 1
-                                .content = System.Text.Encoding.UTF8.GetString(recDataByte, dataIndex, .itemLen)
-                                dataIndex += .itemLen
-
-                            End With
-                            itemList.Add(sdesItem)
-                        Loop
-                        dataIndex = (dataIndex \ 4 + 1) * 4
-                    Next
+                    Dim itemList As List(Of ClassRtcpSdesItem) = ClassRtcpSdesItem.ReadChunks(recDataByte, dataIndex, rtcpBasic.rc, ssrc)
                     Dim sb As New System.Text.StringBuilder()
                     For Each nn In itemList
                         sb.AppendFormat(nn.ToString)
@@ -377,25 +383,7 @@ Public Class ClassRtcpGBManager
 					Console.WriteLine(String.Format("rec RR ,ssrc:{0}, rtcpBasic.rc:{1},reportList:{2}", ssrc, rtcpBasic.rc, sb.ToString()))
 				Case IANA_RTCP_TYPE.RTCP_SDES
 					Dim ssrc As Integer
-					Dim itemList As New List(Of ClassRtcpSdesItem)
-					For i1 As Integer = 0 To rtcpBasic.rc - 1
-						ssrc = ModulePacket.GetInt32FromByteArray(recDataByte, dataIndex)
-						dataIndex += 4
-						Do While recDataByte(dataIndex) <> IANA_RTCP_SDES.RTCP_SDES_END
-							Dim sdesItem As New ClassRtcpSdesItem
-							With sdesItem
-								.itemType = CType(recDataByte(dataIndex), IANA_RTCP_SDES)
-								dataIndex += 1
-								.itemLen = recDataByte(dataIndex)
-								dataIndex += 1
-								.content = System.Text.Encoding.UTF8.GetString(recDataByte, dataIndex, .itemLen)
-								dataIndex += .itemLen
-
-							End With
-							itemList.Add(sdesItem)
-						Loop
-						dataIndex = (dataIndex \ 4 + 1) * 4
-					Next
+					Dim itemList As List(Of ClassRtcpSdesItem) = ClassRtcpSdesItem.ReadChunks(recDataByte, dataIndex, rtcpBasic.rc, ssrc)
 					Dim sb As New System.Text.StringBuilder()
 					For Each nn In itemList
 						sb.AppendFormat(nn.ToString)
