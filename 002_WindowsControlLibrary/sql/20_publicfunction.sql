@@ -22,8 +22,8 @@ CREATE TABLE PlanetData (
     CutElectricity bit NULL,
     LowerVoltage bit NULL,
     ConnectedElectricity bit NULL,
-    LoadedOn bit NULL,
-    PowerOn bit NULL,
+    LoadedOn tinyint NULL,
+    PowerOn tinyint NULL,
     temp real NULL,
     altitude smallint NULL,
     voltage real NULL
@@ -51,8 +51,8 @@ CREATE PROCEDURE writePlanetData
     @CutElectricity bit,
     @LowerVoltage bit,
     @ConnectedElectricity bit,
-    @LoadedOn bit,
-    @PowerOn bit,
+    @LoadedOn tinyint,
+    @PowerOn tinyint,
     @temp real,
     @altitude smallint,
     @voltage real

@@ -4,7 +4,7 @@ Public Class ClassSendMsg
     Public Property MyTerminalID As String = ""
     Public Property MyProtocolNo As AckInfo = AckInfo.None
     Public Property MyRemoteHostIP As String = ""
-    Public Property MyRemotePort As Integer
+    Public Property MyRemotePort As Long
     Public Property MyRecDate As Date = Now
     Public Property MyRecLongtitude As Double
     Public Property MyRecLatitude As Double

@@ -106,6 +106,17 @@ Public Class ControlsTests
             End Sub)
     End Sub
 
+    <Fact>
+    Public Sub GradientTablePanelAndForm_PaintTheirBackground()
+        For Each c As Control In {New MyControls.YTableLayoutPanel, New MyControls.YWinForm}
+            c.Size = New Drawing.Size(120, 80)
+            Using bmp As New Drawing.Bitmap(120, 80)
+                c.DrawToBitmap(bmp, New Drawing.Rectangle(0, 0, 120, 80))
+            End Using
+            c.Dispose()
+        Next
+    End Sub
+
     Private Shared Function Vehicle(ByVal tid As String, ByVal vno As String, ByVal group As Integer, ByVal vsn As Integer) As ClassVehicleInfo
         Return New ClassVehicleInfo With {.TId = tid, .VehicleNO = vno, .GroupID = group, .Vsn = vsn}
     End Function

@@ -70,6 +70,22 @@ Public Class DatabaseJobsTests
     End Sub
 
     <Fact>
+    Public Sub InsertPlanetData_AccAndLoadStatesReadBackAsThemselves()
+        Using conn = db.Open()
+            Using cmd As New SqlCommand("INSERT INTO Vehicle (TerminalID, SimNO, VehicleNO) VALUES (N'T0009', N'13900000009', N'浙A90009')", conn)
+                cmd.ExecuteNonQuery()
+            End Using
+            Dim vsn As Integer
+            Using cmd As New SqlCommand("SELECT VehicleSN FROM Vehicle WHERE TerminalID = N'T0009'", conn)
+                vsn = CInt(cmd.ExecuteScalar)
+            End Using
+            InsertPlanetData(vsn, New ClassSendMsg With {.MyRecLongtitude = 120.3, .MyRecLatitude = 30.1, .IsPowerOn = EnumIsPowerOn.未知, .IsLoadOn = EnumLoadOnState.重车}, conn)
+            Dim back As ClassSendMsg = New ClassPlanetDataManager().GetLastPlanetDataByVehicleSn(vsn, conn, Now, "", False)
+            Assert.Equal({"未知", "重车"}, {back.IsPowerOn.ToString, back.IsLoadOn.ToString})
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub GetBestRoad_RanksMoreThanSixteenRoutesOfTripHistory()
         Dim m As New ClassHistoryRoadInfoManager
         Using conn = db.Open()

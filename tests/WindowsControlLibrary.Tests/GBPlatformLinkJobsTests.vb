@@ -381,10 +381,15 @@ Public Class GBPlatformLinkJobsTests
         mgr.Batch_Send_UP_EXG_MSG_APPLY_HisGnssdata_Req(Plate, EnumCarColor.黑色, mainLink, New Date(2026, 12, 15, 8, 0, 0), New Date(2026, 12, 15, 9, 0, 0))
         Dim ap As Byte() = UpSub(supMain, &H1200, &H1209).SubData
         Assert.Equal(3600L, ClassLibraryGB.ModulePacket.GetLongFromByte(ap, 8) - ClassLibraryGB.ModulePacket.GetLongFromByte(ap, 0))
-        mgr.Batch_Send_UP_EXG_MSG_TAKE_EWAYBILL_ACK(Plate, EnumCarColor.黑色, mainLink, "{""no"":1}")
+    End Sub
+
+    <Fact>
+    Public Sub Positions_AChineseEwaybillIsSentWithItsByteLength()
+        mgr.Batch_Send_UP_EXG_MSG_TAKE_EWAYBILL_ACK(Plate, EnumCarColor.黑色, mainLink, "{""货"":""水泥30吨""}")
         Dim wb As Byte() = UpSub(supMain, &H1200, &H120B).SubData
-        Assert.Equal(8UI, DWv(wb, 0))
-        Assert.Equal("{""no"":1}", Gbk.GetString(wb, 4, 8))
+        Assert.Equal(17UI, DWv(wb, 0))
+        Assert.Equal(21, wb.Length)
+        Assert.Equal("{""货"":""水泥30吨""}", Gbk.GetString(wb, 4, 17))
     End Sub
 
     ' --- job 4: platform messages ---
@@ -420,6 +425,24 @@ Public Class GBPlatformLinkJobsTests
         Dim pq As PFrame = Up(supMain)
         Assert.Equal(&H1300, pq.MsgId)
         Assert.Equal(CatBytes(WordBytes(&H1301), DWordBytes(22), {1}, Str("410100000001", 12), DWordBytes(501), DWordBytes(1), Gbk.GetBytes("2")), pq.Body)
+    End Sub
+
+    <Fact>
+    Public Sub PlatformMsg_IdsFrom0x80000000RaiseTheirEventsAndAreAckedWithThem()
+        Dim got As New List(Of ClassSendMsg)
+        AddHandler mgr.RecDOWN_PLATFORM_MSG_POST_QUERY_REQ, Sub(s, mc, sm, pm) got.Add(sm)
+        AddHandler mgr.RecDOWN_PLATFORM_MSG_INFO_REQ, Sub(s, mc, sm) got.Add(sm)
+        AddHandler mgr.RecDown_WARN_MSG_URGE_TODO_REQ, Sub(s, mc, sm, r) got.Add(sm)
+        Down(supSlave, slaveLink, Frame(&H9300, PlatformMsg(&H9301, 1, &H80000201UI, "查岗")))
+        Down(supSlave, slaveLink, Frame(&H9300, PlatformMsg(&H9302, 2, &HFFFFFFF0UI, "通知")))
+        Assert.Equal(CatBytes(WordBytes(&H1302), DWordBytes(4), DWordBytes(&HFFFFFFF0L)), Up(supMain).Body)
+        Dim t As Long = ClassLibraryGB.ModulePacket.ConvertDateToUtc(New Date(2026, 12, 15, 17, 0, 0))
+        Down(supSlave, slaveLink, Frame(&H9400, VehBody(&H9401, CatBytes({1}, WordBytes(1), QW(t), DWordBytes(&H80000B02L), QW(t + 3600), {0}, Str("王五", 16), Str("029-6666", 20), Str("ww@example.com", 32)))))
+        Assert.Equal({&H80000201L, &HFFFFFFF0L, &H80000B02L}, got.Select(Function(m) m.MyRemotePort))
+
+        Dim msgId As UInteger, prio As EnumGBPlatformSuperVisionLevel, content As String = Nothing
+        mgr.Batch_Slave_Rec_Down_Ctrl_Msg_Text_Info_Req(CatBytes(DWordBytes(&H80000035L), {2}, DWordBytes(4), Gbk.GetBytes("停车")), slaveLink, msgId, prio, content)
+        Assert.Equal({"80000035", "停车"}, {msgId.ToString("X"), content})
     End Sub
 
     ' --- job 5: alarms ---

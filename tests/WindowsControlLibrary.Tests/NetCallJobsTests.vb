@@ -126,8 +126,8 @@ Public Class NetCallJobsTests
         Return p.WaitFor(EnumAppUdpCmd.应答乘客呼叫出租车, Function(f) f.Word(0) = sn)
     End Function
 
-    Private Shared Function Grab(ByVal d As NetCallApp, ByVal callIndex As Integer) As AppFrame
-        Dim c As New List(Of Byte)(Pos(Lng, Lat, 20))
+    Private Shared Function Grab(ByVal d As NetCallApp, ByVal callIndex As Integer, Optional ByVal lngAt As Double = Lng, Optional ByVal latAt As Double = Lat) As AppFrame
+        Dim c As New List(Of Byte)(Pos(lngAt, latAt, 20))
         c.AddRange(ConvertShortToArray(callIndex))
         Dim sn As UShort = d.Send(EnumAppUdpCmd.司机抢单, c.ToArray)
         Return d.WaitFor(EnumAppUdpCmd.应答司机抢单, Function(f) f.Word(0) = sn)
@@ -484,5 +484,20 @@ Public Class NetCallJobsTests
             Threading.Thread.Sleep(100)
         End While
         Assert.Equal("", addr)
+    End Sub
+
+    <Fact>
+    Public Sub Grab_WhereAMapFindsNoRoad_TheAckOrderCarriesTheAddressAlone()
+        Dim addr As String = Nothing
+        AddHandler server.RecDriverAckOrder, Sub(s, pos, ci, result, vno, auccm, dt, driverAddr, di, ti) addr = driverAddr
+        Dim d1 As NetCallApp = Driver(Drv1)
+        Dim p As NetCallApp = App("13900000011", EnumAccessDeviceType.网约车安卓乘客端)
+        Assert.Equal(EnumTaxiCallAckResult.已应答_成功确认, CType(Grab(d1, PassengerCall(p).Word(3), 108.99, 34.24).Content(2), EnumTaxiCallAckResult))
+        Dim limit As Date = Now.AddSeconds(15)
+        While addr Is Nothing AndAlso Now < limit
+            Threading.Thread.Sleep(100)
+        End While
+        Assert.Contains("大雁塔", addr)
+        Assert.DoesNotContain("路", addr)
     End Sub
 End Class

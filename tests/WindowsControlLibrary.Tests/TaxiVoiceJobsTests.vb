@@ -259,18 +259,23 @@ Public Class TaxiVoiceJobsTests
     End Sub
 
     <Fact>
-    Public Sub VoiceCall_NobodyGrabbingGivesTimeoutNoAnswer()
+    Public Sub VoiceCall_NobodyFetchingNorGrabbingGivesTimeoutNoAnswerAndTheQueuedCallGoesOut()
         Dim acks As New BlockingCollection(Of Object())
         AddHandler host.Manager.userCallAckEvent, Sub(o, cd, idx, phone, src, uid, acked, data) acks.Add({idx, phone, acked})
         Dim device = Login(Tid(99), &HFF)
         Dim d1 = Login(Tid(1), 1)
         Dim index = VoiceCall(device, EnumAccessDeviceType.未知, "13800000002", EnumVoiceCmdResult.成功_正在转发语音中, {1})
-        Dim head = VoiceTerminal.Body(d1.WaitFor(EnumVoiceCmd.叫车语音下发)).Take(4).ToArray
-        d1.Send(EnumVoiceCmd.叫车语音下发, head)
+        Dim index2 = VoiceCall(device, EnumAccessDeviceType.未知, "13800000005", EnumVoiceCmdResult.成功_正在转发语音中, {2})
+        ' d1 never fetches nor grabs the call it is sent.
         Dim a As Object() = Nothing
         Assert.False(acks.TryTake(a, 14000))
         Assert.True(acks.TryTake(a, 5000))
         Assert.Equal({CStr(index), "13800000002", "超时无应答"}, {CStr(a(0)), a(1), a(2).ToString})
+        Dim sent As Byte()
+        Do
+            sent = VoiceTerminal.Body(d1.WaitFor(EnumVoiceCmd.叫车语音下发))
+        Loop While sent(1) * 256 + sent(2) = index
+        Assert.Equal(index2, sent(1) * 256 + sent(2))
     End Sub
 
     <Fact>

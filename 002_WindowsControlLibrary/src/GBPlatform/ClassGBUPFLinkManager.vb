@@ -626,16 +626,17 @@ Public Class ClassGBUPFLinkManager
     ''' </summary>
     Public Sub Batch_Send_UP_EXG_MSG_TAKE_EWAYBILL_ACK(vno As String, carColor As EnumCarColor, itcp As TITCP, ewayBill As String)
         Try
+            Dim ewayBillBytes() As Byte = ModulePacket.ConvertStringToArray(ewayBill)
             Dim subDataBody() As Byte
-            ReDim subDataBody(4 + ewayBill.Length - 1)
+            ReDim subDataBody(4 + ewayBillBytes.Length - 1)
             Dim index As Integer = 0
             Dim itembytes() As Byte
             '		长度	            4	无符号整数	不大于 200000 字节
-            itembytes = ModulePacket.ConvertInt32ToArray(ewayBill.Length)
+            itembytes = ModulePacket.ConvertInt32ToArray(ewayBillBytes.Length)
             Array.Copy(itembytes, 0, subDataBody, index, itembytes.Length)
             index += itembytes.Length
             '		内容	            长度	数据流	各企业自行定义，一般为 JSON 或 XML 数据格式
-            itembytes = ModulePacket.ConvertStringToArray(ewayBill)
+            itembytes = ewayBillBytes
             Array.Copy(itembytes, 0, subDataBody, index, itembytes.Length)
             index += itembytes.Length
             Batch_Send_Up_EXG_Msg(vno, carColor, GBUpPlatformSubDataType.UP_EXG_MSG_TAKE_EWAYBILL_ACK, subDataBody, itcp)
@@ -1070,7 +1071,7 @@ Public Class ClassGBUPFLinkManager
         Try
             Dim index As Integer = 0
             '	            4	无符号整数	下发车辆应答时 评论 ID
-            msgID = ModulePacket.GetInt32FromByteArray(data, index)
+            msgID = ModulePacket.GetDWordFromByte(data, index)
             index += 4
             '	            1	无符号整数	下发车辆应答时 服务优先级 1-关闭数据上传 2-打开数据上传 3-关闭语音提示 4-打开语音提示 5-点名 6-紧急调度 7-应急疏散 8-抢险救援
             msgPriority = data(index)

@@ -136,7 +136,7 @@ Public Class ClassGBPlatformAlermMsgREQ
                 .AlertDate = GetDateFromUtc(ModulePacket.GetLongFromByte(data, startIndex))
                 startIndex += 8
 
-                .SupervisionID = ModulePacket.GetInt32FromByteArray(data, startIndex)
+                .SupervisionID = ModulePacket.GetDWordFromByte(data, startIndex)
                 startIndex += 4
 
                 .SupervisionEndTime = GetDateFromUtc(ModulePacket.GetLongFromByte(data, startIndex))
@@ -492,7 +492,7 @@ Public Class ClassGBPlatFormMsgBody
                 .ObjectID = ModulePacket.GetStringFromByteArray(data, 12, startIndex)
                 startIndex += 12
 
-                .InfoID = ModulePacket.GetInt32FromByteArray(data, startIndex)
+                .InfoID = ModulePacket.GetDWordFromByte(data, startIndex)
                 startIndex += 4
                 .InfoLen = ModulePacket.GetInt32FromByteArray(data, startIndex)
                 startIndex += 4

@@ -27,7 +27,7 @@ Public Class ClassGaoDeApi
             Dim lng As Double = CType(ir.AsyncState(1), Double)
             Dim lat As Double = CType(ir.AsyncState(2), Double)
             Using sr As StreamReader = New StreamReader(httpReq.EndGetResponse(ir).GetResponseStream, True)
-                Dim wstr As String = sr.ReadToEnd().Replace("[]", "''")
+                Dim wstr As String = sr.ReadToEnd().Replace("[]", "''").Replace("""roads"":''", """roads"":[]")
                 Dim result As GaoDeAddrResult = Newtonsoft.Json.JsonConvert.DeserializeObject(Of GaoDeAddrResult)(wstr)
                 RaiseEvent recGaoDeAddr(ir, result, lng, lat, wstr)
             End Using

@@ -10,6 +10,8 @@ Namespace MyControls
             ' With ResizeRedraw set, the whole form repaints on resize, so the gradient is redrawn
             ' across the new size.
             Me.ResizeRedraw = True
+            fillRec = Me.ClientRectangle
+            LG = New Drawing2D.LinearGradientBrush(fillRec, color1, color2, Drawing2D.LinearGradientMode.Vertical)
             ' The gradient is painted over the base background and fills fillRec.
             e.Graphics.FillRectangle(LG, fillRec)
         End Sub

@@ -400,8 +400,8 @@ Namespace Voice
                             vc.SendVoiceMsgToAll(data, tid, isSingleTest, writeFile, data, EnumVoiceCmd.非语音叫车下发, EnumVoiceCmdResult.成功, voiceSendCache, sendTidList, positionHash, companyInfo, cvc, zonesTerminalsManager, callID)
                         End If
                     Next
-                    cvc.IsSendOver = True
                 End If
+                cvc.IsSendOver = True
             Catch ex As Exception
                 My.Application.Log.WriteException(ex, TraceEventType.Critical, "ClassTaxiVoiceUserID_BatchFirstVoice")
             End Try
@@ -426,9 +426,6 @@ Namespace Voice
                     End If
                 Else
                     callSendPosHash.Remove(key)
-                    If Not cvc.IsSendOver Then
-                        cvc.IsSendOver = True
-                    End If
                 End If
             Catch ex As Exception
                 My.Application.Log.WriteException(ex, TraceEventType.Critical, "ClassTaxiVoiceUserID_BatchSendNextVoice")
