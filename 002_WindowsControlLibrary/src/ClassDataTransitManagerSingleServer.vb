@@ -14,11 +14,14 @@ Public Class ClassDataTransitManagerSingleServer
     Dim queueHashFile As String = My.Application.Info.DirectoryPath & "\sendQueue.mem"
 
     Dim sendQueqe As New Queue(Of KeyValuePair(Of String, String))
+    Private ReadOnly sendQueueLock As New Object
 
     Public Sub SaveSendQueue()
         ' FileMode.Create overwrites any earlier queue file, so the file holds only the current
         ' queue.
-        ModulePublicFunction.SaveMemFileFromQueue(queueHashFile, sendQueqe, "SaveSendQueue", FileMode.Create)
+        SyncLock sendQueueLock
+            ModulePublicFunction.SaveMemFileFromQueue(queueHashFile, sendQueqe, "SaveSendQueue", FileMode.Create)
+        End SyncLock
     End Sub
 
     Public Sub ReadSendQueue()
@@ -80,14 +83,17 @@ Public Class ClassDataTransitManagerSingleServer
 
     Private Sub sendTimer_Elapsed(ByVal sender As Object, ByVal e As System.Timers.ElapsedEventArgs) Handles sendTimer.Elapsed
         Try
-            If Not sendQueqe.Count > 0 Then
-                sendTimer.Stop()
-            Else
-                ' If the link is down again, SendData puts this message back at the tail of the
-                ' queue.
-                Dim keyValuePair = sendQueqe.Dequeue
-                SendData(keyValuePair.Key, keyValuePair.Value)
-            End If
+            Dim keyValuePair As KeyValuePair(Of String, String)
+            SyncLock sendQueueLock
+                If Not sendQueqe.Count > 0 Then
+                    sendTimer.Stop()
+                    Exit Sub
+                End If
+                keyValuePair = sendQueqe.Dequeue
+            End SyncLock
+            ' If the link is down again, SendData puts this message back at the tail of the
+            ' queue.
+            SendData(keyValuePair.Key, keyValuePair.Value)
         Catch ex As Exception
             My.Application.Log.WriteException(ex, TraceEventType.Critical, "ClassDataTransitManager_ sendTimer_Elapsed")
         End Try
@@ -101,10 +107,12 @@ Public Class ClassDataTransitManagerSingleServer
             Else
                 ' Once more than 100000 messages are waiting, the oldest is dropped for each new
                 ' one.
-                If sendQueqe.Count > 100000 Then
-                    sendQueqe.Dequeue()
-                End If
-                sendQueqe.Enqueue(New KeyValuePair(Of String, String)(tid, smStr))
+                SyncLock sendQueueLock
+                    If sendQueqe.Count > 100000 Then
+                        sendQueqe.Dequeue()
+                    End If
+                    sendQueqe.Enqueue(New KeyValuePair(Of String, String)(tid, smStr))
+                End SyncLock
                 My.Application.Log.WriteEntry(String.Format("{0}未发送,smStr:{1}", tid, smStr))
             End If
         Catch ex As Exception
