@@ -79,9 +79,8 @@ Public Class ClassFtpToServer
             If lastDownDate = lastModify Then
                 Return True
             End If
-            ' The time is recorded before the transfer starts. If this download then fails, a
-            ' repeat call for the same server time returns True without downloading.
-            lastDownDate = lastModify
+            ' The time is recorded only after the transfer completes, so a failed download is
+            ' attempted again on a repeat call.
             reqFTP = FtpWebRequest.Create(New Uri(ftpFileUri))
             With reqFTP
                 .Method = WebRequestMethods.Ftp.DownloadFile
@@ -127,9 +126,12 @@ Public Class ClassFtpToServer
                     Loop
                     fs.Flush()
                     fs.Close()
+                    lastDownDate = lastModify
                     Return True
                 Catch ex As Exception
                     My.Application.Log.WriteException(ex, TraceEventType.Critical, "DownloadFile1")
+                Finally
+                    fs.Dispose()
                 End Try
                 Return False
             End Using
