@@ -97,6 +97,9 @@ Public Class ClassHealthInfoManager
             ' value, so nothing but digits and a sign reaches the SQL text. Example: "1, x,03"
             ' becomes "1,3". A Nothing list is treated as empty.
             Dim healthIds = String.Join(",", If(healthidList, "").Split(","c).Where(Function(s) Integer.TryParse(s.Trim(), Nothing)).Select(Function(s) Integer.Parse(s.Trim()).ToString()))
+            If healthIds.Length = 0 Then
+                Return mylist
+            End If
             Dim sqlstr = "SELECT * FROM healthinfo where terminalid in(" & tids & ") and healthId in (" & healthIds & ")"
             Using reader = SqlGetReader(sqlConn, sqlstr, "ClassHealthInfoManager_ GetList")
                 Do While reader.Read()
