@@ -316,9 +316,9 @@ Public Class ClassInfoPoint
             .collectMan = recStr(index) : index += 1
             .collectDate = CDate(recStr(index)) : index += 1
             .memoInfo = recStr(index) : index += 1
-            .alertPhone = recStr(index) : index += 1
-            .nextJings = recStr(index) : index += 1
-            .extInfo = recStr(index)
+            If recStr.Length > index Then .alertPhone = recStr(index) : index += 1
+            If recStr.Length > index Then .nextJings = recStr(index) : index += 1
+            If recStr.Length > index Then .extInfo = recStr(index)
         End With
         Return True
     End Function
