@@ -103,7 +103,7 @@ Public Class ClassIniOpr
             Dim tmp(2048) As Char
             Dim str As String = New String(tmp)
             Dim lpDefault As String = ""
-            GetPrivateProfileStringW(Section, strApplicationName, lpDefault, str, Len(str), strKeyName)
+            GetPrivateProfileStringW(strApplicationName, Section, lpDefault, str, Len(str), My.Application.Info.DirectoryPath & "\" & strKeyName)
             Dim bytes As Byte() = System.Text.Encoding.Default.GetBytes(str.ToCharArray)
             str = New String(encoding.GetChars(bytes))
             ReadINIW = Left(str, InStr(str, Chr(0)) - 1)
@@ -112,7 +112,7 @@ Public Class ClassIniOpr
             ReadINIW = String.Empty
         End Try
     End Function
-    Private Declare Function GetPrivateProfileStringW Lib "kernel32" (ByVal lpApplicationName As String, _
+    Private Declare Unicode Function GetPrivateProfileStringW Lib "kernel32" (ByVal lpApplicationName As String, _
                                                      ByVal lpKeyName As String, _
                                                      ByVal lpDefault As String, _
                                                      ByVal lpReturnedString As String, _
@@ -125,12 +125,12 @@ Public Class ClassIniOpr
         Try
             Dim strApplicationName As String = Me.ProgramName
             Dim strKeyName As String = Me.ProgramName & ".ini"
-            WriteINIW = WritePrivateProfileStringW(Section, strApplicationName, lpDefault, strKeyName)
+            WriteINIW = WritePrivateProfileStringW(strApplicationName, Section, lpDefault, My.Application.Info.DirectoryPath & "\" & strKeyName)
         Catch ex As Exception
             My.Application.Log.WriteException(ex, TraceEventType.Critical, "WriteINIW:" & Section & "  " & lpDefault)
         End Try
     End Function
-    Private Declare Function WritePrivateProfileStringW Lib "kernel32" (ByVal lpApplicationName As String, _
+    Private Declare Unicode Function WritePrivateProfileStringW Lib "kernel32" (ByVal lpApplicationName As String, _
                                                        ByVal lpKeyName As String, _
                                                        ByVal lpString As String, _
                                                        ByVal lpFileName As String) As Int32
