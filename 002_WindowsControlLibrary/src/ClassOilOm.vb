@@ -12,7 +12,6 @@ Public Class ClassOilOm
             Return OilOmStrValue
         End Get
         Set(ByVal value As String)
-            OilOmStrValue = value
             Try
                 ' Splitting the "//" separator on "/" leaves empty items between entries, which
                 ' the length check skips.
@@ -30,8 +29,10 @@ Public Class ClassOilOm
                 Next
                 '此处不调用set函数
                 oilOmListValue = omList
+                OilOmStrValue = value
             Catch ex As Exception
                 My.Application.Log.WriteException(ex, TraceEventType.Critical, "SynOilOm1" & ex.Message)
+                Throw
             End Try
 
         End Set
