@@ -54,7 +54,7 @@ Public Class ClassSharePoint
                 i = i + 1
                 .memo = d(i)
                 i = i + 1
-                .groupName = d(i)
+                If i < d.Length Then .groupName = d(i) Else .groupName = ""
                 i = i + 1
             End With
 
