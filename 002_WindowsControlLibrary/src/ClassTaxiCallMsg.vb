@@ -454,10 +454,11 @@ Public Class ClassTaxiCallPhoneBlackManager
                 Dim s As String = "INSERT INTO [serverdatanew].[dbo].[TaxiCallPhoneBlack]  " _
                    & "([tel]           ,[createDate]           ,[oprUser]           ,[reason]) " _
                    & " VALUES " _
-                   & "(@tel,'" & Now & "'," & .oprUser & ",@reason  )"
+                   & "(@tel,@createDate," & .oprUser & ",@reason  )"
 
                 Using cmd As New SqlCommand(s, sqlConn)
                     cmd.Parameters.AddWithValue("@tel", Trim(.tel))
+                    cmd.Parameters.AddWithValue("@createDate", Now)
                     cmd.Parameters.AddWithValue("@reason", Trim(.reason))
                     Return cmd.ExecuteNonQuery()
                 End Using
