@@ -112,17 +112,18 @@ Public Class ClassTaxiCallVoiceChannel
             SyncLock syncLockIsAcked
                 isAckedValue = value
             End SyncLock
-            Try
-                ' Every assignment reports the acknowledged result, whatever the value. The
-                ' assignment in the constructor reaches no handler, since none can be attached
-                ' yet.
-                RaiseEvent userCallAckEvent(Me, Me.callDate, Me.CallIndex, Me.callPhoneNum, Me.CallSrc, _userID, Voice.EnumTaxiCallAckResult.已应答_成功确认, Me.GetVoiceEntireData)
-                With Me.overTimeTimer
-                    .Stop()
-                End With
-            Catch ex As Exception
-                My.Application.Log.WriteException(ex, TraceEventType.Critical, "ClassTaxiCallVoiceChannel_IsAcked" + ex.StackTrace)
-            End Try
+            If value = True Then
+                Try
+                    ' Only an assignment of True reports the acknowledged result. The
+                    ' assignment in the constructor sets False and reports nothing.
+                    RaiseEvent userCallAckEvent(Me, Me.callDate, Me.CallIndex, Me.callPhoneNum, Me.CallSrc, _userID, Voice.EnumTaxiCallAckResult.已应答_成功确认, Me.GetVoiceEntireData)
+                    With Me.overTimeTimer
+                        .Stop()
+                    End With
+                Catch ex As Exception
+                    My.Application.Log.WriteException(ex, TraceEventType.Critical, "ClassTaxiCallVoiceChannel_IsAcked" + ex.StackTrace)
+                End Try
+            End If
         End Set
         Get
             SyncLock syncLockIsAcked
