@@ -97,7 +97,7 @@ Public Class ClassTaxiDriverAckInfoManager
                                  " Vehicle ON _Grouping.VehicleSN = Vehicle.VehicleSN INNER JOIN " & _
                                  " TaxiDriverAckInfo ON Vehicle.TerminalID = SUBSTRING( TaxiDriverAckInfo.ackTid,LEN(TaxiDriverAckInfo.ackTid)-11,12)" & _
                                 " where _Grouping.CenterSN=" & csn & _
-                                 " and TaxiDriverAckInfo.createDate>='" & startTime & "' and TaxiDriverAckInfo.createDate<='" & endTime & _
+                                 " and TaxiDriverAckInfo.createDate>='" & SqlDateText(startTime) & "' and TaxiDriverAckInfo.createDate<='" & SqlDateText(endTime) & _
                                  "' and callsrc=" & callSrcB & _
                                 " order by TaxiDriverAckInfo.ackVno,TaxiDriverAckInfo.createDate "
             If callSrc = EnumAccessDeviceType.所有 Then
@@ -105,7 +105,7 @@ Public Class ClassTaxiDriverAckInfoManager
                       "INNER JOIN  Vehicle ON _Grouping.VehicleSN = Vehicle.VehicleSN INNER JOIN " & _
                        " TaxiDriverAckInfo ON Vehicle.TerminalID = SUBSTRING( TaxiDriverAckInfo.ackTid,LEN(TaxiDriverAckInfo.ackTid)-11,12) " & _
                         " where _Grouping.CenterSN=" & csn & _
-                                 " and TaxiDriverAckInfo.createDate>='" & startTime & "' and TaxiDriverAckInfo.createDate<='" & endTime & _
+                                 " and TaxiDriverAckInfo.createDate>='" & SqlDateText(startTime) & "' and TaxiDriverAckInfo.createDate<='" & SqlDateText(endTime) & _
                                 "'  order by TaxiDriverAckInfo.ackVno,TaxiDriverAckInfo.createDate "
             End If
             Using r = SqlGetReader(sqlConn, sql, "GetAckInfoByCsnDateCallType")
@@ -147,10 +147,10 @@ Public Class ClassTaxiDriverAckInfoManager
     Public Function GetAckInfoCountByCsnDateCallTypeHour(ByVal sqlConn As SqlConnection, ByVal startTime As Date, ByVal endTime As Date, ByVal csn As Integer, ByVal tag As Object) As List(Of ClassTaxiCallCountReportTotal)
         Try
 
-            Dim sql As String = "SELECT     TaxiDriverAckInfo.*  FROM         _Grouping INNER JOIN " & _
+            Dim sql As String = "SELECT distinct     TaxiDriverAckInfo.*  FROM         _Grouping INNER JOIN " & _
                                   " Vehicle ON _Grouping.VehicleSN = Vehicle.VehicleSN INNER JOIN " & _
                                   " TaxiDriverAckInfo ON Vehicle.TerminalID = SUBSTRING( TaxiDriverAckInfo.ackTid,LEN(TaxiDriverAckInfo.ackTid)-11,12)" & _
-                                  " where  TaxiDriverAckInfo.createDate>='" & startTime & "' and TaxiDriverAckInfo.createDate<='" & endTime & _
+                                  " where  TaxiDriverAckInfo.createDate>='" & SqlDateText(startTime) & "' and TaxiDriverAckInfo.createDate<='" & SqlDateText(endTime) & _
                                   "'  and _Grouping.CenterSN in "
             Dim uman As New ClassUserInfoManager
             Dim userinfos = uman.GetAllUserinfoListInCentersn(sqlConn, csn, False)
@@ -262,7 +262,7 @@ Public Class ClassTaxiDriverAckInfoManager
             Dim sql As String = "SELECT distinct     TaxiDriverAckInfo.*  FROM         _Grouping INNER JOIN " & _
                                   " Vehicle ON _Grouping.VehicleSN = Vehicle.VehicleSN INNER JOIN " & _
                                   " TaxiDriverAckInfo ON Vehicle.TerminalID = SUBSTRING( TaxiDriverAckInfo.ackTid,LEN(TaxiDriverAckInfo.ackTid)-11,12)" & _
-                                  " where  TaxiDriverAckInfo.createDate>='" & startTime & "' and TaxiDriverAckInfo.createDate<='" & endTime & _
+                                  " where  TaxiDriverAckInfo.createDate>='" & SqlDateText(startTime) & "' and TaxiDriverAckInfo.createDate<='" & SqlDateText(endTime) & _
                                   "'  and _Grouping.CenterSN in "
             Dim uman As New ClassUserInfoManager
             Dim userinfos = uman.GetAllUserinfoListInCentersn(sqlConn, csn, False)
@@ -512,7 +512,7 @@ Public Class ClassTaxiDriverAckInfoManager
                           "                      TaxiDriverAckInfo.callPhoneNum = taxiCallMsg.callPhone INNER JOIN " & _
                              "       TaxiFeiRecord ON TaxiDriverAckInfo.ackTid = TaxiFeiRecord.TID AND TaxiDriverAckInfo.companyID = TaxiFeiRecord.companyId AND   TaxiDriverAckInfo.callId = TaxiFeiRecord.callId And TaxiDriverAckInfo.callPhoneNum = TaxiFeiRecord.callPhone" & _
                             " And  TaxiDriverAckInfo.createDate = TaxiFeiRecord.oprDate " & _
-                            " WHERE     TaxiDriverAckInfo.ackVno in (" & GetSQLStatementsSplitWithComma(vnoList) & ") and TaxiDriverAckInfo.createDate>='" & startTime & "' and TaxiDriverAckInfo.createDate<='" & endTime & "' AND " & _
+                            " WHERE     TaxiDriverAckInfo.ackVno in (" & GetSQLStatementsSplitWithComma(vnoList) & ") and TaxiDriverAckInfo.createDate>='" & SqlDateText(startTime) & "' and TaxiDriverAckInfo.createDate<='" & SqlDateText(endTime) & "' AND " & _
                         "  (DATEDIFF(minute, TaxiDriverAckInfo.createDate,taxiCallMsg.createDate ) <1)   AND (DATEDIFF(minute, taxiCallMsg.createDate,TaxiFeiRecord.oprDate ) <1)"
             If payStatus <> EnumPayStatus.所有状态 Then
                 sql &= " and TaxiFeiRecord.driverPayStatus=" & CType(payStatus, Byte)
@@ -564,7 +564,7 @@ Public Class ClassTaxiDriverAckInfoManager
                 tlist.Add(report)
             Next
             If ackInfoList Is Nothing Then
-                Return tlist
+                Return Nothing
             End If
             For Each vno In vnos
                 Dim rt = (From r In tlist Where r.vno = vno).ToList()(0)
@@ -616,7 +616,7 @@ Public Class ClassTaxiDriverAckInfoManager
 
     Public Function GetListByTidDate(ByVal sqlConn As SqlConnection, ByVal tid As String, ByVal startTime As Date, ByVal endTime As Date) As List(Of ClassTaxiDriverAckInfo)
         Try
-            Dim sql As String = "select * from TaxiDriverAckInfo where ackTid='" & Replace(tid, "'", "''") & "' and createDate>'" & startTime & "' and createDate<'" & endTime & "'"
+            Dim sql As String = "select * from TaxiDriverAckInfo where ackTid='" & Replace(tid, "'", "''") & "' and createDate>'" & SqlDateText(startTime) & "' and createDate<'" & SqlDateText(endTime) & "'"
             Using r = SqlGetReader(sqlConn, sql, "ClassTaxiDriverAckInfoManager_GetListByTidDate")
                 Dim tlist As New List(Of ClassTaxiDriverAckInfo)
                 While r.Read
@@ -677,7 +677,7 @@ Public Class ClassTaxiDriverAckInfoManager
                 Dim sql As String = "INSERT INTO TaxiDriverAckInfo (ackTid, ackVno, ackDriverPhone, callId, " & _
                     "companyID, createDate, callPhoneNum, callSrc, ackLng, ackLat)VALUES ('" & _
                     Replace(.ackTid, "'", "''") & "','" & Replace(.ackVno, "'", "''") & "','" & Replace(.ackDriverPhone, "'", "''") & "'," & .callId & _
-                    ",'" & Replace(.companyID, "'", "''") & "','" & Now() & "', '" & Replace(.callPhoneNum, "'", "''") & "'," & CByte(.callSrc) & _
+                    ",'" & Replace(.companyID, "'", "''") & "','" & SqlDateText(Now) & "', '" & Replace(.callPhoneNum, "'", "''") & "'," & CByte(.callSrc) & _
                     "," & .ackLng & "," & .ackLat & ")"
                 Return SqlExecuteNonQuery(sqlConn, sql)
             End With

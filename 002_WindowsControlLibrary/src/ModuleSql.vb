@@ -24,6 +24,15 @@ Public Module ModuleSql
         Return -1
     End Function
 
+    ''' <summary>
+    ''' A date as SQL text in ISO 8601, which SQL Server reads the same way under any language or
+    ''' date format setting, whatever the culture of this machine. Like the culture's own date
+    ''' text it stops at the second, as terminal times do.
+    ''' </summary>
+    Public Function SqlDateText(ByVal d As Date) As String
+        Return d.ToString("yyyy-MM-ddTHH:mm:ss", Globalization.CultureInfo.InvariantCulture)
+    End Function
+
     Public Function SqlGetExecuteScalar(ByVal sqlConn As SqlConnection, ByVal sqlStr As String) As Object
         Try
             Using cmd As New SqlCommand(sqlStr, sqlConn)

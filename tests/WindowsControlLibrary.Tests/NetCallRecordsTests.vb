@@ -65,6 +65,13 @@ Public Class NetCallRecordsTests
         Assert.Equal({11, 12}, m.GetListByTidDate(dbStr, "13800000001", day0, day0.AddDays(1)).Select(Function(a) CInt(a.callId)).ToArray)
         Assert.Equal({11}, m.GetAckInfoByCsnDateCallType(dbStr, day0, day0.AddDays(1), 11, EnumAccessDeviceType.网约车安卓乘客端).Select(Function(a) CInt(a.callId)).ToArray)
         Assert.Equal({11, 12}, m.GetAckInfoByCsnDateCallType(dbStr, day0, day0.AddDays(1), 11, EnumAccessDeviceType.所有).Select(Function(a) CInt(a.callId)).ToArray)
+        Dim culture = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("en-GB")
+        Try
+            Assert.Equal({11, 12}, m.GetAckInfoByCsnDateCallType(dbStr, day0, day0.AddDays(1), 11, EnumAccessDeviceType.所有).Select(Function(a) CInt(a.callId)).ToArray)
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = culture
+        End Try
 
         db.Exec("INSERT INTO TaxiDriverAckInfoTmp (ackTid, ackVno, callId, companyID, callPhoneNum, oprState) VALUES ('13800000001', N'陕A10001', 41, @p0, '13911110041', 1)", Company)
         Dim tmp As ClassTaxiDriverAckInfo = m.GetListFromTmp(dbStr).Single
