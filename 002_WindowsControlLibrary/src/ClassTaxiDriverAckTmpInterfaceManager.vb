@@ -28,6 +28,9 @@ Public Class ClassTaxiDriverAckTmpInterfaceManager
             ' incoming records against this call.
             _callId = callID
             _callPhone = callPhone
+            hasRecFiveDataResult = False
+            taxiDriverAckInfo = New ClassTaxiDriverAckInfo
+            sp.Reset()
             ' Blocks the calling thread for up to 56 seconds. The wait result is ignored, and the
             ' flag alone decides success.
             sp.WaitOne(56000)
