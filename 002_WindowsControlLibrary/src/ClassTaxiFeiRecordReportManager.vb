@@ -29,7 +29,7 @@ Public Class ClassTaxiFeiRecordReportManager
                     "  FROM         TaxiFeiRecord INNER JOIN  TaxiFei ON TaxiFeiRecord.TID = TaxiFei.TID INNER JOIN " & _
                     " taxiCompanyInfo ON TaxiFeiRecord.companyId = taxiCompanyInfo.companyID  INNER JOIN " & _
                     " Vehicle ON TaxiFei.TID = Vehicle.TerminalID  WHERE     (TaxiFeiRecord.companyId = '" & Replace(companyId, "'", "''") & "') AND (TaxiFeiRecord.TID IN (" & s1 & ")) " & _
-                    " and TaxiFeiRecord.oprDate>='" & startTime & "' and  TaxiFeiRecord.oprDate<='" & endTime & "'" & _
+                    " and TaxiFeiRecord.oprDate>='" & SqlDateText(startTime) & "' and  TaxiFeiRecord.oprDate<='" & SqlDateText(endTime) & "'" & _
                     " GROUP BY TaxiFeiRecord.TID, TaxiFei.yuE, taxiCompanyInfo.fei , Vehicle.VehicleNO order by  Vehicle.VehicleNO  "
 
             Dim list As Generic.List(Of ClassTaxiFeiRecordReport) = New Generic.List(Of ClassTaxiFeiRecordReport)
