@@ -55,7 +55,7 @@ Public Class ClassTaxiVoiceCallRecordManger
                 " TaxiVoiceCallMsg INNER JOIN " & _
                 " TaxiCallAckSms ON TaxiVoiceCallMsg.callID = TaxiCallAckSms.callId AND TaxiVoiceCallMsg.callPhone = TaxiCallAckSms.callPhone ON  " & _
                 " Vehicle.TerminalID =right( TaxiCallAckSms.ackTid,12)  " & _
-                "where TaxiVoiceCallMsg.callDate>'" & st & "' and TaxiVoiceCallMsg.callDate<'" & et & "'  " & tidListSqlStr & _
+                "where TaxiVoiceCallMsg.callDate>'" & SqlDateText(st) & "' and TaxiVoiceCallMsg.callDate<'" & SqlDateText(et) & "'  " & tidListSqlStr & _
                 "  and (_Grouping.CenterSN = " & csn & ") "
             If [myclass] IsNot Nothing Then
                 sql = sql & " and TaxiVoiceCallMsg.companyID='" & SqlText([myclass].companyID) & "'"
@@ -119,7 +119,7 @@ Public Class ClassTaxiVoiceCallRecordManger
                 " TaxiCallAckSms.result FROM         taxiCallMsg INNER JOIN " & _
                 " TaxiCallAckSms ON taxiCallMsg.callID = TaxiCallAckSms.callId AND taxiCallMsg.callPhone = TaxiCallAckSms.callPhone AND  " & _
                 " taxiCallMsg.companyId = TaxiCallAckSms.companyID " & _
-                " WHERE     (taxiCallMsg.callDate >='" & startTime & "' and taxiCallMsg.callDate <='" & endTime & "') and taxiCallMsg.companyId ='" & SqlText(companyID) & "'  " & tidListSqlStr & _
+                " WHERE     (taxiCallMsg.callDate >='" & SqlDateText(startTime) & "' and taxiCallMsg.callDate <='" & SqlDateText(endTime) & "') and taxiCallMsg.companyId ='" & SqlText(companyID) & "'  " & tidListSqlStr & _
                 "   order by TaxiCallAckSms.createDate desc "
 
 
@@ -206,7 +206,7 @@ Public Class ClassTaxiVoiceCallRecordManger
  " TaxiVoiceCallMsg INNER JOIN " & _
  " TaxiCallAckSms ON TaxiVoiceCallMsg.callID = TaxiCallAckSms.callId AND TaxiVoiceCallMsg.callPhone = TaxiCallAckSms.callPhone ON  " & _
  " Vehicle.TerminalID =right( TaxiCallAckSms.ackTid,12)  " & _
- "where TaxiVoiceCallMsg.callDate>'" & st & "' and TaxiVoiceCallMsg.callDate<'" & et & "' and TaxiCallAckSms.ackVno like '%" & SqlText(Trim(vno)) & "%' " & _
+ "where TaxiVoiceCallMsg.callDate>'" & SqlDateText(st) & "' and TaxiVoiceCallMsg.callDate<'" & SqlDateText(et) & "' and TaxiCallAckSms.ackVno like '%" & SqlText(Trim(vno)) & "%' " & _
  " and (_Grouping.CenterSN = " & csn & ") order by TaxiCallAckSms.ackVno asc,TaxiVoiceCallMsg.callDate desc"
 
             Using sqlrdr = SqlGetReader(sqlConn, sql, "GetRecordListByDateAckDriverVno")
@@ -257,7 +257,7 @@ Public Class ClassTaxiVoiceCallRecordManger
  " TaxiVoiceCallMsg INNER JOIN " & _
  " TaxiCallAckSms ON TaxiVoiceCallMsg.callID = TaxiCallAckSms.callId AND TaxiVoiceCallMsg.callPhone = TaxiCallAckSms.callPhone ON  " & _
  " Vehicle.TerminalID =right( TaxiCallAckSms.ackTid,12)  " & _
- "where TaxiVoiceCallMsg.callDate>'" & st & "' and TaxiVoiceCallMsg.callDate<'" & et & "' and TaxiVoiceCallMsg.callPhone like '%" & SqlText(Trim(callPhone)) & "%' and (_Grouping.CenterSN = " & csn & ")"
+ "where TaxiVoiceCallMsg.callDate>'" & SqlDateText(st) & "' and TaxiVoiceCallMsg.callDate<'" & SqlDateText(et) & "' and TaxiVoiceCallMsg.callPhone like '%" & SqlText(Trim(callPhone)) & "%' and (_Grouping.CenterSN = " & csn & ")"
 
             Using sqlrdr = SqlGetReader(sqlConn, sql, "GetRecordListByDateCallPhone")
                 Dim result = New List(Of ClassTaxiVoiceCallRecord)
@@ -306,7 +306,7 @@ Public Class ClassTaxiVoiceCallRecordManger
                 " TaxiVoiceCallMsg INNER JOIN " & _
                 " TaxiCallAckSms ON TaxiVoiceCallMsg.callID = TaxiCallAckSms.callId AND TaxiVoiceCallMsg.callPhone = TaxiCallAckSms.callPhone ON  " & _
                 " Vehicle.TerminalID =right( TaxiCallAckSms.ackTid,12)  " & _
-                "where callDate>'" & st & "' and callDate<'" & et & "' and (_Grouping.CenterSN = " & csn & ")"
+                "where callDate>'" & SqlDateText(st) & "' and callDate<'" & SqlDateText(et) & "' and (_Grouping.CenterSN = " & csn & ")"
 
             Using sqlrdr = SqlGetReader(sqlConn, sql, "GetRecordListByDate")
                 Dim result = New List(Of ClassTaxiVoiceCallRecord)
@@ -355,7 +355,7 @@ Public Class ClassTaxiVoiceCallRecordManger
                 " TaxiVoiceCallMsg INNER JOIN " & _
                 " TaxiCallAckSms ON TaxiVoiceCallMsg.callID = TaxiCallAckSms.callId AND TaxiVoiceCallMsg.callPhone = TaxiCallAckSms.callPhone ON  " & _
                 " Vehicle.TerminalID =right( TaxiCallAckSms.ackTid,12)  " & _
-                "where callDate>'" & st & "' and callDate<'" & et & "' and (_Grouping.CenterSN = " & csn & ")" & _
+                "where callDate>'" & SqlDateText(st) & "' and callDate<'" & SqlDateText(et) & "' and (_Grouping.CenterSN = " & csn & ")" & _
                 " and TaxiCallAckSms.ackTid like '%" & SqlText(tid) & "%'"
 
             Using sqlrdr = SqlGetReader(sqlConn, sql, "GetRecordListByDate")
@@ -384,10 +384,10 @@ Public Class ClassTaxiVoiceCallRecordManger
 
             With [myClass]
                 .AckDate = CDate(r("AckDate"))
-                .ackAddr = CStr(r("ackAddr"))
-                .ackDriverPhone = CStr(r("ackDriverPhone"))
-                .ackTid = CStr(r("ackTid"))
-                .ackVno = CStr(r("ackVno"))
+                .ackAddr = Convert.ToString(r("ackAddr"))
+                .ackDriverPhone = Convert.ToString(r("ackDriverPhone"))
+                .ackTid = Convert.ToString(r("ackTid"))
+                .ackVno = Convert.ToString(r("ackVno"))
                 .callChannel = CByte(r("callChannel"))
                 If hasVoiceData Then
                     .callData = CType(r("callData"), Byte())
@@ -398,10 +398,10 @@ Public Class ClassTaxiVoiceCallRecordManger
                 .callResult = CBool(r("callResult"))
                 .callSrc = CType(r("callSrc"), EnumAccessDeviceType)
                 .companyID = CStr(r("companyID"))
-                .companyName = CStr(r("companyName"))
+                .companyName = Convert.ToString(r("companyName"))
                 .createDate = CDate(r("createDate"))
                 .result = CType(r("result"), Voice.EnumVoiceCmdResult)
-                .sendSms = CStr(r("sendSms"))
+                .sendSms = Convert.ToString(r("sendSms"))
                 .sn = CInt(r("sn"))
                 .callSrc = CType(r("callSrc"), EnumAccessDeviceType)
 
