@@ -265,9 +265,8 @@ Public Class ClassTransOrdersManager
             With t
 
                 ' The object's createDate and sn are not written. The insert time comes from Now,
-                ' concatenated as text in the current culture's date format, so SQL Server has to
-                ' parse that format.
-                sqlStr = "INSERT INTO transOrders  (vehicleNo, departAddr, destAddr, orderNo, createDate)   VALUES     ('" & Replace(Trim(.vehicleNo), "'", "''") & "','" & Replace(Trim(.departAddr), "'", "''") & "','" & Replace(Trim(.destAddr), "'", "''") & "','" & Replace(Trim(.orderNo), "'", "''") & "','" & Now & "')"
+                ' concatenated as text by SqlDateText.
+                sqlStr = "INSERT INTO transOrders  (vehicleNo, departAddr, destAddr, orderNo, createDate)   VALUES     ('" & Replace(Trim(.vehicleNo), "'", "''") & "','" & Replace(Trim(.departAddr), "'", "''") & "','" & Replace(Trim(.destAddr), "'", "''") & "','" & Replace(Trim(.orderNo), "'", "''") & "','" & SqlDateText(Now) & "')"
             End With
             Return SqlExecuteNonQuery(sqlConn, sqlStr)
         Catch ex As Exception
