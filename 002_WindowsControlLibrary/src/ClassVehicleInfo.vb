@@ -330,7 +330,7 @@ Public Class ClassVehicleInfo
                             Catch ex As Exception
                                 .BaoXian = False
                             End Try
-                            If strArrayInfo.Length > 2 Then
+                            If strArrayInfo.Length > 3 Then
 
                                 .CarModel = strArrayInfo(2)
                                 .CarColor = strArrayInfo(3)
