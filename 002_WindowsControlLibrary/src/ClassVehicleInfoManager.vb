@@ -25,14 +25,16 @@ Public Class ClassVehicleInfoManager
     Public Function GetVehicleInfoList() As List(Of ClassVehicleInfo)
         Dim vehicleInfoResult As New List(Of ClassVehicleInfo)
         ' The returned list is new, but its objects are the cached ones, so changes to them show
-        ' in the cache. Enumeration takes no lock. A write from another thread during the loop
-        ' makes MoveNext throw InvalidOperationException, which is not caught here.
-        Dim de As IDictionaryEnumerator = vehicleInfoList.GetEnumerator
-        Dim AMap As DictionaryEntry = Nothing
-        Do While de.MoveNext
-            AMap = CType(de.Current, DictionaryEntry)
-            vehicleInfoResult.Add(AMap.Value)
-        Loop
+        ' in the cache. Enumeration holds the table's SyncRoot, so writes from other threads wait
+        ' until the loop ends.
+        SyncLock vehicleInfoList.SyncRoot
+            Dim de As IDictionaryEnumerator = vehicleInfoList.GetEnumerator
+            Dim AMap As DictionaryEntry = Nothing
+            Do While de.MoveNext
+                AMap = CType(de.Current, DictionaryEntry)
+                vehicleInfoResult.Add(AMap.Value)
+            Loop
+        End SyncLock
         Return vehicleInfoResult
     End Function
 
@@ -497,25 +499,9 @@ Public Class ClassVehicleInfoManager
     ''' </summary>
     Private Sub SyncVehicleInfoList(ByVal vi As ClassVehicleInfo)
         If vi IsNot Nothing Then
-            Dim aMap As ClassVehicleInfo
-            aMap = vehicleInfoList(vi.Vsn)
-            If aMap Is Nothing Then
-                vehicleInfoList.Add(vi.Vsn, vi)
-            Else
-                vehicleInfoList(vi.Vsn) = vi
-            End If
-            aMap = vehicleInfoListByTid(vi.TId)
-            If aMap Is Nothing Then
-                vehicleInfoListByTid.Add(vi.TId, vi)
-            Else
-                vehicleInfoListByTid(vi.TId) = vi
-            End If
-            aMap = vehicleInfoListByVno(vi.VehicleNO)
-            If aMap Is Nothing Then
-                vehicleInfoListByVno.Add(vi.VehicleNO, vi)
-            Else
-                vehicleInfoListByVno(vi.VehicleNO) = vi
-            End If
+            vehicleInfoList(vi.Vsn) = vi
+            vehicleInfoListByTid(vi.TId) = vi
+            vehicleInfoListByVno(vi.VehicleNO) = vi
         End If
     End Sub
 
@@ -988,14 +974,14 @@ Public Class ClassVehicleInfoManager
 
     Public Sub InitVehicleList(ByVal myConn As SqlConnection, ByVal isContainsGroup As Boolean)
         Try
-            ' The tables are cleared before the lock is taken, so other threads see an empty or
-            ' partly filled cache until the loop ends. The lock is the SyncRoot of vehicleInfoList
+            ' The tables are cleared inside the lock, so other writers of vehicleInfoList wait
+            ' until the loop ends. The lock is the SyncRoot of vehicleInfoList
             ' only. It holds back other writers of that table, but not readers and not the Tid and
             ' Vno tables. An exception stops the load and keeps only the rows read so far.
-            vehicleInfoList.Clear()
-            vehicleInfoListByTid.Clear()
-            vehicleInfoListByVno.Clear()
             SyncLock vehicleInfoList.SyncRoot
+                vehicleInfoList.Clear()
+                vehicleInfoListByTid.Clear()
+                vehicleInfoListByVno.Clear()
                 If isContainsGroup Then
                     Using sqlcomm As New SqlCommand
                         With sqlcomm
@@ -1032,7 +1018,7 @@ Public Class ClassVehicleInfoManager
     End Sub
 
     ''' <summary>
-    ''' Unlike the other dbStr overloads, this one does not log a failure; it only returns Nothing.
+    ''' Like the other dbStr overloads, this one logs a failure and returns Nothing.
     ''' </summary>
     Public Function GetVehicleListByCentersnGid(ByVal centerSn As Integer, ByVal db As String, ByVal gid As Integer, ByVal isContainsGroup As Boolean, Optional ByVal isContainsOverDate As Boolean = False) As List(Of ClassVehicleInfo)
         Try
@@ -1041,6 +1027,7 @@ Public Class ClassVehicleInfoManager
                 Return GetVehicleListByCentersnGid(centerSn, sqlconn, gid, isContainsGroup, isContainsOverDate)
             End Using
         Catch ex As Exception
+            My.Application.Log.WriteException(ex, TraceEventType.Critical, "GetVehicleListByCentersnGid")
         End Try
         Return Nothing
     End Function
@@ -1343,7 +1330,7 @@ Public Class ClassVehicleInfoManager
     End Function
     ''' <summary>
     ''' Deletes only the database row; the cached entry stays until Remove(vsn) is called. On an
-    ''' exception the function ends without a Return and gives 0, the same value as when no row
+    ''' exception the function returns -1, unlike the 0 given when no row
     ''' matched. The dbStr overload behaves the same way.
     ''' </summary>
     Public Function DeleteVehicleByVsn(ByVal vsn As Integer, ByVal myCon As SqlConnection) As Integer
@@ -1353,6 +1340,7 @@ Public Class ClassVehicleInfoManager
         Catch ex As Exception
             My.Application.Log.WriteException(ex, TraceEventType.Critical, "DeleteVehicleByVsn")
         End Try
+        Return -1
     End Function
     Public Function UpdateVehicleEndServerTime(ByVal sqlConn As SqlConnection, ByVal username As String) As Integer
         Try
@@ -1390,6 +1378,7 @@ Public Class ClassVehicleInfoManager
         Catch ex As Exception
             My.Application.Log.WriteException(ex, TraceEventType.Critical, "DeleteVehicleByVsn")
         End Try
+        Return -1
     End Function
 
 
