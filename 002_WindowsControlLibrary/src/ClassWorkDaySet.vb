@@ -7,7 +7,7 @@ Public Class ClassWorkDaySet
     Public Overrides Function ToString() As String
         ' Field order Sn, createDate, terminalid, workDay, data must match FromStr. Data is hex
         ' without dashes, so bytes {&H1A, &H2B} become 1A2B.
-        Return Sn & "," & createDate & "," & terminalid & "," & workDay & "," & BitConverter.ToString(data).ToString().Replace("-", "")
+        Return Sn & "," & createDate & "," & terminalid & "," & workDay & "," & BitConverter.ToString(If(data, New Byte() {})).ToString().Replace("-", "")
     End Function
     Public Function FromStr(recStr As String(), startIndex As Integer) As Boolean
         Try
