@@ -100,13 +100,19 @@ Public Class ClassZoneAlertReport
             Me.Vsn = CInt(recStrArr(index))
             index += 1
 
-            ' A sub-record that fails to parse returns Nothing, and that Nothing is stored in the
-            ' property, so later property reads on it will throw.
-            Me.LastOutZoneAlert = Me.LastOutZoneAlert.FromString(recStrArr(index))
+            ' A sub-record that fails to parse returns Nothing; that Nothing is not stored in the
+            ' property, and this function returns Nothing instead.
+            Dim parsedAlert As ClassZoneAlert = Me.LastOutZoneAlert.FromString(recStrArr(index))
+            If parsedAlert Is Nothing Then Return Nothing
+            Me.LastOutZoneAlert = parsedAlert
             index += 1
-            Me.InZoneAlert = Me.InZoneAlert.FromString(recStrArr(index))
+            parsedAlert = Me.InZoneAlert.FromString(recStrArr(index))
+            If parsedAlert Is Nothing Then Return Nothing
+            Me.InZoneAlert = parsedAlert
             index += 1
-            Me.OutZoneAlert = Me.OutZoneAlert.FromString(recStrArr(index))
+            parsedAlert = Me.OutZoneAlert.FromString(recStrArr(index))
+            If parsedAlert Is Nothing Then Return Nothing
+            Me.OutZoneAlert = parsedAlert
             Return Me
         Catch ex As Exception
             My.Application.Log.WriteException(ex, TraceEventType.Critical, "ClassZoneAlertReport_FromStr")
