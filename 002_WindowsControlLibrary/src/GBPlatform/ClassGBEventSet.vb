@@ -116,6 +116,7 @@ Public Class ClassGBEventSet
             End With
         Catch ex As Exception
             My.Application.Log.WriteException(ex, TraceEventType.Critical, "ClassEventSet_Add")
+            Throw
         End Try
     End Sub
 End Class
