@@ -43,11 +43,13 @@ Public Class ClassGBInfomationDDSet
             With Me
                 .SetType = body(ts)
                 ts += 1
+                ._InformationListCount = body(ts)
                 ts += 1
                 While ts < body.Length
                     Dim ctx As New ClassGBInfomationDDSubItem
                     Dim re = ctx.FromBytes(body, ts)
-                    If re Then .informationList.Add(ctx)
+                    If Not re Then Return False
+                    .informationList.Add(ctx)
                 End While
             End With
             Return True
