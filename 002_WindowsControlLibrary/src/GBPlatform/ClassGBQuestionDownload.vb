@@ -68,7 +68,8 @@ Public Class ClassGBQuestionDownload
                 While ts < body.Length
                     Dim c As New ClassGBQuestionAnswer
                     Dim r = c.FromBytes(ts, body)
-                    If r Then .QuestionAnswerList.Add(c)
+                    If Not r Then Return False
+                    .QuestionAnswerList.Add(c)
                 End While
             End With
             Return True
