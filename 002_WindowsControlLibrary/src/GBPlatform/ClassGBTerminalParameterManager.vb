@@ -258,9 +258,9 @@ Namespace GBPlatform
             ' -384, so the value is 2048 + 384 = 2432.
             Dim value As Short = IIf(tmp >= 0, 0, 1) '判断符号
             value = value << 11  '符号左移11位
-            ' The magnitude stays inside 11 bits only while abs(tmp) is at most 2047, which means
-            ' abs(alarm) must stay below 8.
-            value = value + Math.Abs(tmp)  '计算带有符号的结果      
+            ' The magnitude is limited to 2047 so that it stays inside 11 bits, which means
+            ' abs(alarm) of 8 is sent as 2047.
+            value = value + Math.Min(CInt(Math.Abs(tmp)), 2047)  '计算带有符号的结果      
             Return ConvertShortToArray(value)
         End Function
 
