@@ -93,7 +93,7 @@ Public Class ClassGBTerminalRegister
                 l += 7
                 result(l) = .CarColor
                 l += 1
-                tmp = ConvertStringToArray(.CarNo)
+                tmp = carnobytes
                 Array.Copy(tmp, 0, result, l, tmp.Length)
 
             End With
