@@ -31,9 +31,9 @@ Public Class ClassGBVehicleControlFlag
         Try
             With Me
                 Dim j As Integer = 0
-                ' Door takes the whole byte shifted by j = 0 under mask &HFF, so every bit of the
+                ' Door takes the byte shifted by j = 0 under mask &H1, so only bit 0 of the
                 ' input reaches Door.
-                .Door = CType((controlFlag >> j) And &HFF, Byte)
+                .Door = CType((controlFlag >> j) And &H1, Byte)
                 j += 1
             End With
             Return True
