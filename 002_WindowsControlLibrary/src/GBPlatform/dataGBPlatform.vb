@@ -227,7 +227,7 @@ Public Class ClassGBPlatformExgMsg
 
     Public Overrides Function ToString() As String
         With Me
-            Return String.Format("子业务类型:{0},子业务名称:{1},车牌号:{2},颜色:{3},数据:{4}", .SubDataType, System.[Enum].GetName(GetType(GBUpPlatformSubDataType), .SubDataType), .VehicleNo, .CarColor, BitConverter.ToString(CType(.SubData, Byte())))
+            Return String.Format("子业务类型:{0},子业务名称:{1},车牌号:{2},颜色:{3},数据:{4}", .SubDataType, System.[Enum].GetName(GetType(GBUpPlatformSubDataType), .SubDataType), .VehicleNo, .CarColor, If(.SubData Is Nothing, String.Empty, BitConverter.ToString(CType(.SubData, Byte()))))
         End With
     End Function
 End Class
