@@ -71,13 +71,15 @@ Public Class GaoDeJobsTests
 
     <Fact>
     Public Sub GetAddrWithTheStandInDownFailsAfterItsWait()
+        Dim sync As New ClassGetGaoDeAddrSync()
+        Assert.True(sync.GetAddr(Key, 108.948, 34.262, 0).success)
         Dim l As New TcpListener(IPAddress.Loopback, 0)
         l.Start()
         Dim deadPort As Integer = CType(l.LocalEndpoint, IPEndPoint).Port
         l.Stop()
         SetLibrarySetting("gaoDeUrl", "http://127.0.0.1:" & deadPort)
         Dim sw As Stopwatch = Stopwatch.StartNew()
-        Dim r As GaoDeAddrResult = New ClassGetGaoDeAddrSync().GetAddr(Key, 108.948, 34.262, 0)
+        Dim r As GaoDeAddrResult = sync.GetAddr(Key, 108.948, 34.262, 0)
         Assert.False(r.success)
         Assert.InRange(sw.ElapsedMilliseconds, 9500, 15000)
     End Sub

@@ -13,6 +13,8 @@ Public Class ClassGetGaoDeAddrSync
                             ByVal rowIndex As Integer) As GaoDeAddrResult
         Try
             gaoDeApi = New ClassGaoDeApi(key)
+            hasRecResult = False
+            sp.Reset()
             gaoDeApi.GetGaoDeAddr(lng, lat, rowIndex)
             ' Returns after sp.Set in the handler or after 10000 ms. A timeout does not throw.
             sp.WaitOne(10000) '设置超时时间为10秒  
