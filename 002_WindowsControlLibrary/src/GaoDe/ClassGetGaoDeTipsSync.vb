@@ -28,6 +28,8 @@ Public Class ClassGetGaoDeTipsSync
     Public Function GetTips(ByVal key As String, ByVal keyWords As String, Optional city As String = "") As ClassGaoDeTipsResult
         Try
             gaoDeApi = New ClassGaoDeTipsApi(key)
+            hasRecResult = False
+            sp.Reset()
             gaoDeApi.GetGaoDeTips(keyWords, city)
             ' Returns after sp.Set in the handler or after 10000 ms. A timeout does not throw.
             sp.WaitOne(10000) '设置超时时间为10秒  
