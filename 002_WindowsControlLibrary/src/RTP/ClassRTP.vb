@@ -171,8 +171,9 @@ Namespace RTP
                 index += 4
                 ' Steps over cc CSRC entries, so the payload starts at 12 + 4 × cc, which is 16
                 ' with cc = 1.
+                csrcList = New Int32(ccFlag - 1) {}
                 For i As Integer = 0 To ccFlag - 1
-                    dataByte = GetInt32FromByteArray(recBytes, index)
+                    csrcList(i) = GetInt32FromByteArray(recBytes, index)
                     index += 4
                 Next
                 ' The payload is whatever remains. A packet ending right after the header gives an
@@ -188,7 +189,7 @@ Namespace RTP
 
         Public Function ToBytes() As Byte()
             Try
-                Dim recBytes(11) As Byte
+                Dim recBytes(7) As Byte
                 Dim index As Integer = 0
                 Dim dataByte As Byte = 0
                 Dim shift As Integer = 0
@@ -209,17 +210,17 @@ Namespace RTP
                 Array.Copy(temp, 0, recBytes, index, temp.Length)
                 index += temp.Length
                 ReDim Preserve recBytes(recBytes.Length + 4 - 1)
-                temp = ConvertLongToArray(timeStamp)
+                temp = ConvertInt32ToArray(timeStamp)
                 Array.Copy(temp, 0, recBytes, index, temp.Length)
                 index += temp.Length
-                temp = ConvertLongToArray(ssrc)
+                temp = ConvertInt32ToArray(ssrc)
                 Array.Copy(temp, 0, recBytes, index, temp.Length)
                 index += temp.Length
                 ' Space for CSRC entries is reserved from ccFlag, not from csrcList, so keep
                 ' csrcList.Length equal to ccFlag.
                 ReDim Preserve recBytes(recBytes.Length + ccFlag * 4 - 1 + dataBody.Length)
-                For Each curItem As UInt32 In csrcList
-                    temp = ConvertLongToArray(curItem)
+                For Each curItem As Int32 In csrcList
+                    temp = ConvertInt32ToArray(curItem)
                     Array.Copy(temp, 0, recBytes, index, temp.Length)
                     index += temp.Length
                 Next
