@@ -142,6 +142,8 @@ Public Class TaxiVoiceJobsTests
 
         ' 强插: the console cuts the speaker off and talks; drivers can't force in.
         Assert.Equal(EnumVoiceCmdResult.成功, d2.Ask(EnumVoiceCmd.申请通话, {}, EnumVoiceCmd.申请通话确认))
+        d2.Send(EnumVoiceCmd.通话, {2, 0, 0, 0, 0, 21, 22})
+        Assert.NotNull(d1.WaitFor(EnumVoiceCmd.通话确认))
         Assert.Equal(EnumVoiceCmdResult.失败_您没有强插权限, d1.Ask(EnumVoiceCmd.强插通话, {1}, EnumVoiceCmd.强插通话确认))
         Assert.Equal(EnumVoiceCmdResult.成功, console.Ask(EnumVoiceCmd.强插通话, {1}, EnumVoiceCmd.强插通话确认))
         Assert.NotNull(d2.WaitFor(EnumVoiceCmd.强制断开))
@@ -152,6 +154,7 @@ Public Class TaxiVoiceJobsTests
         Assert.Equal(EnumVoiceCmdResult.成功, console.Ask(EnumVoiceCmd.结束强插, {}, EnumVoiceCmd.结束强插确认))
         Assert.True(overs.TryTake(over, 3000))
         Assert.Equal(Tid(90), over(0))
+        Assert.Equal({11, 12, 13}, CType(over(2), Byte()).Select(Function(b) CInt(b)))
 
         ' A talk left without 结束通话 ends after more than 3 s without voice.
         Assert.Equal(EnumVoiceCmdResult.成功, d1.Ask(EnumVoiceCmd.申请通话, {}, EnumVoiceCmd.申请通话确认))

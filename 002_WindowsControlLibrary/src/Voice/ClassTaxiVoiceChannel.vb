@@ -452,12 +452,14 @@ NoSend:
             ' appended and speakData grows by 13. Packets shorter than the header are not
             ' recorded.
             Dim LenIdx As Byte = CByte(srcData(0))
+            SyncLock Me
             If srcData.Length >= CInt(LenIdx) + 1 + 2 Then
                 Dim ixxxxx As Integer = speakData.Length
                 ReDim Preserve speakData(ixxxxx + srcData.Length - LenIdx - 1 - 2 - 1)
                 'srcData剔除掉前面的长度后是说话数据
                 Array.Copy(srcData, LenIdx + 1 + 2, speakData, ixxxxx, srcData.Length - LenIdx - 1 - 2)
             End If
+            End SyncLock
         Catch ex As Exception
             My.Application.Log.WriteException(ex, TraceEventType.Critical, "ClassVoiceChannel_sendVoice")
         End Try
@@ -519,8 +521,8 @@ NoSend:
 
 #Region "终端列表管理"
     ''' <summary>
-    ''' System.Timers.Timer raises Elapsed on a thread-pool thread, so the tick changes speaking
-    ''' state concurrently with other calls on this object.
+    ''' System.Timers.Timer raises Elapsed on a thread-pool thread, so the tick takes this object's
+    ''' lock before it changes speaking state.
     ''' </summary>
     <NonSerialized()> Private WithEvents chkIsSpeakingTimer As New System.Timers.Timer ''''' 判断是否在 讲话或者结束讲话的时间，如果某个状态超过n秒，则后台主动结束这个状态
     Private speakBeginTimeValue As DateTime = Now ''''' 开始讲话时间
@@ -583,9 +585,10 @@ NoSend:
     ''''强插都是指定某个人
     Public Function ForceSpeak(ByVal forceSpeakTid As String, ByVal emptyData As Byte(), ByVal writeFile As Boolean, ByVal targetTerminal As String) As EnumVoiceCmdResult
         Try
+            SyncLock Me
             ' Only one forced interruption at a time. The current speaker is cut off only when
             ' targetTerminal is in this channel's list. The cut speaker gets no SpeakOverEvent,
-            ' and speakData is kept.
+            ' and speakData is cleared.
             If Me.IsForceSpeak Then
                 Return EnumVoiceCmdResult.失败_当前有人在强插
             Else
@@ -605,6 +608,7 @@ NoSend:
                     Next
                 End If
                 forceManValue = forceSpeakTid
+                ReDim Preserve speakData(-1) ''不能写1 每次开始讲话清空语音
                 Me.isForceSpeakValue = True
                 Me.SpeakBeginTime = Now
                 '''' 这样是为了下一步判断超时
@@ -619,6 +623,7 @@ NoSend:
 
                 Return EnumVoiceCmdResult.成功
             End If
+            End SyncLock
         Catch ex As Exception
             My.Application.Log.WriteException(ex, TraceEventType.Critical, "ForceSpeak")
         End Try
@@ -632,6 +637,7 @@ NoSend:
         ' Only ForceMan can end the interruption. Both events are raised before the state is
         ' cleared, so handlers still see IsForceSpeak True and ForceMan set.
         Try
+            SyncLock Me
             ''''强插过程中，有可能会中途结束的，这个时候需要发送讲话结束
 
             If Not Me.IsForceSpeak Then
@@ -648,6 +654,7 @@ NoSend:
                 Me.forceManValue = ""
                 Return EnumVoiceCmdResult.成功
             End If
+            End SyncLock
         Catch ex As Exception
             My.Application.Log.WriteException(ex, TraceEventType.Critical, "EndForceSpeak")
         End Try
@@ -707,6 +714,7 @@ NoSend:
     End Property
     ''''申请讲话
     Public Function ReqSpeaking(ByVal terminal As String) As EnumVoiceCmdResult
+        SyncLock Me
 
 
         ' A forced interruption blocks every normal request.
@@ -764,10 +772,12 @@ NoSend:
             End If
             Return EnumVoiceCmdResult.成功
         End If
+        End SyncLock
 
     End Function
     ''''结束讲话
     Public Function EndSpeaking(ByVal terminal As String) As EnumVoiceCmdResult
+        SyncLock Me
         ' Only the current speaker can end the talk. The event carries speakData before the state
         ' is cleared, and the timer keeps running afterwards.
         If Me.IsSpeaking Then
@@ -783,6 +793,7 @@ NoSend:
         Else
             Return EnumVoiceCmdResult.失败_您未在通话无法结束
         End If
+        End SyncLock
     End Function
     ''''停止讲话时 抛出 把speakdata内存的语音数据发送入库处理
     Public Event SpeakOverEvent(ByVal o As Object, ByVal tid As String, ByVal channelId As Byte, ByVal startTime As DateTime, ByVal endTime As DateTime, ByVal data As Byte())
@@ -822,6 +833,7 @@ NoSend:
     ''''判断是否在讲话的定时器
     Private Sub chkIsSpeakingTimer_Tick(ByVal sender As Object, ByVal e As EventArgs) Handles chkIsSpeakingTimer.Elapsed
         Try
+            SyncLock Me
             If Me.IsSpeaking Then
                 ' Ends a talk more than 3 seconds after the last accepted packet. The one-second
                 ' tick can add up to a second on top.
@@ -849,6 +861,7 @@ NoSend:
                 End If
                 ''''如果超时的话 那么就结束通话
             End If
+            End SyncLock
         Catch ex As Exception
             My.Application.Log.WriteException(ex, TraceEventType.Critical, "chkIsSpeakingTimer_Tick")
         End Try
