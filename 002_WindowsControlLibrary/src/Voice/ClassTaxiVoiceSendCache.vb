@@ -25,9 +25,11 @@ Namespace Voice
 
         Public Overrides Function ToString() As String
             Dim sb As New System.Text.StringBuilder
-            For Each item As ClassTaxiVoiceSendCacheBase In sendCache.Values
-                sb.Append(item.ToString)
-            Next
+            SyncLock sendCache.SyncRoot
+                For Each item As ClassTaxiVoiceSendCacheBase In sendCache.Values
+                    sb.Append(item.ToString)
+                Next
+            End SyncLock
             Return sb.ToString
         End Function
 
@@ -39,9 +41,11 @@ Namespace Voice
                 ' Returns the first entry in hash order, not the oldest. Returns Nothing when
                 ' empty or on error.
                 If sendCache.Count > 0 Then
-                    For Each item As ClassTaxiVoiceSendCacheBase In sendCache.Values
-                        Return item
-                    Next
+                    SyncLock sendCache.SyncRoot
+                        For Each item As ClassTaxiVoiceSendCacheBase In sendCache.Values
+                            Return item
+                        Next
+                    End SyncLock
                 End If
             Catch ex As Exception
                 My.Application.Log.WriteException(ex, TraceEventType.Critical, "ClassVoiceSendCache_GetHeadCache")
@@ -97,6 +101,7 @@ Namespace Voice
         Public Function Remove(ByVal cmd As EnumVoiceCmd, ByVal simCard As String) As Boolean
             ' The key must be built the same way as in Add, or the entry is not found.
             Dim cacheKey As New KeyValuePair(Of String, Byte)(simCard, cmd)
+            SyncLock sendCache.SyncRoot
             If sendCache.ContainsKey(cacheKey) Then
                 ' Read before removal so the log can still show its callID.
                 Dim test As ClassTaxiVoiceSendCacheBase = sendCache.Item(cacheKey)
@@ -119,6 +124,7 @@ Namespace Voice
                 End If
                 Return False
             End If
+            End SyncLock
         End Function
 
 #End Region
