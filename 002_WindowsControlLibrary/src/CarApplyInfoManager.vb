@@ -260,13 +260,12 @@ Public Class ClassCAR_APPLY_FLOWManager
     Public Function Insert(ByVal sqlConn As SqlClient.SqlConnection, ByVal t As ClassCAR_APPLY_FLOW) As Integer Implements InterfaceSqlCommon(Of ClassCAR_APPLY_FLOW).Insert
         Try
             With t
-                ' CREATE_TIME comes from CStr(Now), not from t, and its text follows the current
-                ' culture's date format, which the server must parse. Every string field is
-                ' trimmed and quote-doubled; a Nothing field is stored as ''. LIMIT_DAYS is
-                ' written unquoted as a number.
+                ' CREATE_TIME comes from Now, not from t. Every string field is trimmed and
+                ' quote-doubled; a Nothing field is stored as ''. LIMIT_DAYS is written unquoted as
+                ' a number.
                 Dim sqlstr As String = "INSERT INTO CAR_APPLY_FLOW (FLOW_ID, FLOW_NAME, LEADER_ORG_CODE, LEADER_ORG_NAME, LIMIT_DAYS, CREATE_TIME, DESCRIPTION)" &
    "VALUES  ('" & Replace(Trim(.FLOW_ID), "'", "''") & "','" & Replace(Trim(.FLOW_NAME), "'", "''") & "','" & Replace(Trim(.LEADER_ORG_CODE), "'", "''") & "','" & Replace(Trim(.LEADER_ORG_NAME), "'", "''") & "'," &
-    CStr(.LIMIT_DAYS) & ",'" & CStr(Now) & "','" & Replace(Trim(.DESCRIPTION), "'", "''") & "')"
+    CStr(.LIMIT_DAYS) & ",'" & SqlDateText(Now) & "','" & Replace(Trim(.DESCRIPTION), "'", "''") & "')"
                 ' This overload runs on the connection passed in.
                 Return ModuleSql.SqlExecuteNonQuery(sqlConn, sqlstr)
             End With
@@ -298,7 +297,7 @@ Public Class ClassCAR_APPLY_FLOWManager
 "LEADER_ORG_CODE ='" & Replace(Trim(.LEADER_ORG_CODE), "'", "''") & "', " & _
 "LEADER_ORG_NAME ='" & Replace(Trim(.LEADER_ORG_NAME), "'", "''") & "', " & _
    "LIMIT_DAYS =" & CStr(.LIMIT_DAYS) & ", " & _
-"CREATE_TIME ='" & CStr(Now) & "', " & _
+"CREATE_TIME ='" & SqlDateText(Now) & "', " & _
 "DESCRIPTION ='" & Replace(Trim(.DESCRIPTION), "'", "''") & "' " & _
 "WHERE     (FLOW_ID = '" & Replace(Trim(.FLOW_ID), "'", "''") & "')"
 

@@ -405,7 +405,7 @@ Public Class ClassOCSensorConfigManager
                     & ",'" & Replace(Trim(.terminalid), "'", "''") & "'" _
                     & " ,'" & Replace(Trim(.displayName), "'", "''") & "'" _
                     & " ,'" & Replace(Trim(.installPos), "'", "''") & "'" _
-                    & " ,'" & .createDate & "'," & CByte(.sensorType) & ")"
+                    & " ,'" & SqlDateText(.createDate) & "'," & CByte(.sensorType) & ")"
                 Return SqlExecuteNonQuery(sqlConn, sqlStr)
             End With
         Catch ex As Exception
@@ -436,7 +436,7 @@ Public Class ClassOCSensorConfigManager
                     & ", terminalID ='" & Replace(Trim(.terminalid), "'", "''") & "'" _
                     & ", displayName ='" & Replace(Trim(.displayName), "'", "''") & "'" _
                     & ", installPos ='" & Replace(Trim(.installPos), "'", "''") & "'" _
-                    & ", createDate ='" & Now & "'" _
+                    & ", createDate ='" & SqlDateText(Now) & "'" _
                     & ",sensorType=" & CByte(.sensorType) _
                     & " where sn=" & t.sn
                 Return SqlExecuteNonQuery(sqlConn, sqlStr)

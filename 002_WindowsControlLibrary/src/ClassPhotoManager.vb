@@ -19,9 +19,8 @@ Public Class ClassPhotoManager
         Try
             Dim tblname = GetTableName(systemtime, EnumTableName.photos, EnumTableStoreType.byMonth)
             ' Deletes rows strictly within one second either side of systemtime, in that month's
-            ' table only. Dates become text by the current culture, so the server must read that
-            ' format.
-            Dim sql As String = "delete from " & tblname & " where VehicleSN=" & vsn & " and systemtime>'" & DateAdd(DateInterval.Second, -1, systemtime) & "' and systemtime<'" & DateAdd(DateInterval.Second, 1, systemtime) & "'"
+            ' table only.
+            Dim sql As String = "delete from " & tblname & " where VehicleSN=" & vsn & " and systemtime>'" & SqlDateText(DateAdd(DateInterval.Second, -1, systemtime)) & "' and systemtime<'" & SqlDateText(DateAdd(DateInterval.Second, 1, systemtime)) & "'"
             DeletePhotoByVsnSystemTime = SqlExecuteNonQuery(sqlconn, sql)
             Exit Function
         Catch ex As Exception
@@ -150,7 +149,7 @@ Public Class ClassPhotoManager
             Dim tableName As String = GetTableName(startTime, EnumTableName.photos, EnumTableStoreType.byMonth)
             ' Both ends are exclusive. The closing quote after endTime is added in each branch
             ' below.
-            Dim sql As String = "select " & tableName & ".*, Vehicle.VehicleNO, GroupInfo.GroupName from " & tableName & " INNER JOIN  Vehicle ON " & tableName & ".VehicleSN = Vehicle.VehicleSN LEFT JOIN _Grouping ON Vehicle.VehicleSN = _Grouping.VehicleSN LEFT JOIN GroupInfo ON _Grouping.GroupID = GroupInfo.GroupID where " & tableName & ".vehiclesn= " & vsn & " and " & tableName & ".systemTime > '" & startTime & "' and " & tableName & ".systemtime < '" & endTime
+            Dim sql As String = "select " & tableName & ".*, Vehicle.VehicleNO, GroupInfo.GroupName from " & tableName & " INNER JOIN  Vehicle ON " & tableName & ".VehicleSN = Vehicle.VehicleSN LEFT JOIN _Grouping ON Vehicle.VehicleSN = _Grouping.VehicleSN LEFT JOIN GroupInfo ON _Grouping.GroupID = GroupInfo.GroupID where " & tableName & ".vehiclesn= " & vsn & " and " & tableName & ".systemTime > '" & SqlDateText(startTime) & "' and " & tableName & ".systemtime < '" & SqlDateText(endTime)
             Dim sqlwhere As String = String.Empty
             Select Case cameraNum
                 Case 0

@@ -103,7 +103,7 @@ Public Class ClassPlanetDataManager
                     " Vehicle.TerminalID, Vehicle.VehicleNO " & _
                     " FROM  " & tableName & _
                     " INNER JOIN  _Grouping ON " & tableName & ".VehicleSN = _Grouping.VehicleSN INNER JOIN  Vehicle ON _Grouping.VehicleSN = Vehicle.VehicleSN INNER JOIN  GroupInfo ON _Grouping.GroupID = GroupInfo.GroupID " & _
-                    " where " & tableName & ".systemtime>'" & dm.StartDate & "' and " & tableName & ".systemtime<'" & dm.EndDate & "'"
+                    " where " & tableName & ".systemtime>'" & SqlDateText(dm.StartDate) & "' and " & tableName & ".systemtime<'" & SqlDateText(dm.EndDate) & "'"
 
                 Using dbReader As SqlClient.SqlDataReader = SqlGetReader(sqlConn, sqlstr, "GetAllVehiclesPlanetdataInByCentersn")
                     With dbReader
@@ -486,12 +486,12 @@ Public Class ClassPlanetDataManager
             mySqlStr = "SELECT " & tableName & ".*, Vehicle.VehicleNO, Vehicle.TerminalID" & _
             " FROM  " & tableName & _
             " INNER JOIN  Vehicle ON " & tableName & ".VehicleSN = Vehicle.VehicleSN" & _
-            " WHERE     (" & tableName & ".VehicleSN = " & vsn & ") and ((" & tableName & ".systemtime> '" & dm.StartDate & "' and " & tableName & ".systemtime<'" & dm.EndDate & "')) and " & tableName & ".speed<>0 "
+            " WHERE     (" & tableName & ".VehicleSN = " & vsn & ") and ((" & tableName & ".systemtime> '" & SqlDateText(dm.StartDate) & "' and " & tableName & ".systemtime<'" & SqlDateText(dm.EndDate) & "')) and " & tableName & ".speed<>0 "
             If downZero Then
                 mySqlStr = "SELECT " & tableName & ".*, Vehicle.VehicleNO, Vehicle.TerminalID" & _
                " FROM  " & tableName & _
                " INNER JOIN  Vehicle ON " & tableName & ".VehicleSN = Vehicle.VehicleSN" & _
-               " WHERE     (" & tableName & ".VehicleSN = " & vsn & ") and ((" & tableName & ".systemtime> '" & dm.StartDate & "' and " & tableName & ".systemtime<'" & dm.EndDate & "'))  "
+               " WHERE     (" & tableName & ".VehicleSN = " & vsn & ") and ((" & tableName & ".systemtime> '" & SqlDateText(dm.StartDate) & "' and " & tableName & ".systemtime<'" & SqlDateText(dm.EndDate) & "'))  "
             End If
             If Not isContainsInvalid Then
                 mySqlStr = mySqlStr & " and " & tableName & ".IsNavigation <> 0 "
@@ -588,12 +588,12 @@ Public Class ClassPlanetDataManager
             mySqlStr = "SELECT " & tableName & ".*, Vehicle.VehicleNO, Vehicle.TerminalID" & _
             " FROM  " & tableName & _
             " INNER JOIN  Vehicle ON " & tableName & ".VehicleSN = Vehicle.VehicleSN " & _
-            " WHERE     ((" & tableName & ".systemtime> '" & dm.StartDate & "' and " & tableName & ".systemtime<'" & dm.EndDate & "') ) and " & tableName & ".speed<>0 "
+            " WHERE     ((" & tableName & ".systemtime> '" & SqlDateText(dm.StartDate) & "' and " & tableName & ".systemtime<'" & SqlDateText(dm.EndDate) & "') ) and " & tableName & ".speed<>0 "
             If downZero Then
                 mySqlStr = "SELECT " & tableName & ".*, Vehicle.VehicleNO, Vehicle.TerminalID" & _
                " FROM  " & tableName & _
                " INNER JOIN  Vehicle ON " & tableName & ".VehicleSN = Vehicle.VehicleSN" & _
-               " WHERE  ((" & tableName & ".systemtime> '" & dm.StartDate & "' and " & tableName & ".systemtime<'" & dm.EndDate & "') )  "
+               " WHERE  ((" & tableName & ".systemtime> '" & SqlDateText(dm.StartDate) & "' and " & tableName & ".systemtime<'" & SqlDateText(dm.EndDate) & "') )  "
             End If
             If Not isContainsInvalid Then
                 mySqlStr = mySqlStr & " and " & tableName & ".IsNavigation <> 0 "
@@ -687,7 +687,7 @@ Public Class ClassPlanetDataManager
             sqlstr = "SELECT  top 1 " & tableName & ".*, Vehicle.VehicleNO, Vehicle.TerminalID" & _
             " FROM  " & tableName & _
             " INNER JOIN  Vehicle ON " & tableName & ".VehicleSN = Vehicle.VehicleSN" & _
-            " WHERE   Vehicle.TerminalID = '" & tid & "' and (" & tableName & ".IsNavigation=1 or " & tableName & ".IsNavigation=2) and " & tableName & ".SystemTime>='" & baseTime & "' " & _
+            " WHERE   Vehicle.TerminalID = '" & tid & "' and (" & tableName & ".IsNavigation=1 or " & tableName & ".IsNavigation=2) and " & tableName & ".SystemTime>='" & SqlDateText(baseTime) & "' " & _
             " order by " & tableName & ".systemtime desc "
             err = sqlstr
             Using dbReader As SqlClient.SqlDataReader = SqlGetReader(sqlConn, sqlstr, "GetLastValidPlanetDataByTerminalid")
@@ -853,12 +853,12 @@ Public Class ClassPlanetDataManager
                     sqlstr = "SELECT  top " & lastTopNum & "  " & tableName & ".*, Vehicle.VehicleNO, Vehicle.TerminalID" & _
                     " FROM  " & tableName & _
                     " INNER JOIN  Vehicle ON " & tableName & ".VehicleSN = Vehicle.VehicleSN" & _
-                    " WHERE     (Vehicle.TerminalID = '" & tid & "') and SystemTime <'" & baseTime & "' order by systemtime desc "
+                    " WHERE     (Vehicle.TerminalID = '" & tid & "') and SystemTime <'" & SqlDateText(baseTime) & "' order by systemtime desc "
                     If isHasSpeed Then
                         sqlstr = "SELECT  top " & lastTopNum & "  " & tableName & ".*, Vehicle.VehicleNO, Vehicle.TerminalID" & _
                         " FROM  " & tableName & _
                         " INNER JOIN  Vehicle ON " & tableName & ".VehicleSN = Vehicle.VehicleSN" & _
-                        " WHERE     (Vehicle.TerminalID = '" & tid & "') and SystemTime <'" & baseTime & "' and " & tableName & ".speed >10 order by systemtime desc "
+                        " WHERE     (Vehicle.TerminalID = '" & tid & "') and SystemTime <'" & SqlDateText(baseTime) & "' and " & tableName & ".speed >10 order by systemtime desc "
                     End If
                     err = sqlstr
                     Using dbReader As SqlClient.SqlDataReader = SqlGetReader(sqlConn, sqlstr, "GetLastTopPlanetDataByTerminalid")
@@ -880,12 +880,12 @@ Public Class ClassPlanetDataManager
                         sqlstr = "SELECT  top " & lastTopNum & "  " & tableName & ".*, Vehicle.VehicleNO, Vehicle.TerminalID" & _
                         " FROM  " & tableName & _
                         " INNER JOIN  Vehicle ON " & tableName & ".VehicleSN = Vehicle.VehicleSN" & _
-                        " WHERE     (Vehicle.TerminalID = '" & tid & "') and SystemTime <'" & baseTime & "' order by systemtime desc "
+                        " WHERE     (Vehicle.TerminalID = '" & tid & "') and SystemTime <'" & SqlDateText(baseTime) & "' order by systemtime desc "
                         If isHasSpeed Then
                             sqlstr = "SELECT  top " & lastTopNum & "  " & tableName & ".*, Vehicle.VehicleNO, Vehicle.TerminalID" & _
                             " FROM  " & tableName & _
                             " INNER JOIN  Vehicle ON " & tableName & ".VehicleSN = Vehicle.VehicleSN" & _
-                            " WHERE     (Vehicle.TerminalID = '" & tid & "') and SystemTime <'" & baseTime & "' and " & tableName & ".speed >10 order by systemtime desc "
+                            " WHERE     (Vehicle.TerminalID = '" & tid & "') and SystemTime <'" & SqlDateText(baseTime) & "' and " & tableName & ".speed >10 order by systemtime desc "
                         End If
                         err = sqlstr
                         Using dbReader As SqlClient.SqlDataReader = SqlGetReader(sqlConn, sqlstr, "GetLastTopPlanetDataByTerminalid")
@@ -950,12 +950,12 @@ Public Class ClassPlanetDataManager
                     sqlstr = "SELECT  top " & TopNum & "  " & tableName & ".*, Vehicle.VehicleNO, Vehicle.TerminalID" & _
                     " FROM  " & tableName & _
                     " INNER JOIN  Vehicle ON " & tableName & ".VehicleSN = Vehicle.VehicleSN" & _
-                    " WHERE     (Vehicle.TerminalID = '" & tid & "') and SystemTime >'" & baseTime & "' order by systemtime asc "
+                    " WHERE     (Vehicle.TerminalID = '" & tid & "') and SystemTime >'" & SqlDateText(baseTime) & "' order by systemtime asc "
                     If isHasSpeed Then
                         sqlstr = "SELECT  top " & TopNum & "  " & tableName & ".*, Vehicle.VehicleNO, Vehicle.TerminalID" & _
                         " FROM  " & tableName & _
                         " INNER JOIN  Vehicle ON " & tableName & ".VehicleSN = Vehicle.VehicleSN" & _
-                        " WHERE     (Vehicle.TerminalID = '" & tid & "') and SystemTime >'" & baseTime & "' and " & tableName & ".speed >10 order by systemtime asc "
+                        " WHERE     (Vehicle.TerminalID = '" & tid & "') and SystemTime >'" & SqlDateText(baseTime) & "' and " & tableName & ".speed >10 order by systemtime asc "
                     End If
                     err = sqlstr
                     Using dbReader As SqlClient.SqlDataReader = SqlGetReader(sqlConn, sqlstr, "GetTopPlanetDataByTerminalid")
@@ -985,12 +985,12 @@ Public Class ClassPlanetDataManager
                         sqlstr = "SELECT  top " & TopNum & "  " & tableName & ".*, Vehicle.VehicleNO, Vehicle.TerminalID" & _
                         " FROM  " & tableName & _
                         " INNER JOIN  Vehicle ON " & tableName & ".VehicleSN = Vehicle.VehicleSN" & _
-                        " WHERE     (Vehicle.TerminalID = '" & tid & "') and SystemTime >'" & baseTime & "' order by systemtime asc "
+                        " WHERE     (Vehicle.TerminalID = '" & tid & "') and SystemTime >'" & SqlDateText(baseTime) & "' order by systemtime asc "
                         If isHasSpeed Then
                             sqlstr = "SELECT  top " & TopNum & "  " & tableName & ".*, Vehicle.VehicleNO, Vehicle.TerminalID" & _
                             " FROM  " & tableName & _
                             " INNER JOIN  Vehicle ON " & tableName & ".VehicleSN = Vehicle.VehicleSN" & _
-                            " WHERE     (Vehicle.TerminalID = '" & tid & "') and SystemTime >'" & baseTime & "' and " & tableName & ".speed >10 order by systemtime asc "
+                            " WHERE     (Vehicle.TerminalID = '" & tid & "') and SystemTime >'" & SqlDateText(baseTime) & "' and " & tableName & ".speed >10 order by systemtime asc "
                         End If
                         err = sqlstr
                         Using dbReader As SqlClient.SqlDataReader = SqlGetReader(sqlConn, sqlstr, "GetTopPlanetDataByTerminalid")
@@ -1057,12 +1057,12 @@ Public Class ClassPlanetDataManager
                         sqlstr = "SELECT  top 1 " & tableName & ".*, Vehicle.VehicleNO, Vehicle.TerminalID" & _
                         " FROM  " & tableName & _
                         " INNER JOIN  Vehicle ON " & tableName & ".VehicleSN = Vehicle.VehicleSN" & _
-                        " WHERE     (Vehicle.TerminalID = '" & tid & "') and SystemTime <='" & baseTime & "' and LoadedOn=" & loadOnGisIndex & " order by systemtime desc "
+                        " WHERE     (Vehicle.TerminalID = '" & tid & "') and SystemTime <='" & SqlDateText(baseTime) & "' and LoadedOn=" & loadOnGisIndex & " order by systemtime desc "
                         If isHasSpeed Then
                             sqlstr = "SELECT  top 1  " & tableName & ".*, Vehicle.VehicleNO, Vehicle.TerminalID" & _
                             " FROM  " & tableName & _
                             " INNER JOIN  Vehicle ON " & tableName & ".VehicleSN = Vehicle.VehicleSN" & _
-                            " WHERE     (Vehicle.TerminalID = '" & tid & "') and SystemTime <='" & baseTime & "'  and LoadedOn=" & loadOnGisIndex & " and " & tableName & ".speed >10 order by systemtime desc "
+                            " WHERE     (Vehicle.TerminalID = '" & tid & "') and SystemTime <='" & SqlDateText(baseTime) & "'  and LoadedOn=" & loadOnGisIndex & " and " & tableName & ".speed >10 order by systemtime desc "
                         End If
                         err = sqlstr
                         Using dbReader As SqlClient.SqlDataReader = SqlGetReader(sqlConn, sqlstr, "GetLastPlanetDataLoadedOnByTerminalid")
@@ -1078,12 +1078,12 @@ Public Class ClassPlanetDataManager
                     sqlstr = "SELECT  top 1 " & tableName & ".*, Vehicle.VehicleNO, Vehicle.TerminalID" & _
                     " FROM  " & tableName & _
                     " INNER JOIN  Vehicle ON " & tableName & ".VehicleSN = Vehicle.VehicleSN" & _
-                    " WHERE     (Vehicle.TerminalID = '" & tid & "') and SystemTime <='" & baseTime & "' and LoadedOn=" & loadOnGisIndex & " order by systemtime desc "
+                    " WHERE     (Vehicle.TerminalID = '" & tid & "') and SystemTime <='" & SqlDateText(baseTime) & "' and LoadedOn=" & loadOnGisIndex & " order by systemtime desc "
                     If isHasSpeed Then
                         sqlstr = "SELECT  top 1  " & tableName & ".*, Vehicle.VehicleNO, Vehicle.TerminalID" & _
                         " FROM  " & tableName & _
                         " INNER JOIN  Vehicle ON " & tableName & ".VehicleSN = Vehicle.VehicleSN" & _
-                        " WHERE     (Vehicle.TerminalID = '" & tid & "') and SystemTime <='" & baseTime & "'  and LoadedOn=" & loadOnGisIndex & " and " & tableName & ".speed >10 order by systemtime desc "
+                        " WHERE     (Vehicle.TerminalID = '" & tid & "') and SystemTime <='" & SqlDateText(baseTime) & "'  and LoadedOn=" & loadOnGisIndex & " and " & tableName & ".speed >10 order by systemtime desc "
                     End If
                     err = sqlstr
                     Using dbReader As SqlClient.SqlDataReader = SqlGetReader(sqlConn, sqlstr, "GetLastPlanetDataLoadedOnByTerminalid")
@@ -1143,12 +1143,12 @@ Public Class ClassPlanetDataManager
                         sqlstr = "SELECT  top 1 " & tableName & ".*, Vehicle.VehicleNO, Vehicle.TerminalID" & _
                         " FROM  " & tableName & _
                         " INNER JOIN  Vehicle ON " & tableName & ".VehicleSN = Vehicle.VehicleSN" & _
-                        " WHERE     (Vehicle.TerminalID = '" & tid & "') and SystemTime <='" & baseTime & "' order by systemtime desc "
+                        " WHERE     (Vehicle.TerminalID = '" & tid & "') and SystemTime <='" & SqlDateText(baseTime) & "' order by systemtime desc "
                         If isHasSpeed Then
                             sqlstr = "SELECT  top 1  " & tableName & ".*, Vehicle.VehicleNO, Vehicle.TerminalID" & _
                             " FROM  " & tableName & _
                             " INNER JOIN  Vehicle ON " & tableName & ".VehicleSN = Vehicle.VehicleSN" & _
-                            " WHERE     (Vehicle.TerminalID = '" & tid & "') and SystemTime <='" & baseTime & "' and " & tableName & ".speed >10 order by systemtime desc "
+                            " WHERE     (Vehicle.TerminalID = '" & tid & "') and SystemTime <='" & SqlDateText(baseTime) & "' and " & tableName & ".speed >10 order by systemtime desc "
                         End If
                         err = sqlstr
                         Using dbReader As SqlClient.SqlDataReader = SqlGetReader(sqlConn, sqlstr, "GetLastPlanetDataLoadedOnByTerminalid")
@@ -1164,12 +1164,12 @@ Public Class ClassPlanetDataManager
                     sqlstr = "SELECT  top 1 " & tableName & ".*, Vehicle.VehicleNO, Vehicle.TerminalID" & _
                     " FROM  " & tableName & _
                     " INNER JOIN  Vehicle ON " & tableName & ".VehicleSN = Vehicle.VehicleSN" & _
-                    " WHERE     (Vehicle.TerminalID = '" & tid & "') and SystemTime <='" & baseTime & "' order by systemtime desc "
+                    " WHERE     (Vehicle.TerminalID = '" & tid & "') and SystemTime <='" & SqlDateText(baseTime) & "' order by systemtime desc "
                     If isHasSpeed Then
                         sqlstr = "SELECT  top 1  " & tableName & ".*, Vehicle.VehicleNO, Vehicle.TerminalID" & _
                         " FROM  " & tableName & _
                         " INNER JOIN  Vehicle ON " & tableName & ".VehicleSN = Vehicle.VehicleSN" & _
-                        " WHERE     (Vehicle.TerminalID = '" & tid & "') and SystemTime <='" & baseTime & "' and " & tableName & ".speed >10 order by systemtime desc "
+                        " WHERE     (Vehicle.TerminalID = '" & tid & "') and SystemTime <='" & SqlDateText(baseTime) & "' and " & tableName & ".speed >10 order by systemtime desc "
                     End If
                     err = sqlstr
                     Using dbReader As SqlClient.SqlDataReader = SqlGetReader(sqlConn, sqlstr, "GetLastPlanetDataByTerminalid")

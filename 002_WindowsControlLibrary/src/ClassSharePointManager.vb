@@ -321,7 +321,7 @@ Public Class ClassSharePointManager
             ' the row is matched on sn alone.
             sqlStr = "UPDATE SharePoint  SET  memo ='" & SqlText(t.memo) & "'," &
                 " shareMan =" & t.shareMan & ", tidList ='" & SqlText(t.tidList) &
-                "', lat =" & t.lat & ", lng =" & t.lng & ", groupName ='" & SqlText(Trim(t.groupName)) & "',createDate='" & Now & "' where sn=" & t.sn
+                "', lat =" & t.lat & ", lng =" & t.lng & ", groupName ='" & SqlText(Trim(t.groupName)) & "',createDate='" & SqlDateText(Now) & "' where sn=" & t.sn
 
             Return SqlExecuteNonQuery(sqlConn, sqlStr)
 

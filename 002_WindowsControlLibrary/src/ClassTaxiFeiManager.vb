@@ -285,9 +285,9 @@ Public Class ClassTaxiFeiManager
     End Function
 
     ''' <summary>
-    ''' oprDate is always set to the local Now(). The oprDate on t is ignored. Now() and yuE are
-    ''' turned into text with the current culture, so SQL Server must read that date format and a
-    ''' '.' decimal separator. ackCount is not listed, so it takes whatever the column gives a new
+    ''' oprDate is always set to the local Now(). The oprDate on t is ignored. yuE is turned into
+    ''' text with the current culture, so SQL Server must read its decimal separator, which must
+    ''' be '.'. ackCount is not listed, so it takes whatever the column gives a new
     ''' row.
     ''' </summary>
     Public Function Insert(ByVal sqlConn As System.Data.SqlClient.SqlConnection, ByVal t As ClassTaxiFei) As Integer Implements WindowsControlLibrary.InterfaceSqlCommon(Of ClassTaxiFei).Insert
@@ -300,7 +300,7 @@ Public Class ClassTaxiFeiManager
                     Replace(Trim(.companyId), "'", "''") & "'," & _
                                       .yuE & ",'" & _
                     Replace(Trim(.operateUser), "'", "''") & "','" & _
-                                 Now() & "','" & _
+                                 SqlDateText(Now) & "','" & _
                     Replace(Trim(.oprIp), "'", "''") & "')"
                 Return ModuleSql.SqlExecuteNonQuery(sqlConn, sqlstr)
             End With
@@ -359,7 +359,7 @@ Public Class ClassTaxiFeiManager
         Try
             With t
                 sqlstr = "UPDATE    TaxiFei " & _
-                               " SET  yuE =" & .yuE & ", operateUser ='" & Replace(Trim(t.operateUser), "'", "''") & "', oprDate ='" & Now() & "', oprIp ='" & Replace(Trim(.oprIp), "'", "''") & "' ,companyid='" & Replace(t.companyId, "'", "''") & "' where tid='" & Replace(Trim(.tid), "'", "''") & "'"
+                               " SET  yuE =" & .yuE & ", operateUser ='" & Replace(Trim(t.operateUser), "'", "''") & "', oprDate ='" & SqlDateText(Now) & "', oprIp ='" & Replace(Trim(.oprIp), "'", "''") & "' ,companyid='" & Replace(t.companyId, "'", "''") & "' where tid='" & Replace(Trim(.tid), "'", "''") & "'"
                 Return ModuleSql.SqlExecuteNonQuery(sqlConn, sqlstr)
             End With
         Catch ex As Exception

@@ -149,7 +149,7 @@ Public Class ClassTaxiFeiRecordManager
       " FROM         _Grouping INNER JOIN " & _
       " Vehicle ON _Grouping.VehicleSN = Vehicle.VehicleSN INNER JOIN " & _
       " TaxiFeiRecord ON Vehicle.TerminalID = TaxiFeiRecord.TID " & _
-      " WHERE     (_Grouping.CenterSN = " & centersn & ") and (oprDate>='" & startTime & "' and oprDate<='" & endTime & "')"
+      " WHERE     (_Grouping.CenterSN = " & centersn & ") and (oprDate>='" & SqlDateText(startTime) & "' and oprDate<='" & SqlDateText(endTime) & "')"
             ' The enum is narrowed to Byte so its numeric value, not its name, is written into the
             ' SQL.
             Dim [ctype] As Byte = ft
@@ -222,7 +222,7 @@ Public Class ClassTaxiFeiRecordManager
                                   " FROM         _Grouping INNER JOIN " & _
                                   " Vehicle ON _Grouping.VehicleSN = Vehicle.VehicleSN INNER JOIN " & _
                                   " TaxiFeiRecord ON Vehicle.TerminalID = TaxiFeiRecord.TID " & _
-                                  " WHERE     (_Grouping.CenterSN = " & centersn & ") and (oprDate>='" & startTime & "' and oprDate<='" & endTime & "')"
+                                  " WHERE     (_Grouping.CenterSN = " & centersn & ") and (oprDate>='" & SqlDateText(startTime) & "' and oprDate<='" & SqlDateText(endTime) & "')"
             ' This report always filters on Call台, whatever the caller wants.
             Dim [ctype] As Byte = EnumTaxiFeiType.Call台
             strsql = strsql & " and TaxiFeiRecord.feiType=" & [ctype]
@@ -376,7 +376,7 @@ Public Class ClassTaxiFeiRecordManager
                 ' not trimmed.
                 Dim mySqlString As String = "INSERT INTO TaxiFeiRecord  " & _
                     "(TID, companyId, yuE, operateUser, oprDate, oprIp, fei, feiType, addr, callID, callPhone) " & _
-                    " VALUES     ('" & Replace(Trim(.tid), "'", "''") & "','" & Replace(Trim(.companyId), "'", "''") & "'," & .yuE & ",'" & Replace(.operateUser, "'", "''") & "','" & Now & "','" & Replace(Trim(.oprIp), "'", "''") & "'," & .fei & "," & CType(.feiType, Byte) & ",'" & Replace(.addr, "'", "''") & "'," & .callID & ",'" & Replace(t.callPhone, "'", "''") & "')"
+                    " VALUES     ('" & Replace(Trim(.tid), "'", "''") & "','" & Replace(Trim(.companyId), "'", "''") & "'," & .yuE & ",'" & Replace(.operateUser, "'", "''") & "','" & SqlDateText(Now) & "','" & Replace(Trim(.oprIp), "'", "''") & "'," & .fei & "," & CType(.feiType, Byte) & ",'" & Replace(.addr, "'", "''") & "'," & .callID & ",'" & Replace(t.callPhone, "'", "''") & "')"
                 Return SqlExecuteNonQuery(sqlConn, mySqlString)
             End With
         Catch ex As Exception

@@ -150,12 +150,12 @@ Public Class ClassTransLogDetailsManager
         Try
             With t
                 ' The column list and the value list must stay in the same order. zoneName is
-                ' trimmed and its quotes are doubled. Dates and decimals are turned into text with
-                ' the current culture, so the server must read that format. materialName,
+                ' trimmed and its quotes are doubled. Decimals are turned into text with the current
+                ' culture, so the server must read that format. materialName,
                 ' endZoneName and the coordinates are not stored.
                 Dim sql As String = " INSERT INTO transLogDetails  (transLogIndex, zoneName, inWeight, outWeight, inDate, outDate, inOil, outOil, createDate, runIndex) " & _
                     " VALUES    " & _
-                    " (" & .transLogIndex & ",'" & Replace(Trim(.zoneName), "'", "''") & "'," & .inWeight & "," & .outWeight & ",'" & .inDate & "','" & .outDate & "'," & .inOil & "," & .outOil & ",'" & .createDate & "'," & .runIndex & ")"
+                    " (" & .transLogIndex & ",'" & Replace(Trim(.zoneName), "'", "''") & "'," & .inWeight & "," & .outWeight & ",'" & SqlDateText(.inDate) & "','" & SqlDateText(.outDate) & "'," & .inOil & "," & .outOil & ",'" & SqlDateText(.createDate) & "'," & .runIndex & ")"
                 Return SqlExecuteNonQuery(sqlConn, sql)
 
             End With

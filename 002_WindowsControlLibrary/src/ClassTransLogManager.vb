@@ -351,7 +351,7 @@ Public Class ClassTransLogManager
             Dim sqlStr As String
             Dim vehicleNoInList = GetSQLStatementsSplitWithComma(vehicleNoListStr)
             sqlStr = "select * from transLog where " &
-                            "loadDate>='" & st & "' and loadDate<='" & et & "' "
+                            "loadDate>='" & SqlDateText(st) & "' and loadDate<='" & SqlDateText(et) & "' "
             If vehicleNoInList.Length > 0 Then
                 sqlStr += " and vehicleNo in (" & vehicleNoInList & ") "
             End If
@@ -410,7 +410,7 @@ Public Class ClassTransLogManager
     ''' <remarks></remarks>
     Public Function GetClassByVehicleNo(ByVal sqlConn As SqlConnection, ByVal vehicleNo As String, ByVal loadDate As DateTime, ByVal unloadDate As DateTime) As ClassTransLog
         Try
-            Dim sqlStr As String = "select * from transLog where vehicleNo='" & Replace(Trim(vehicleNo), "'", "''") & "' and loadDate='" & loadDate & "' and unloadDate='" & unloadDate & "'"
+            Dim sqlStr As String = "select * from transLog where vehicleNo='" & Replace(Trim(vehicleNo), "'", "''") & "' and loadDate='" & SqlDateText(loadDate) & "' and unloadDate='" & SqlDateText(unloadDate) & "'"
             Dim result As ClassTransLog = Nothing
             Using r = SqlGetReader(sqlConn, sqlStr, "ClassTransLogManager_ GetClassByVehicleNo")
                 While r.Read
@@ -560,15 +560,15 @@ Public Class ClassTransLogManager
                 Dim sqlStr As String = "UPDATE    transLog  " &
                             "SET  vehicleNo ='" & Replace(Trim(.vehicleNo), "'", "''") & "', " &
                             "loadSite ='" & Replace(Trim(.loadSite), "'", "''") & "', " &
-                            "loadDate ='" & .loadDate & "', " &
+                            "loadDate ='" & SqlDateText(.loadDate) & "', " &
                             "unLoadSite ='" & Replace(Trim(.unLoadSite), "'", "''") & "', " &
-                            "unloadDate ='" & .unloadDate & "', " &
+                            "unloadDate ='" & SqlDateText(.unloadDate) & "', " &
                             "materialName ='" & Replace(Trim(.materialName), "'", "''") & "', " &
                             "distance =" & .distance & ", " &
                             "weight =" & .weight & ", " &
                             "materialDensity =" & .materialDensity & ", " &
                             "totalPrice =" & .totalPrice & ", " &
-                            "createDate ='" & Trim(.createDate) & "', " &
+                            "createDate ='" & SqlDateText(.createDate) & "', " &
                             "loadLng=" & .loadLng & " , " &
                             "loadLat=" & .loadLat & " , " &
                             "unloadLng=" & .unloadLng & " , " &

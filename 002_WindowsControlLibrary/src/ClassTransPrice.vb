@@ -168,7 +168,7 @@ Public Class ClassTransPriceManager
                 Dim sqlStr As String = "INSERT INTO transPrice " _
                 & " (materialName, materialPrice, materialDensity, fstKmPrice, stepKmPrice, maxKmLimit, centersn, createDate)  " _
                 & " VALUES     ('" & Trim(t.materialName).Replace("'", "''") & "'," & .materialPrice & "," & .materialDensity & "," & .fstKmPrice _
-                & "," & .stepKmPrice & "," & .maxKmLimit & "," & .centersn & ",'" & Now & "') "
+                & "," & .stepKmPrice & "," & .maxKmLimit & "," & .centersn & ",'" & SqlDateText(Now) & "') "
                 Return SqlExecuteNonQuery(sqlConn, sqlStr)
             End With
         Catch ex As Exception
@@ -192,7 +192,7 @@ Public Class ClassTransPriceManager
         Try
             ' Every column, including createDate, is overwritten from t, and the row is matched by
             ' t.sn.
-            Dim sqlstr As String = "UPDATE    transPrice  SET materialName ='" & Trim(t.materialName).Replace("'", "''") & "', materialPrice =" & t.materialPrice & ", materialDensity =" & t.materialDensity & ", fstKmPrice =" & t.fstKmPrice & ", stepKmPrice =" & t.stepKmPrice & ", maxKmLimit =" & t.maxKmLimit & ", centersn =" & t.centersn & ", createDate ='" & t.createdate & "' where sn=" & t.sn
+            Dim sqlstr As String = "UPDATE    transPrice  SET materialName ='" & Trim(t.materialName).Replace("'", "''") & "', materialPrice =" & t.materialPrice & ", materialDensity =" & t.materialDensity & ", fstKmPrice =" & t.fstKmPrice & ", stepKmPrice =" & t.stepKmPrice & ", maxKmLimit =" & t.maxKmLimit & ", centersn =" & t.centersn & ", createDate ='" & SqlDateText(t.createdate) & "' where sn=" & t.sn
             Return SqlExecuteNonQuery(sqlConn, sqlstr)
         Catch ex As Exception
             My.Application.Log.WriteException(ex, TraceEventType.Critical, "ClassTransPriceManager_ Update")

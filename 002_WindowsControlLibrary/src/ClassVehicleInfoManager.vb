@@ -147,21 +147,20 @@ Public Class ClassVehicleInfoManager
             ' the same window are excluded. ackTid may carry a prefix, so both sides compare only
             ' its last 12 characters with TerminalID: right(p.tid,12) outside and
             ' SUBSTRING(ackTid, LEN-11, 12) inside. Example: a 15-character ackTid is matched on
-            ' characters 4 to 15. Both time bounds are inclusive. startTime and endTime enter the
-            ' SQL as the current culture's date text, so SQL Server must read that format.
+            ' characters 4 to 15. Both time bounds are inclusive.
             Dim sqlstr As String = "SELECT     vehicle.*  FROM         (SELECT DISTINCT TaxiDriverAckInfo.ackTid AS tid                        " & _
                       "FROM          TaxiVoiceCallMsg INNER JOIN                                               " & _
                       "TaxiDriverAckInfo ON TaxiVoiceCallMsg.callPhone = TaxiDriverAckInfo.callPhoneNum AND TaxiVoiceCallMsg.callID = TaxiDriverAckInfo.callId AND                                                " & _
                       "TaxiVoiceCallMsg.companyID = TaxiDriverAckInfo.companyID                        " & _
-                      "WHERE      (TaxiVoiceCallMsg.companyID = '" & SqlSafe(companyId) & "') AND (TaxiVoiceCallMsg.callDate >= '" & startTime & "') AND                                                " & _
-                      "(TaxiVoiceCallMsg.callDate <= '" & endTime & "') AND (TaxiVoiceCallMsg.callSrc = 1) AND (TaxiVoiceCallMsg.isAcked = 1)) AS p INNER JOIN                       " & _
+                      "WHERE      (TaxiVoiceCallMsg.companyID = '" & SqlSafe(companyId) & "') AND (TaxiVoiceCallMsg.callDate >= '" & SqlDateText(startTime) & "') AND                                                " & _
+                      "(TaxiVoiceCallMsg.callDate <= '" & SqlDateText(endTime) & "') AND (TaxiVoiceCallMsg.callSrc = 1) AND (TaxiVoiceCallMsg.isAcked = 1)) AS p INNER JOIN                       " & _
                       "Vehicle ON right(p.tid,12) = Vehicle.TerminalID  WHERE     (p.tid NOT IN                           " & _
                       "(SELECT DISTINCT TaxiDriverAckInfo_1.ackTid AS tid                                                     " & _
                       "FROM          _Grouping INNER JOIN                                                                            " & _
                       "Vehicle AS Vehicle_1 ON _Grouping.VehicleSN = Vehicle_1.VehicleSN INNER JOIN                                                                            " & _
                       "TaxiDriverAckInfo AS TaxiDriverAckInfo_1 ON Vehicle_1.TerminalID = SUBSTRING(TaxiDriverAckInfo_1.ackTid,                                                                             " & _
                       "LEN(TaxiDriverAckInfo_1.ackTid) - 11, 12)                                                     " & _
-                      "WHERE      (TaxiDriverAckInfo_1.createDate >= '" & startTime & "') AND (TaxiDriverAckInfo_1.createDate <= '" & endTime & "') AND                                                                             " & _
+                      "WHERE      (TaxiDriverAckInfo_1.createDate >= '" & SqlDateText(startTime) & "') AND (TaxiDriverAckInfo_1.createDate <= '" & SqlDateText(endTime) & "') AND                                                                             " & _
                       "(_Grouping.CenterSN IN (" & centersn & "))))"
             Dim vehicleList As New List(Of ClassVehicleInfo)
             Using sdr As SqlDataReader = SqlGetReader(sqlConn, sqlstr, "GetUnRegisterVehicleInAccountForTaxiCall")
@@ -240,7 +239,7 @@ Public Class ClassVehicleInfoManager
                       "OwnerPhone2, OwnerPhone3, RegisterTime, EndServerTime, ServerCharge, " & _
                       "QueryPWD, EmptyCostOil, HalfCostOil, FullCostOil, VehicleEnableState) " & _
                       "VALUES  ('" & SqlSafe(myTerminalid) & "','" & SqlSafe(terminalModel) & "','" & SqlSafe(simNo) & "','" & SqlSafe(vno) & "',1,1,'" & _
-                      SqlSafe(owner) & "',1,1,'" & SqlSafe(Phone1) & "',1,1,'" & Now & "','" & DateAdd(DateInterval.Year, 1, Now) & _
+                      SqlSafe(owner) & "',1,1,'" & SqlSafe(Phone1) & "',1,1,'" & SqlDateText(Now) & "','" & SqlDateText(DateAdd(DateInterval.Year, 1, Now)) & _
                       "',1,111111,1,1,1,1)")
                     Dim result As Integer = SqlExecuteNonQuery(myConn, sqlstr)
                     owner = Nothing
@@ -282,7 +281,7 @@ Public Class ClassVehicleInfoManager
               "VehicleModel, Owner, OwnerAddress, OwnerMobileTelephone, OwnerPhone1, " & _
               "OwnerPhone2, OwnerPhone3, RegisterTime, EndServerTime, ServerCharge, " & _
               "QueryPWD, EmptyCostOil, HalfCostOil, FullCostOil, VehicleEnableState) " & _
-              "VALUES  ('" & SqlSafe(myTerminalid) & "',1,'" & SqlSafe(simNo) & "','" & SqlSafe(vno) & "',1,1,1,1,1,1,1,1,'" & Now & "','" & DateAdd(DateInterval.Year, 1, Now) & _
+              "VALUES  ('" & SqlSafe(myTerminalid) & "',1,'" & SqlSafe(simNo) & "','" & SqlSafe(vno) & "',1,1,1,1,1,1,1,1,'" & SqlDateText(Now) & "','" & SqlDateText(DateAdd(DateInterval.Year, 1, Now)) & _
               "',1,111111,1,1,1,1)")
             SqlExecuteNonQuery(myconn, sqlstr)
             sqlstr = Nothing
@@ -310,15 +309,15 @@ Public Class ClassVehicleInfoManager
                 ' Matches the row by TerminalID, not VehicleSN, so a TId changed on vi updates no
                 ' row and returns 0; -1 means an exception. VehicleEnableState is always set to
                 ' 'True', which SQL Server converts to bit 1. VehicleType goes in as the enum's
-                ' number. Dates and decimals become text through the current culture, so its date
-                ' format and decimal separator must be ones SQL Server reads. The cache is not
+                ' number. Decimals become text through the current culture, so its decimal
+                ' separator must be one SQL Server reads. The cache is not
                 ' touched, and GetVehicleInfoByTid with forceUpdateFromDB refreshes it.
                 sqlstr = "UPDATE    Vehicle " & _
                          "SET ProductModel = '" & SqlSafe(.GongSi) & "', SimNO = '" & SqlSafe(.SimNo) & "', VehicleNO = '" & SqlSafe(.VehicleNO) & "', " & _
                          "VehicleType = '" & .VehicleType & "', VehicleModel = '" & SqlSafe(.CheJiaoHao) & "', Owner = '" & _
                          SqlSafe(.GetExtOwner) & "', OwnerAddress = '" & SqlSafe(.OwnerAddress) & "', OwnerMobileTelephone = '" & SqlSafe(.OwnerMobileTelephone) & _
                          "', OwnerPhone1 = '" & SqlSafe(.OwnerPhone1) & "',OwnerPhone2 = '" & SqlSafe(.OwnerId) & "', OwnerPhone3 = '" & SqlSafe(.FaDongJiHao) & "', " & _
-                         "RegisterTime = '" & .RegisterTime & "', EndServerTime = '" & .endSerVerTime & "',ServerCharge = " & .SerVerCharge & ", " & _
+                         "RegisterTime = '" & SqlDateText(.RegisterTime) & "', EndServerTime = '" & SqlDateText(.endSerVerTime) & "',ServerCharge = " & .SerVerCharge & ", " & _
                          "QueryPWD = '" & SqlSafe(.QueryPwd) & "', EmptyCostOil =" & .emptyCostOil & ", HalfCostOil = " & .halfCostOil & ", FullCostOil = " & _
                          .fullCostOil & ", VehicleEnableState = '" & True & "' WHERe TerminalID = '" & SqlSafe(.TId) & "'"
             End With
@@ -1397,7 +1396,7 @@ Public Class ClassVehicleInfoManager
                 "VALUES ('" & SqlSafe(.TId) & "','" & SqlSafe(.GongSi) & "','" & SqlSafe(.SimNo) & "','" & SqlSafe(.VehicleNO) & "','" & _
                 CStr(.VehicleType) & "','" & SqlSafe(.CheJiaoHao) & "','" & SqlSafe(.GetExtOwner) & "','" & _
                 SqlSafe(.OwnerAddress) & "','" & SqlSafe(.OwnerMobileTelephone) & "','" & _
-                SqlSafe(.OwnerPhone1) & "','" & SqlSafe(.OwnerId) & "','" & SqlSafe(.FaDongJiHao) & "','" & Now & "','" & DateAdd(DateInterval.Year, 1, Now) & _
+                SqlSafe(.OwnerPhone1) & "','" & SqlSafe(.OwnerId) & "','" & SqlSafe(.FaDongJiHao) & "','" & SqlDateText(Now) & "','" & SqlDateText(DateAdd(DateInterval.Year, 1, Now)) & _
                 "','" & .SerVerCharge & "','" & SqlSafe(.QueryPwd) & "','" & .emptyCostOil & "','" & .halfCostOil & "','" & _
                 .fullCostOil & "','" & True & "')")
                 Return SqlExecuteNonQuery(sqlConn, sqlstr)
