@@ -25,14 +25,16 @@ Public Class ClassVehicleInfoManager
     Public Function GetVehicleInfoList() As List(Of ClassVehicleInfo)
         Dim vehicleInfoResult As New List(Of ClassVehicleInfo)
         ' The returned list is new, but its objects are the cached ones, so changes to them show
-        ' in the cache. Enumeration takes no lock. A write from another thread during the loop
-        ' makes MoveNext throw InvalidOperationException, which is not caught here.
-        Dim de As IDictionaryEnumerator = vehicleInfoList.GetEnumerator
-        Dim AMap As DictionaryEntry = Nothing
-        Do While de.MoveNext
-            AMap = CType(de.Current, DictionaryEntry)
-            vehicleInfoResult.Add(AMap.Value)
-        Loop
+        ' in the cache. Enumeration holds the table's SyncRoot, so writes from other threads wait
+        ' until the loop ends.
+        SyncLock vehicleInfoList.SyncRoot
+            Dim de As IDictionaryEnumerator = vehicleInfoList.GetEnumerator
+            Dim AMap As DictionaryEntry = Nothing
+            Do While de.MoveNext
+                AMap = CType(de.Current, DictionaryEntry)
+                vehicleInfoResult.Add(AMap.Value)
+            Loop
+        End SyncLock
         Return vehicleInfoResult
     End Function
 
@@ -145,21 +147,20 @@ Public Class ClassVehicleInfoManager
             ' the same window are excluded. ackTid may carry a prefix, so both sides compare only
             ' its last 12 characters with TerminalID: right(p.tid,12) outside and
             ' SUBSTRING(ackTid, LEN-11, 12) inside. Example: a 15-character ackTid is matched on
-            ' characters 4 to 15. Both time bounds are inclusive. startTime and endTime enter the
-            ' SQL as the current culture's date text, so SQL Server must read that format.
+            ' characters 4 to 15. Both time bounds are inclusive.
             Dim sqlstr As String = "SELECT     vehicle.*  FROM         (SELECT DISTINCT TaxiDriverAckInfo.ackTid AS tid                        " & _
                       "FROM          TaxiVoiceCallMsg INNER JOIN                                               " & _
                       "TaxiDriverAckInfo ON TaxiVoiceCallMsg.callPhone = TaxiDriverAckInfo.callPhoneNum AND TaxiVoiceCallMsg.callID = TaxiDriverAckInfo.callId AND                                                " & _
                       "TaxiVoiceCallMsg.companyID = TaxiDriverAckInfo.companyID                        " & _
-                      "WHERE      (TaxiVoiceCallMsg.companyID = '" & SqlSafe(companyId) & "') AND (TaxiVoiceCallMsg.callDate >= '" & startTime & "') AND                                                " & _
-                      "(TaxiVoiceCallMsg.callDate <= '" & endTime & "') AND (TaxiVoiceCallMsg.callSrc = 1) AND (TaxiVoiceCallMsg.isAcked = 1)) AS p INNER JOIN                       " & _
+                      "WHERE      (TaxiVoiceCallMsg.companyID = '" & SqlSafe(companyId) & "') AND (TaxiVoiceCallMsg.callDate >= '" & SqlDateText(startTime) & "') AND                                                " & _
+                      "(TaxiVoiceCallMsg.callDate <= '" & SqlDateText(endTime) & "') AND (TaxiVoiceCallMsg.callSrc = 1) AND (TaxiVoiceCallMsg.isAcked = 1)) AS p INNER JOIN                       " & _
                       "Vehicle ON right(p.tid,12) = Vehicle.TerminalID  WHERE     (p.tid NOT IN                           " & _
                       "(SELECT DISTINCT TaxiDriverAckInfo_1.ackTid AS tid                                                     " & _
                       "FROM          _Grouping INNER JOIN                                                                            " & _
                       "Vehicle AS Vehicle_1 ON _Grouping.VehicleSN = Vehicle_1.VehicleSN INNER JOIN                                                                            " & _
                       "TaxiDriverAckInfo AS TaxiDriverAckInfo_1 ON Vehicle_1.TerminalID = SUBSTRING(TaxiDriverAckInfo_1.ackTid,                                                                             " & _
                       "LEN(TaxiDriverAckInfo_1.ackTid) - 11, 12)                                                     " & _
-                      "WHERE      (TaxiDriverAckInfo_1.createDate >= '" & startTime & "') AND (TaxiDriverAckInfo_1.createDate <= '" & endTime & "') AND                                                                             " & _
+                      "WHERE      (TaxiDriverAckInfo_1.createDate >= '" & SqlDateText(startTime) & "') AND (TaxiDriverAckInfo_1.createDate <= '" & SqlDateText(endTime) & "') AND                                                                             " & _
                       "(_Grouping.CenterSN IN (" & centersn & "))))"
             Dim vehicleList As New List(Of ClassVehicleInfo)
             Using sdr As SqlDataReader = SqlGetReader(sqlConn, sqlstr, "GetUnRegisterVehicleInAccountForTaxiCall")
@@ -238,7 +239,7 @@ Public Class ClassVehicleInfoManager
                       "OwnerPhone2, OwnerPhone3, RegisterTime, EndServerTime, ServerCharge, " & _
                       "QueryPWD, EmptyCostOil, HalfCostOil, FullCostOil, VehicleEnableState) " & _
                       "VALUES  ('" & SqlSafe(myTerminalid) & "','" & SqlSafe(terminalModel) & "','" & SqlSafe(simNo) & "','" & SqlSafe(vno) & "',1,1,'" & _
-                      SqlSafe(owner) & "',1,1,'" & SqlSafe(Phone1) & "',1,1,'" & Now & "','" & DateAdd(DateInterval.Year, 1, Now) & _
+                      SqlSafe(owner) & "',1,1,'" & SqlSafe(Phone1) & "',1,1,'" & SqlDateText(Now) & "','" & SqlDateText(DateAdd(DateInterval.Year, 1, Now)) & _
                       "',1,111111,1,1,1,1)")
                     Dim result As Integer = SqlExecuteNonQuery(myConn, sqlstr)
                     owner = Nothing
@@ -280,7 +281,7 @@ Public Class ClassVehicleInfoManager
               "VehicleModel, Owner, OwnerAddress, OwnerMobileTelephone, OwnerPhone1, " & _
               "OwnerPhone2, OwnerPhone3, RegisterTime, EndServerTime, ServerCharge, " & _
               "QueryPWD, EmptyCostOil, HalfCostOil, FullCostOil, VehicleEnableState) " & _
-              "VALUES  ('" & SqlSafe(myTerminalid) & "',1,'" & SqlSafe(simNo) & "','" & SqlSafe(vno) & "',1,1,1,1,1,1,1,1,'" & Now & "','" & DateAdd(DateInterval.Year, 1, Now) & _
+              "VALUES  ('" & SqlSafe(myTerminalid) & "',1,'" & SqlSafe(simNo) & "','" & SqlSafe(vno) & "',1,1,1,1,1,1,1,1,'" & SqlDateText(Now) & "','" & SqlDateText(DateAdd(DateInterval.Year, 1, Now)) & _
               "',1,111111,1,1,1,1)")
             SqlExecuteNonQuery(myconn, sqlstr)
             sqlstr = Nothing
@@ -308,15 +309,15 @@ Public Class ClassVehicleInfoManager
                 ' Matches the row by TerminalID, not VehicleSN, so a TId changed on vi updates no
                 ' row and returns 0; -1 means an exception. VehicleEnableState is always set to
                 ' 'True', which SQL Server converts to bit 1. VehicleType goes in as the enum's
-                ' number. Dates and decimals become text through the current culture, so its date
-                ' format and decimal separator must be ones SQL Server reads. The cache is not
+                ' number. Decimals become text through the current culture, so its decimal
+                ' separator must be one SQL Server reads. The cache is not
                 ' touched, and GetVehicleInfoByTid with forceUpdateFromDB refreshes it.
                 sqlstr = "UPDATE    Vehicle " & _
                          "SET ProductModel = '" & SqlSafe(.GongSi) & "', SimNO = '" & SqlSafe(.SimNo) & "', VehicleNO = '" & SqlSafe(.VehicleNO) & "', " & _
                          "VehicleType = '" & .VehicleType & "', VehicleModel = '" & SqlSafe(.CheJiaoHao) & "', Owner = '" & _
                          SqlSafe(.GetExtOwner) & "', OwnerAddress = '" & SqlSafe(.OwnerAddress) & "', OwnerMobileTelephone = '" & SqlSafe(.OwnerMobileTelephone) & _
                          "', OwnerPhone1 = '" & SqlSafe(.OwnerPhone1) & "',OwnerPhone2 = '" & SqlSafe(.OwnerId) & "', OwnerPhone3 = '" & SqlSafe(.FaDongJiHao) & "', " & _
-                         "RegisterTime = '" & .RegisterTime & "', EndServerTime = '" & .endSerVerTime & "',ServerCharge = " & .SerVerCharge & ", " & _
+                         "RegisterTime = '" & SqlDateText(.RegisterTime) & "', EndServerTime = '" & SqlDateText(.endSerVerTime) & "',ServerCharge = " & .SerVerCharge & ", " & _
                          "QueryPWD = '" & SqlSafe(.QueryPwd) & "', EmptyCostOil =" & .emptyCostOil & ", HalfCostOil = " & .halfCostOil & ", FullCostOil = " & _
                          .fullCostOil & ", VehicleEnableState = '" & True & "' WHERe TerminalID = '" & SqlSafe(.TId) & "'"
             End With
@@ -497,25 +498,9 @@ Public Class ClassVehicleInfoManager
     ''' </summary>
     Private Sub SyncVehicleInfoList(ByVal vi As ClassVehicleInfo)
         If vi IsNot Nothing Then
-            Dim aMap As ClassVehicleInfo
-            aMap = vehicleInfoList(vi.Vsn)
-            If aMap Is Nothing Then
-                vehicleInfoList.Add(vi.Vsn, vi)
-            Else
-                vehicleInfoList(vi.Vsn) = vi
-            End If
-            aMap = vehicleInfoListByTid(vi.TId)
-            If aMap Is Nothing Then
-                vehicleInfoListByTid.Add(vi.TId, vi)
-            Else
-                vehicleInfoListByTid(vi.TId) = vi
-            End If
-            aMap = vehicleInfoListByVno(vi.VehicleNO)
-            If aMap Is Nothing Then
-                vehicleInfoListByVno.Add(vi.VehicleNO, vi)
-            Else
-                vehicleInfoListByVno(vi.VehicleNO) = vi
-            End If
+            vehicleInfoList(vi.Vsn) = vi
+            vehicleInfoListByTid(vi.TId) = vi
+            vehicleInfoListByVno(vi.VehicleNO) = vi
         End If
     End Sub
 
@@ -988,14 +973,14 @@ Public Class ClassVehicleInfoManager
 
     Public Sub InitVehicleList(ByVal myConn As SqlConnection, ByVal isContainsGroup As Boolean)
         Try
-            ' The tables are cleared before the lock is taken, so other threads see an empty or
-            ' partly filled cache until the loop ends. The lock is the SyncRoot of vehicleInfoList
+            ' The tables are cleared inside the lock, so other writers of vehicleInfoList wait
+            ' until the loop ends. The lock is the SyncRoot of vehicleInfoList
             ' only. It holds back other writers of that table, but not readers and not the Tid and
             ' Vno tables. An exception stops the load and keeps only the rows read so far.
-            vehicleInfoList.Clear()
-            vehicleInfoListByTid.Clear()
-            vehicleInfoListByVno.Clear()
             SyncLock vehicleInfoList.SyncRoot
+                vehicleInfoList.Clear()
+                vehicleInfoListByTid.Clear()
+                vehicleInfoListByVno.Clear()
                 If isContainsGroup Then
                     Using sqlcomm As New SqlCommand
                         With sqlcomm
@@ -1032,7 +1017,7 @@ Public Class ClassVehicleInfoManager
     End Sub
 
     ''' <summary>
-    ''' Unlike the other dbStr overloads, this one does not log a failure; it only returns Nothing.
+    ''' Like the other dbStr overloads, this one logs a failure and returns Nothing.
     ''' </summary>
     Public Function GetVehicleListByCentersnGid(ByVal centerSn As Integer, ByVal db As String, ByVal gid As Integer, ByVal isContainsGroup As Boolean, Optional ByVal isContainsOverDate As Boolean = False) As List(Of ClassVehicleInfo)
         Try
@@ -1041,6 +1026,7 @@ Public Class ClassVehicleInfoManager
                 Return GetVehicleListByCentersnGid(centerSn, sqlconn, gid, isContainsGroup, isContainsOverDate)
             End Using
         Catch ex As Exception
+            My.Application.Log.WriteException(ex, TraceEventType.Critical, "GetVehicleListByCentersnGid")
         End Try
         Return Nothing
     End Function
@@ -1343,7 +1329,7 @@ Public Class ClassVehicleInfoManager
     End Function
     ''' <summary>
     ''' Deletes only the database row; the cached entry stays until Remove(vsn) is called. On an
-    ''' exception the function ends without a Return and gives 0, the same value as when no row
+    ''' exception the function returns -1, unlike the 0 given when no row
     ''' matched. The dbStr overload behaves the same way.
     ''' </summary>
     Public Function DeleteVehicleByVsn(ByVal vsn As Integer, ByVal myCon As SqlConnection) As Integer
@@ -1353,6 +1339,7 @@ Public Class ClassVehicleInfoManager
         Catch ex As Exception
             My.Application.Log.WriteException(ex, TraceEventType.Critical, "DeleteVehicleByVsn")
         End Try
+        Return -1
     End Function
     Public Function UpdateVehicleEndServerTime(ByVal sqlConn As SqlConnection, ByVal username As String) As Integer
         Try
@@ -1390,6 +1377,7 @@ Public Class ClassVehicleInfoManager
         Catch ex As Exception
             My.Application.Log.WriteException(ex, TraceEventType.Critical, "DeleteVehicleByVsn")
         End Try
+        Return -1
     End Function
 
 
@@ -1408,7 +1396,7 @@ Public Class ClassVehicleInfoManager
                 "VALUES ('" & SqlSafe(.TId) & "','" & SqlSafe(.GongSi) & "','" & SqlSafe(.SimNo) & "','" & SqlSafe(.VehicleNO) & "','" & _
                 CStr(.VehicleType) & "','" & SqlSafe(.CheJiaoHao) & "','" & SqlSafe(.GetExtOwner) & "','" & _
                 SqlSafe(.OwnerAddress) & "','" & SqlSafe(.OwnerMobileTelephone) & "','" & _
-                SqlSafe(.OwnerPhone1) & "','" & SqlSafe(.OwnerId) & "','" & SqlSafe(.FaDongJiHao) & "','" & Now & "','" & DateAdd(DateInterval.Year, 1, Now) & _
+                SqlSafe(.OwnerPhone1) & "','" & SqlSafe(.OwnerId) & "','" & SqlSafe(.FaDongJiHao) & "','" & SqlDateText(Now) & "','" & SqlDateText(DateAdd(DateInterval.Year, 1, Now)) & _
                 "','" & .SerVerCharge & "','" & SqlSafe(.QueryPwd) & "','" & .emptyCostOil & "','" & .halfCostOil & "','" & _
                 .fullCostOil & "','" & True & "')")
                 Return SqlExecuteNonQuery(sqlConn, sqlstr)
