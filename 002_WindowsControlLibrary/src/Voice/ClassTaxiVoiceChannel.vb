@@ -454,10 +454,10 @@ NoSend:
             Dim LenIdx As Byte = CByte(srcData(0))
             SyncLock Me
             If srcData.Length >= CInt(LenIdx) + 1 + 2 Then
-                Dim ixxxxx As Integer = speakData.Length
-                ReDim Preserve speakData(ixxxxx + srcData.Length - LenIdx - 1 - 2 - 1)
+                Dim oldLength As Integer = speakData.Length
+                ReDim Preserve speakData(oldLength + srcData.Length - LenIdx - 1 - 2 - 1)
                 'srcData剔除掉前面的长度后是说话数据
-                Array.Copy(srcData, LenIdx + 1 + 2, speakData, ixxxxx, srcData.Length - LenIdx - 1 - 2)
+                Array.Copy(srcData, LenIdx + 1 + 2, speakData, oldLength, srcData.Length - LenIdx - 1 - 2)
             End If
             End SyncLock
         Catch ex As Exception
