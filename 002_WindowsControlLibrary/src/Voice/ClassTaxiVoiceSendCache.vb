@@ -104,14 +104,14 @@ Namespace Voice
             SyncLock sendCache.SyncRoot
             If sendCache.ContainsKey(cacheKey) Then
                 ' Read before removal so the log can still show its callID.
-                Dim test As ClassTaxiVoiceSendCacheBase = sendCache.Item(cacheKey)
+                Dim removedItem As ClassTaxiVoiceSendCacheBase = sendCache.Item(cacheKey)
                 sendCache.Remove(cacheKey)
                 ' The timer is stopped only when a confirmation empties the cache. Expiry that
                 ' empties it leaves the timer running.
                 If sendCache.Count = 0 Then
                     checkTimer.Stop()
                     If isWriteLog Then
-                        My.Application.Log.WriteEntry("停止循环检查,callID:" & test.callID)
+                        My.Application.Log.WriteEntry("停止循环检查,callID:" & removedItem.callID)
                     End If
                     Return True
                 Else
