@@ -6,7 +6,7 @@ Imports System.Threading
 ''' </summary>
 Public Class ClassTaxiDriverAckTmpInterfaceManager
     Private WithEvents taxiDriverAckinfoTmpMonitor As ClassMonitorDriverAckInfoTmpChange
-    Private hasRecFiveDataResult As Boolean = False
+    Private hasRecAckResult As Boolean = False
     Dim sp As New Threading.AutoResetEvent(False)
     Dim taxiDriverAckInfo As New ClassTaxiDriverAckInfo
     Dim taxiDriverAckInfoManager As New ClassTaxiDriverAckInfoManager
@@ -28,13 +28,13 @@ Public Class ClassTaxiDriverAckTmpInterfaceManager
             ' incoming records against this call.
             _callId = callID
             _callPhone = callPhone
-            hasRecFiveDataResult = False
+            hasRecAckResult = False
             taxiDriverAckInfo = New ClassTaxiDriverAckInfo
             sp.Reset()
             ' Blocks the calling thread for up to 56 seconds. The wait result is ignored, and the
             ' flag alone decides success.
             sp.WaitOne(56000)
-            If hasRecFiveDataResult Then
+            If hasRecAckResult Then
                 taxiDriverAckInfo.success = True
                 Return taxiDriverAckInfo
             Else
@@ -61,7 +61,7 @@ Public Class ClassTaxiDriverAckTmpInterfaceManager
                 ' keeps going after a match, so the last matching item wins.
                 If item.callId = _callId And item.callPhoneNum = _callPhone Then
                     taxiDriverAckInfo = item
-                    hasRecFiveDataResult = True
+                    hasRecAckResult = True
                     sp.Set()
                 End If
             Next
