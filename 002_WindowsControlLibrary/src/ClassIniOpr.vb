@@ -36,8 +36,8 @@ Public Class ClassIniOpr
     Public Overloads Function ReadINI(ByVal Section As String, Optional ByVal cfullName As String = Nothing) As String
         Try
             Dim strApplicationName As String = Me.ProgramName
-            Dim strKeyName As String = Me.ProgramName & ".ini"
-            Dim strFileName As String = My.Application.Info.DirectoryPath & "\" & strKeyName
+            Dim strIniName As String = Me.ProgramName & ".ini"
+            Dim strFileName As String = My.Application.Info.DirectoryPath & "\" & strIniName
             If cfullName IsNot Nothing Then
                 strFileName = cfullName
             End If
@@ -71,8 +71,8 @@ Public Class ClassIniOpr
     Public Overloads Function WriteINI(ByVal Section As String, ByVal valueDefault As String) As Long
         Try
             Dim strApplicationName As String = Me.ProgramName
-            Dim strKeyName As String = Me.ProgramName & ".ini"
-            Dim strFileName As String = My.Application.Info.DirectoryPath & "\" & strKeyName
+            Dim strIniName As String = Me.ProgramName & ".ini"
+            Dim strFileName As String = My.Application.Info.DirectoryPath & "\" & strIniName
             With My.Computer.FileSystem
                 ' The file is created empty first so the API has an existing file to write the key
                 ' into.
@@ -98,12 +98,12 @@ Public Class ClassIniOpr
     Public Function ReadINIW(ByVal Section As String) As String
         Try
             Dim strApplicationName As String = Me.ProgramName
-            Dim strKeyName As String = Me.ProgramName & ".ini"
+            Dim strIniName As String = Me.ProgramName & ".ini"
             Dim encoding As Encoding = System.Text.Encoding.Default
             Dim tmp(2048) As Char
             Dim str As String = New String(tmp)
             Dim lpDefault As String = ""
-            GetPrivateProfileStringW(strApplicationName, Section, lpDefault, str, Len(str), My.Application.Info.DirectoryPath & "\" & strKeyName)
+            GetPrivateProfileStringW(strApplicationName, Section, lpDefault, str, Len(str), My.Application.Info.DirectoryPath & "\" & strIniName)
             Dim bytes As Byte() = System.Text.Encoding.Default.GetBytes(str.ToCharArray)
             str = New String(encoding.GetChars(bytes))
             ReadINIW = Left(str, InStr(str, Chr(0)) - 1)
@@ -124,8 +124,8 @@ Public Class ClassIniOpr
     Public Function WriteINIW(ByVal Section As String, ByVal lpDefault As String) As Long
         Try
             Dim strApplicationName As String = Me.ProgramName
-            Dim strKeyName As String = Me.ProgramName & ".ini"
-            WriteINIW = WritePrivateProfileStringW(strApplicationName, Section, lpDefault, My.Application.Info.DirectoryPath & "\" & strKeyName)
+            Dim strIniName As String = Me.ProgramName & ".ini"
+            WriteINIW = WritePrivateProfileStringW(strApplicationName, Section, lpDefault, My.Application.Info.DirectoryPath & "\" & strIniName)
         Catch ex As Exception
             My.Application.Log.WriteException(ex, TraceEventType.Critical, "WriteINIW:" & Section & "  " & lpDefault)
         End Try
