@@ -198,7 +198,7 @@ Public Class GBPlatformLinkJobsTests
         Return f
     End Function
 
-    ' --- job 1: link ---
+    ' --- link ---
 
     Private Sub ConnectAndLogIn(ByVal verifyCode As UInteger)
         mgr.Batch_Send_UP_Connect_Req(1234UI, "pw123456", "127.0.0.1", 9000US, mainLink, False)
@@ -246,7 +246,7 @@ Public Class GBPlatformLinkJobsTests
         Assert.Equal({EnumGBDownPlatformConnectRsp.成功}, results.ToArray)
     End Sub
 
-    ' --- job 2: framing ---
+    ' --- framing ---
 
     <Fact>
     Public Sub Framing_EscapesEachFlagByteAndSendsTheWholeFrameLength()
@@ -291,7 +291,7 @@ Public Class GBPlatformLinkJobsTests
         Assert.Equal(data, copy)
     End Sub
 
-    ' --- job 3: positions ---
+    ' --- positions ---
 
     <Fact>
     Public Sub Positions_LocationsHistoryExchangeRequestsDriverAndCarInfo()
@@ -392,7 +392,7 @@ Public Class GBPlatformLinkJobsTests
         Assert.Equal("{""货"":""水泥30吨""}", Gbk.GetString(wb, 4, 17))
     End Sub
 
-    ' --- job 4: platform messages ---
+    ' --- platform messages ---
 
     Private Shared Function PlatformMsg(ByVal subType As Integer, ByVal objectType As Byte, ByVal infoId As UInteger, ByVal text As String) As Byte()
         Dim t() As Byte = Gbk.GetBytes(text)
@@ -445,7 +445,7 @@ Public Class GBPlatformLinkJobsTests
         Assert.Equal({"80000035", "停车"}, {msgId.ToString("X"), content})
     End Sub
 
-    ' --- job 5: alarms ---
+    ' --- alarms ---
 
     <Fact>
     Public Sub Alarms_UrgeTodoTipsAndExchangeCarryThePlateAndUpWarnSendersReachTheSuperior()
@@ -484,7 +484,7 @@ Public Class GBPlatformLinkJobsTests
         Assert.Equal(CatBytes(DWordBytes(77), {0}), UpSub(supMain, &H1400, &H1403).SubData)
     End Sub
 
-    ' --- job 6: control ---
+    ' --- control ---
 
     <Fact>
     Public Sub Control_DownCtrlEventFiveRequestParsersAndFiveAckSenders()
@@ -528,7 +528,7 @@ Public Class GBPlatformLinkJobsTests
         Assert.Equal({CByte(1)}, UpSub(supMain, &H1500, &H1505).SubData)
     End Sub
 
-    ' --- job 7: base info ---
+    ' --- base info ---
 
     <Fact>
     Public Sub BaseMsg_VehicleAddedForAKnownPlateIsAnsweredWithItsRecord()
@@ -540,7 +540,7 @@ Public Class GBPlatformLinkJobsTests
                      Gbk.GetString(ack.SubData))
     End Sub
 
-    ' --- job 8: video ---
+    ' --- video ---
 
     Private Shared Function RealVideoReq(ByVal code As String) As Byte()
         Return VehBody(&H9801, CatBytes({1, 0}, Str(code, 64), Gnss(113.65, 34.76)))
@@ -632,7 +632,7 @@ Public Class GBPlatformLinkJobsTests
         Assert.Equal({CObj("daily")}, tags)
     End Sub
 
-    ' --- job 9: codecs ---
+    ' --- codecs ---
 
     <Fact>
     Public Sub Codecs_WakeupSetsExtInfoAndTheMultimediaItemRoundTrip()
