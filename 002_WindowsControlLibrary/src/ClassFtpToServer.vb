@@ -79,8 +79,6 @@ Public Class ClassFtpToServer
             If lastDownDate = lastModify Then
                 Return True
             End If
-            ' The time is recorded only after the transfer completes, so a failed download is
-            ' attempted again on a repeat call.
             reqFTP = FtpWebRequest.Create(New Uri(ftpFileUri))
             With reqFTP
                 .Method = WebRequestMethods.Ftp.DownloadFile
@@ -126,6 +124,7 @@ Public Class ClassFtpToServer
                     Loop
                     fs.Flush()
                     fs.Close()
+                    ' Recorded only now, so a failed download is tried again on a repeat call.
                     lastDownDate = lastModify
                     Return True
                 Catch ex As Exception
