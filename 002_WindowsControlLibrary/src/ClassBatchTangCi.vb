@@ -1338,7 +1338,7 @@ Public Class ClassBatchTangCi
             End If
             ' Example: 20000 before entry and 21000 after exit differ by about 4.8% of 21000.
             ' Nothing is recorded, and the zone state is kept for the next exit.
-            If Math.Abs(vEndAvgWeight - vBeginAvgWeight) / vEndAvgWeight < 0.1 Then Exit Sub
+            If Math.Abs(vEndAvgWeight - vBeginAvgWeight) < 0.1 * vEndAvgWeight OrElse vEndAvgWeight = vBeginAvgWeight Then Exit Sub
 
             Try
                 Dim sb As New Text.StringBuilder

@@ -242,7 +242,7 @@ Public Class ClassHighWayBlockInfo
             _center_coord = value
             ' Expects "lng lat" separated by one space, for example "116.4 39.9" gives lng 116.4
             ' and lat 39.9. Any other number of parts leaves lat and lng unchanged.
-            If value.Length > 0 Then
+            If Len(value) > 0 Then
                 Dim cos() As String = value.Split(" ")
                 If cos.Length = 2 Then
                     lng = CDbl(cos(0))

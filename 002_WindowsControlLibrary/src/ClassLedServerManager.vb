@@ -92,38 +92,44 @@ Public Class ClassLedServerManager
     ''' </summary>
     Private Sub TimerForLedServerLogin_Tick(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles TimerForLedServerLogin.Elapsed
         Try
-            Dim removeList As New List(Of ClassLedServer)
-            For Each ls As ClassLedServer In Me.ledServerList
-                Try
-                    If DateDiff(DateInterval.Minute, ls.LastEventTime, Now) > 5 Then
-                        ' Close comes before Add. If Close throws, the server stays in the list
-                        ' and is tried again on the next tick.
-                        ls.ItcpLed.Close()
-                        removeList.Add(ls)
-                    End If
-                Catch ex As Exception
-                    My.Application.Log.WriteException(ex, TraceEventType.Critical, "TimerForLedServerLogin_Tick")
-                End Try
-            Next
-            ' Removal happens after the loop because removing items from a List inside For Each
-            ' over it throws.
-            For Each ls As ClassLedServer In removeList
-                Me.ledServerList.Remove(ls)
-            Next
+            SyncLock Me.ledServerList
+                Dim removeList As New List(Of ClassLedServer)
+                For Each ls As ClassLedServer In Me.ledServerList
+                    Try
+                        If DateDiff(DateInterval.Minute, ls.LastEventTime, Now) > 5 Then
+                            ' Close comes before Add. If Close throws, the server stays in the list
+                            ' and is tried again on the next tick.
+                            ls.ItcpLed.Close()
+                            removeList.Add(ls)
+                        End If
+                    Catch ex As Exception
+                        My.Application.Log.WriteException(ex, TraceEventType.Critical, "TimerForLedServerLogin_Tick")
+                    End Try
+                Next
+                ' Removal happens after the loop because removing items from a List inside For Each
+                ' over it throws.
+                For Each ls As ClassLedServer In removeList
+                    Me.ledServerList.Remove(ls)
+                Next
+            End SyncLock
         Catch ex As Exception
             My.Application.Log.WriteException(ex, TraceEventType.Critical, "TimerForLedServerLogin_Tick")
         End Try
     End Sub
 
     Public Sub Add(ByVal ls As ClassLedServer)
-        Me.ledServerList.Add(ls)
+        SyncLock Me.ledServerList
+            Me.ledServerList.Add(ls)
+        End SyncLock
     End Sub
 
     ''' <summary>
     ''' lsIndex must be a current index into the list. An out-of-range index throws here, uncaught.
     ''' </summary>
     Public Sub Update(ByVal lsIndex As Integer, ByVal ls As ClassLedServer)
-        Me.ledServerList(lsIndex) = ls
+        SyncLock Me.ledServerList
+            Me.ledServerList(lsIndex) = ls
+        End SyncLock
     End Sub
 
     ''' <summary>
@@ -263,13 +269,15 @@ Public Class ClassLedServerManager
     ''' </summary>
     Public Sub SendVehicleChangeStateToLedServer(ByVal ledXmlManager As ClassLedXml, ByVal writeFile As Boolean, ByVal tid As String, ByVal isOnLine As Boolean, ByVal trackTid As String)
         Try
-            For Each l As ClassLedServer In Me.ledServerList
-                Dim vifo = l.GetTerminalByTid(tid)
-                If Not vifo Is Nothing Then
-                    SendBytesToLedServer(Me.ledServerList, ledXmlManager.CreateCHANGEOFSTATE_INFO(vifo.TId, isOnLine), writeFile, tid, trackTid)
-                    Exit For
-                End If
-            Next
+            SyncLock Me.ledServerList
+                For Each l As ClassLedServer In Me.ledServerList
+                    Dim vifo = l.GetTerminalByTid(tid)
+                    If Not vifo Is Nothing Then
+                        SendBytesToLedServer(Me.ledServerList, ledXmlManager.CreateCHANGEOFSTATE_INFO(vifo.TId, isOnLine), writeFile, tid, trackTid)
+                        Exit For
+                    End If
+                Next
+            End SyncLock
         Catch ex As Exception
             My.Application.Log.WriteException(ex, TraceEventType.Critical, "SendVehicleChangeStateToLedServer")
         End Try
@@ -280,13 +288,15 @@ Public Class ClassLedServerManager
     ''' </summary>
     Public Sub SendVehicleChangeStateExToLedServer(ByVal ledXmlManager As ClassLedXml, ByVal writeFile As Boolean, ByVal tid As String, ByVal isOnLine As Boolean, ByVal trackTid As String)
         Try
-            For Each l As ClassLedServer In Me.ledServerList
-                Dim vifo = l.GetTerminalByTid(tid)
-                If Not vifo Is Nothing Then
-                    SendBytesToLedServer(Me.ledServerList, ledXmlManager.CreateCHANGEOFSTATE_INFOEx(vifo, isOnLine), writeFile, tid, trackTid)
-                    Exit For
-                End If
-            Next
+            SyncLock Me.ledServerList
+                For Each l As ClassLedServer In Me.ledServerList
+                    Dim vifo = l.GetTerminalByTid(tid)
+                    If Not vifo Is Nothing Then
+                        SendBytesToLedServer(Me.ledServerList, ledXmlManager.CreateCHANGEOFSTATE_INFOEx(vifo, isOnLine), writeFile, tid, trackTid)
+                        Exit For
+                    End If
+                Next
+            End SyncLock
         Catch ex As Exception
             My.Application.Log.WriteException(ex, TraceEventType.Critical, "SendVehicleChangeStateExToLedServer")
         End Try
@@ -297,13 +307,15 @@ Public Class ClassLedServerManager
 
     Public Sub SendDownLoadDataToLedServer(ByVal ledXmlManager As ClassLedXml, ByVal tid As String, ByVal writeFile As Boolean, ByVal b As Byte(), ByVal trackTid As String)
         Try
-            For Each l As ClassLedServer In Me.ledServerList
-                Dim vifo = l.GetTerminalByTid(tid)
-                If Not vifo Is Nothing Then
-                    SendBytesToLedServer(Me.ledServerList, ledXmlManager.CreateLedDownLoadDataToLedServer(vifo.TId, b), writeFile, tid, trackTid)
-                    Exit For
-                End If
-            Next
+            SyncLock Me.ledServerList
+                For Each l As ClassLedServer In Me.ledServerList
+                    Dim vifo = l.GetTerminalByTid(tid)
+                    If Not vifo Is Nothing Then
+                        SendBytesToLedServer(Me.ledServerList, ledXmlManager.CreateLedDownLoadDataToLedServer(vifo.TId, b), writeFile, tid, trackTid)
+                        Exit For
+                    End If
+                Next
+            End SyncLock
         Catch ex As Exception
             My.Application.Log.WriteException(ex, TraceEventType.Critical, "SendDownLoadDataToLedServer")
         End Try
@@ -315,20 +327,22 @@ Public Class ClassLedServerManager
     ''' </summary>
     Public Sub SendBytesToLedServer(ByVal lslist As List(Of ClassLedServer), ByVal b As Byte(), ByVal writeLog As Boolean, ByVal tid As String, ByVal trackTid As String)
         Try
-            For Each l As ClassLedServer In lslist
-                ' The log is written only when writeLog is set and tid equals trackTid. The first
-                ' entry is written for every server, the second only after a send.
-                If writeLog And tid = trackTid Then
-                    My.Application.Log.WriteEntry(String.Format("准备{1}send data to LED发布:{0}", BitConverter.ToString(b), tid))
-                End If
-                Dim vifo = l.GetTerminalByTid(tid)
-                If Not vifo Is Nothing Then
-                    l.ItcpLed.Send(b)
+            SyncLock lslist
+                For Each l As ClassLedServer In lslist
+                    ' The log is written only when writeLog is set and tid equals trackTid. The first
+                    ' entry is written for every server, the second only after a send.
                     If writeLog And tid = trackTid Then
-                        My.Application.Log.WriteEntry(String.Format("{1}send data to LED发布:{0}", BitConverter.ToString(b), tid))
+                        My.Application.Log.WriteEntry(String.Format("准备{1}send data to LED发布:{0}", BitConverter.ToString(b), tid))
                     End If
-                End If
-            Next
+                    Dim vifo = l.GetTerminalByTid(tid)
+                    If Not vifo Is Nothing Then
+                        l.ItcpLed.Send(b)
+                        If writeLog And tid = trackTid Then
+                            My.Application.Log.WriteEntry(String.Format("{1}send data to LED发布:{0}", BitConverter.ToString(b), tid))
+                        End If
+                    End If
+                Next
+            End SyncLock
         Catch ex As Exception
             My.Application.Log.WriteException(ex, TraceEventType.Critical, "SendBytesToLedServer4")
         End Try

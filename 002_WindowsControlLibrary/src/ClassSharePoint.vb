@@ -50,8 +50,9 @@ Public Class ClassSharePoint
                 i = i + 1
                 .lng = d(i)
                 i = i + 1
-                .tidList = d(i)
-                i = i + 1
+                Dim tidCount As Int32 = Math.Max(1, d.Length - 6)
+                .tidList = String.Join(",", d, i, tidCount)
+                i = i + tidCount
                 .memo = d(i)
                 i = i + 1
                 If i < d.Length Then .groupName = d(i) Else .groupName = ""

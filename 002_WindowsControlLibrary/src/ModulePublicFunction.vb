@@ -2211,7 +2211,7 @@ Public Module ModulePublicFunction
       srcByte = BitConverter.GetBytes(int32)
       Array.Copy(srcByte, 0, BB, rr, srcByte.Length)
       rr += srcByte.Length
-      int16 = 1
+      int16 = 2
       srcByte = BitConverter.GetBytes(int16)
       Array.Copy(srcByte, 0, BB, rr, srcByte.Length)
       rr += srcByte.Length
@@ -2282,7 +2282,7 @@ Public Module ModulePublicFunction
       srcByte = BitConverter.GetBytes(int32)
       Array.Copy(srcByte, 0, BB, rr, srcByte.Length)
       rr += srcByte.Length
-      int16 = 1
+      int16 = 2
       srcByte = BitConverter.GetBytes(int16)
       Array.Copy(srcByte, 0, BB, rr, srcByte.Length)
       rr += srcByte.Length

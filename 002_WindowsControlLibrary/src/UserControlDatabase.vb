@@ -2,7 +2,7 @@ Public Class UserControlDatabase
     Public Event valueChanged(sender As Object, e As dbCfg)
     Private Sub TextBoxDBPass_TextChanged(sender As Object, e As EventArgs) Handles TextBoxDBPass.TextChanged
         Try
-            Me.DBPass = Trim(Me.TextBoxDBPass.Text)
+            dbPassValue = Trim(Me.TextBoxDBPass.Text)
         Catch ex As Exception
             MsgBox(My.Resources.appError, MsgBoxStyle.Critical)
         End Try
@@ -10,7 +10,7 @@ Public Class UserControlDatabase
 
     Private Sub TextBoxDBAddr_TextChanged(sender As Object, e As EventArgs) Handles TextBoxDBAddr.TextChanged
         Try
-            Me.DBAddr = Trim(Me.TextBoxDBAddr.Text)
+            dbAddrValue = Trim(Me.TextBoxDBAddr.Text)
         Catch ex As Exception
             MsgBox(My.Resources.appError, MsgBoxStyle.Critical)
         End Try
@@ -18,7 +18,7 @@ Public Class UserControlDatabase
 
     Private Sub TextBoxDBUsername_TextChanged(sender As Object, e As EventArgs) Handles TextBoxDBUsername.TextChanged
         Try
-            Me.DBUsername = Trim(Me.TextBoxDBUsername.Text)
+            dbUsernameValue = Trim(Me.TextBoxDBUsername.Text)
         Catch ex As Exception
             MsgBox(My.Resources.appError, MsgBoxStyle.Critical)
         End Try
@@ -26,11 +26,11 @@ Public Class UserControlDatabase
 
 
     ''' <summary>
-    ''' CInt throws on an empty or partly filled port box; the catch then shows appError.
+    ''' A port box that holds no number, such as an empty one, gives port 0.
     ''' </summary>
     Private Sub TextBoxDBPort_TextChanged(sender As Object, e As EventArgs) Handles TextBoxDBPort.TextChanged
         Try
-            Me.DBPort = CInt(Trim(Me.TextBoxDBPort.Text))
+            Integer.TryParse(Trim(Me.TextBoxDBPort.Text), dbPortValue)
         Catch ex As Exception
             MsgBox(My.Resources.appError, MsgBoxStyle.Critical)
         End Try

@@ -39,7 +39,7 @@ Public Class BytesAndGBTests
         Assert.Equal(3236, BitConverter.ToInt32(h44, 4))
         Assert.Equal("WAVEfmt ", Encoding.ASCII.GetString(h44, 8, 8))
         Assert.Equal({16, 1, 1, 8000, 16000}, {BitConverter.ToInt32(h44, 16), BitConverter.ToInt16(h44, 20), BitConverter.ToInt16(h44, 22), BitConverter.ToInt32(h44, 24), BitConverter.ToInt32(h44, 28)})
-        Assert.Equal(16, BitConverter.ToInt16(h44, 34))
+        Assert.Equal({2, 16}, {BitConverter.ToInt16(h44, 32), BitConverter.ToInt16(h44, 34)})
         Assert.Equal("data", Encoding.ASCII.GetString(h44, 36, 4))
         Assert.Equal(3200, BitConverter.ToInt32(h44, 40))
 
@@ -47,7 +47,7 @@ Public Class BytesAndGBTests
         Assert.Equal(58, h58.Length)
         Assert.Equal(3250, BitConverter.ToInt32(h58, 4))
         Assert.Equal(18, BitConverter.ToInt32(h58, 16))
-        Assert.Equal({8000, 16000, 16}, {BitConverter.ToInt32(h58, 24), BitConverter.ToInt32(h58, 28), BitConverter.ToInt32(h58, 34)})
+        Assert.Equal({8000, 16000, 2, 16}, {BitConverter.ToInt32(h58, 24), BitConverter.ToInt32(h58, 28), BitConverter.ToInt16(h58, 32), BitConverter.ToInt32(h58, 34)})
         Assert.Equal("fact", Encoding.ASCII.GetString(h58, 38, 4))
         Assert.Equal("0400000000530700", ToHex(h58.Skip(42).Take(8).ToArray()))
         Assert.Equal("data", Encoding.ASCII.GetString(h58, 50, 4))

@@ -74,8 +74,6 @@ Public Class ControlsTests
         ControlHost.Run(Function() New UserControlDatabase,
             Sub(h, c)
                 Dim panel = CType(c, UserControlDatabase)
-                ' Mono's MaskedTextBox raises TextChanged on the empty port box when the designer sets its Mask.
-                h.Boxes.Clear()
                 Dim got As dbCfg = Nothing, from As Object = Nothing
                 AddHandler panel.valueChanged, Sub(s, e)
                                                    from = s
@@ -91,15 +89,22 @@ Public Class ControlsTests
                 Assert.Equal("确定", modi.Text)
                 boxes(0).Text = " 10.0.0.5 "
                 boxes(2).Text = "admin "
+                boxes(3).Text = "p w "
                 h.Form.Refresh()
                 h.Pump()
+                Assert.Equal("p w ", boxes(3).Text)
                 modi.PerformClick()
 
                 Assert.Same(modi, from)
-                Assert.Equal({"10.0.0.5", "admin", "pw"}, {got.DBAddr, got.DBUsername, got.DBPass})
+                Assert.Equal({"10.0.0.5", "admin", "p w"}, {got.DBAddr, got.DBUsername, got.DBPass})
                 Assert.Equal(14330, got.DBPort)
                 Assert.All(boxes, Sub(b) Assert.False(b.Enabled))
                 Assert.Equal("修改", modi.Text)
+                modi.PerformClick()
+                boxes(1).Text = ""
+                h.Pump()
+                modi.PerformClick()
+                Assert.Equal(0, got.DBPort)
                 h.Pump()
                 Assert.Empty(h.Boxes)
                 Assert.Empty(h.Errors)

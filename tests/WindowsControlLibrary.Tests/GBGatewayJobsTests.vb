@@ -263,6 +263,11 @@ Public Class GBGatewayJobsTests
                 f = Down()
                 Assert.Equal(Of UShort)(&H8900, f.MsgId)
                 Assert.Equal(New Byte() {&H41, 1, 2, 3}, f.Body)
+                Dim road As New ClassRoad With {.RoadID = 8}
+                road.Points.Add(New ClassRoad.ClassRoadPoint With {.PointID = 1, .SectionID = 1, .Lat = 34000001, .Lng = 113000001, .Width = 20})
+                mgr.CmdBatchRoadSet(road, Sim, Nothing, server, "127.0.0.1", udpPort)
+                pending.AddRange(udpPeer.Receive(from))
+                Assert.Equal(road.ToBytes, Down().Body)
             Finally
                 server.Close()
             End Try

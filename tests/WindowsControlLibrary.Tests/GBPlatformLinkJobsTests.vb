@@ -351,10 +351,11 @@ Public Class GBPlatformLinkJobsTests
         Dim trucks As New List(Of ClassGBPlatformTrackVehicleInfo)
         AddHandler mgr.RecDOWN_EXG_MSG_CAR_INFOBus, Sub(s, mc, ex, b) buses.Add(b)
         AddHandler mgr.RecDOWN_EXG_MSG_CAR_INFOTrack, Sub(s, mc, ex, t) trucks.Add(t)
-        Down(supSlave, slaveLink, Frame(&H9200, VehBody(&H9204, Gbk.GetBytes("经营权到期提醒=1;VIN号=豫A99999;dg_type=3;cargo_name=汽油;cargo_tonnage=20;"))))
-        Down(supSlave, slaveLink, Frame(&H9200, VehBody(&H9204, Gbk.GetBytes("经营权到期提醒=0;VIN号=豫A54321;Seats=45;"))))
+        Down(supSlave, slaveLink, Frame(&H9200, VehBody(&H9204, Gbk.GetBytes("经营权到期提醒=1;VIN号=豫A99999;dg_type=3;cargo_name=汽油;cargo_tonnage=20;Driver_Info=张三:李四;"))))
+        Down(supSlave, slaveLink, Frame(&H9200, VehBody(&H9204, Gbk.GetBytes("经营权到期提醒=0;VIN号=豫A54321;Seats=45;Departure_ST:=08:30;"))))
         Assert.Equal({"豫A99999"}, trucks.Select(Function(t) t.Vin))
-        Assert.Equal("汽油", trucks(0).Cargo_Name)
+        Assert.Equal({"汽油", "张三:李四"}, {trucks(0).Cargo_Name, trucks(0).Driver_Info})
+        Assert.Equal("08:30", buses(0).Departure_ST)
         Assert.Equal({"豫A54321"}, buses.Select(Function(b) b.Vin))
         Assert.Equal("45", buses(0).ToVehicleInfo(1).Yzbm)
     End Sub
@@ -573,39 +574,42 @@ Public Class GBPlatformLinkJobsTests
         AddHandler mgr.RecDown_Download_Msg_Startup, Sub(s, mc, v, r) downloads.Add(r)
         AddHandler mgr.RecUp_Download_Msg_End_Inform_Ack, Sub(s, mc, v, r, sid) endAcks.Add(sid)
         AddHandler mgr.RecDown_NeedSendToTransitServer, Sub(s, mc) transit.Add(mc)
+        Dim code As String = FireDailyCode()
 
-        Down(supSlave, slaveLink, Frame(&H9800, RealVideoReq("")))
+        Down(supSlave, slaveLink, Frame(&H9800, RealVideoReq(code)))
         Assert.Equal(1, starts.Count)
         Dim ok As PFrame = UpSub(supMain, &H1800, &H1801)
         Assert.Equal(CatBytes({0}, Str("127.0.0.1", 32), WordBytes(7000)), ok.SubData)
 
         Dim req As New ClassGBVideoResourcesListFormatReq With {.logicalChannelID = 2, .startTime = New Date(2026, 12, 15, 8, 0, 0), .endTime = New Date(2026, 12, 15, 9, 0, 0)}
-        Down(supSlave, slaveLink, Frame(&H9900, VehBody(&H9902, CatBytes(req.ToBytesUtc, Str("", 64)))))
+        Down(supSlave, slaveLink, Frame(&H9900, VehBody(&H9902, CatBytes(req.ToBytesUtc, Str(code, 64)))))
         Assert.Equal(New Date(2026, 12, 15, 9, 0, 0), lists.Single.endTime)
         Dim la As PFrame = UpSub(supMain, &H1900, &H1902)
         Assert.Equal(CatBytes({0}, DWordBytes(0)), la.SubData)
 
         Dim pb() As Byte = CatBytes({3, 0, 0, 0}, QW(ClassLibraryGB.ModulePacket.ConvertDateToUtc(New Date(2026, 12, 15, 8, 0, 0))), QW(0))
-        Down(supSlave, slaveLink, Frame(&H9A00, VehBody(&H9A01, CatBytes(pb, Str("", 64)))))
+        Down(supSlave, slaveLink, Frame(&H9A00, VehBody(&H9A01, CatBytes(pb, Str(code, 64)))))
         Assert.Equal(3, playbacks.Single.logicalChannelID)
         Assert.Equal(New Date(2026, 12, 15, 8, 0, 0), playbacks(0).startTime)
         Dim pa As PFrame = UpSub(supMain, &H1A00, &H1A01)
         Assert.Equal(CatBytes(Str("127.0.0.1", 32), WordBytes(7000), {0}), pa.SubData)
 
         Dim ret As New ClassGBVideoResourcesListFormatRet With {.logicalChannelID = 4, .fileSize = 1048576UI}
-        Down(supSlave, slaveLink, Frame(&H9B00, VehBody(&H9B01, CatBytes(ret.ToBytesUtc, Str("", 64)))))
+        Down(supSlave, slaveLink, Frame(&H9B00, VehBody(&H9B01, CatBytes(ret.ToBytesUtc, Str(code, 64)))))
         Assert.Equal(1048576UI, CType(downloads.Single, ClassGBVideoResourcesListFormatRet).fileSize)
         Down(supSlave, slaveLink, Frame(&H9B00, VehBody(&H9B02, CatBytes({0}, WordBytes(12)))))
         Assert.Equal({12US}, endAcks)
 
-        Down(supSlave, slaveLink, True, Frame(&H9800, RealVideoReq("")))
+        Down(supSlave, slaveLink, True, Frame(&H9800, RealVideoReq(code)))
         Assert.Equal(GBUpPlatFormDataType.Down_RealVideo_Msg_video, transit.Single.MsgID)
         Assert.Equal(1, starts.Count)
     End Sub
 
     <Fact>
-    Public Sub Video_TheDailyCodeReplacesTheBlankOneAndAWrongCodeIsRefused()
+    Public Sub Video_OnlyTheDailyCodeIsTakenABlankOrWrongCodeIsRefused()
         Down(supSlave, slaveLink, Frame(&H9800, RealVideoReq("WRONG")))
+        Assert.Equal({CByte(4)}, UpSub(supMain, &H1800, &H1801).SubData)
+        Down(supSlave, slaveLink, Frame(&H9800, RealVideoReq("")))
         Assert.Equal({CByte(4)}, UpSub(supMain, &H1800, &H1801).SubData)
         Dim code As String = FireDailyCode()
         Down(supSlave, slaveLink, Frame(&H9800, RealVideoReq("")))

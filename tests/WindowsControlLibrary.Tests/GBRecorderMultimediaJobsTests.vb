@@ -182,6 +182,9 @@ Public Class GBRecorderMultimediaJobsTests
         Assert.Equal(EnumGBIsBitAlert.是, q.videoAlert.异常驾驶行为报警)
         Assert.Equal("第1 3 通道产生视频信号丢失报警", q.videoLostAlert)
         Assert.Equal("疲劳驾驶 抽烟 12.3456 20", $"{q.abnormalDriveAlert} {q.hoil} {q.AccX}")
+
+        q = Parse(CatBytes(head, {&H92, 4, 4, 0, 0, 0}, {&H91, 4, 1, 0, 200, 2}, {&H85, 2, 0, 60}))
+        Assert.Equal("4 20 60", $"{q.AccX} {q.VOil} {q.VSpeed}")
     End Sub
 
     <Fact>

@@ -199,6 +199,9 @@ Public Class NetCallJobsTests
         Dim told As AppFrame = p.WaitFor(EnumAppUdpCmd.通知乘客抢单结果)
         Assert.Equal(callIndex, told.Word(0))
         Assert.Equal("陕A10001", GetStringFromByteArray(told.Content, told.Content(2), 3))
+        Dim taken As AppFrame = d2.WaitFor(EnumAppUdpCmd.通知司机抢单结果)
+        Assert.Equal({callIndex, CInt(EnumTaxiCallAckResult.失败_订单已被抢)}, {taken.Word(0), CInt(taken.Content(2))})
+        Assert.Null(d1.WaitFor(EnumAppUdpCmd.通知司机抢单结果, Nothing, 500))
         Dim lost As AppFrame = Grab(d2, callIndex)
         Assert.NotEqual(EnumTaxiCallAckResult.已应答_成功确认, CType(lost.Content(2), EnumTaxiCallAckResult))
         Assert.Equal(EnumTaxiCallAckResult.失败_订单已失效, CType(Grab(d2, callIndex + 100).Content(2), EnumTaxiCallAckResult))
@@ -271,7 +274,7 @@ Public Class NetCallJobsTests
         Dim nightFee As Long = CLng(Int((10 + 2.5D * (km - 3) + 5) * 100))
         Assert.InRange(Finish(d, p, callIndex)(1), nightFee - 1, nightFee + 1)
         Assert.Equal(2L, CLng(db.Scalar("SELECT COUNT(*) FROM TaxiRunningInfo WHERE dianZhaoID=" & callIndex & " AND zhiGeZheng='13900000006' AND terminalID='13800000001'")))
-        Dim road As String = "SELECT COUNT(*) FROM HistoryRoadInfo WHERE roadName='NC00000001-" & callIndex & "-13900000006'"
+        Dim road As String = "SELECT COUNT(*) FROM HistoryRoadInfo WHERE roadName='NC00000001-" & callIndex & "-13900000006' AND terminalid='13800000001' AND vehicleno='陕A10001'"
         Dim limit As Date = Now.AddSeconds(10)
         While CLng(db.Scalar(road)) = 0 AndAlso Now < limit
             Threading.Thread.Sleep(100)

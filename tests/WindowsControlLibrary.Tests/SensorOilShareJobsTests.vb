@@ -202,6 +202,9 @@ Public Class SensorOilShareJobsTests
         Assert.Equal({"g1", "g2"}, m.GetListByShareMan(dbStr, 5).Select(Function(p) p.groupName).OrderBy(Function(x) x))
         Dim g1 = m.GetClassSharePointByGroupName(dbStr, "g1")
         Assert.Equal({"仓库", "T1,T2", "30.25", "120.5"}, {g1.memo, g1.tidList, CStr(g1.lat), CStr(g1.lng)})
+        Dim back As New ClassSharePoint
+        Assert.True(back.FromStr(g1.ToString))
+        Assert.Equal({"T1,T2", "仓库", "g1"}, {back.tidList, back.memo, back.groupName})
         Assert.Equal("g2", m.GetClassSharePointByTidGroupName(dbStr, "T3", "g2").groupName)
 
         g1.memo = "新仓库"

@@ -355,6 +355,7 @@ Namespace GBPlatform
                                 Dim sensorNum As Byte = extInfoBodyBytes1(offset2) '传感器个数
                                 offset2 += 1
                                 Dim VOilNum As Double = GetWordFromByte(extInfoBodyBytes1, offset2) '第offset2的油量
+                                offset2 += 2
                                 Select Case extInfoBodyBytes1(offset2)
                                     Case &H0
                                         .OOil = VOilNum
@@ -372,7 +373,7 @@ Namespace GBPlatform
                                 offset2 += 2
                                 .AccY = GetAccNum(extInfoBodyBytes1, offset2)
                                 offset2 += 2
-                                .AccZ = GetAccNum(extInfoBodyBytes1, offset2)
+                                If extInfoBodyBytes1.Length > offset2 Then .AccZ = GetAccNum(extInfoBodyBytes1, offset2)
                                 offset2 += 2
                             Case EnumGBExtInfoIDEnum.F3报警数据二次压缩数据帧
                                 .vocData = extInfoBodyBytes1

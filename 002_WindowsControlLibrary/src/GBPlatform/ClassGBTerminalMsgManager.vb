@@ -232,7 +232,11 @@ Public Class ClassGBTerminalMsgManager
                 Else
                     If i = 1 Then
                         My.Application.Log.WriteEntry(String.Format("发送第一包：simcard:{0},msgID:{1},sendPacket:{2},index:{3}", simCard, msgId, System.BitConverter.ToString(sendBytes), i))
-                        itcp.Send(sendBytes)
+                        If Not itcp Is Nothing Then
+                            itcp.Send(sendBytes)
+                        ElseIf Not udpServer Is Nothing Then
+                            udpServer.Send(sendBytes, ip, port)
+                        End If
                     End If
 
                     My.Application.Log.WriteEntry(String.Format("向Cache中添加：simCard{0}, sendPacket{1}, serialNo{2}, msgId{3},index:{4}", simCard, System.BitConverter.ToString(sendBytes), serialNo, msgId, i))
@@ -316,7 +320,14 @@ Public Class ClassGBTerminalMsgManager
                     sendCacheManager.add(simCard, sendBytes, serialNo, msgId)
                     If i = 1 Then
                         My.Application.Log.WriteEntry(String.Format("发送第一包：simcard:{0},msgID:{1},sendPacket:{2},index:{3}", simCard, msgId, System.BitConverter.ToString(sendBytes), i))
-                        itcp.Send(sendBytes)
+                        If Not itcp Is Nothing Then
+                            itcp.Send(sendBytes)
+                        Else
+                            Dim udp As UdpClientStateObject = mc.Tag
+                            If udp IsNot Nothing Then
+                                udp.Send(sendBytes)
+                            End If
+                        End If
                     End If
                     My.Application.Log.WriteEntry(String.Format("向Cache中添加：simCard{0}, sendPacket{1}, serialNo{2}, msgId{3},index:{4}", simCard, System.BitConverter.ToString(sendBytes), serialNo, msgId, i))
                 End If

@@ -13,8 +13,8 @@ Public Class ClassGBUPFLinkManager
     Private _upPlatFormLinkVerifyCode As UInt32
 
     Private WithEvents generatePwdTimer As New ClassExcuteOnTime(23, Nothing)  'need to generate password every day
-    Dim currentAreaAuthorizeCode As String = ""  'password pass in current area
-    Dim crossAreaAuthorizeCode As String = "" 'password pass in cross area
+    Dim currentAreaAuthorizeCode As String = ModulePublicFunction.GenerateRandomString(64)  'password pass in current area
+    Dim crossAreaAuthorizeCode As String = ModulePublicFunction.GenerateRandomString(64) 'password pass in cross area
     Private _videoPlatformId As String = ""
     Private _videoServerIP As String = ""
     Private _videoServerPort As Integer

@@ -375,10 +375,9 @@ Public Class ClassGBPlatformBusVehicleInfo
             Dim enumValue As EnumVehicleStatusInfo
             Dim paras() As String
             For Each str0 As String In str
-                ' Splitting on both ':' and '=' cuts any value containing either one, and only
-                ' paras(1) is kept. For example, "Driver_Info=A:B" stores only "A", so just the
-                ' first driver survives.
-                paras = str0.Split(New Char() {":"c, "="c}, StringSplitOptions.RemoveEmptyEntries)
+                ' The key ends at the first ':=', '=' or ':', and the rest is the value, so
+                ' "Driver_Info=A:B" keeps both drivers.
+                paras = str0.Split(New String() {":=", "=", ":"}, 2, StringSplitOptions.RemoveEmptyEntries)
 
                 ' Items without a value, such as empty segments after a trailing ';', are skipped.
                 If paras.Length >= 2 Then
@@ -464,7 +463,7 @@ Public Class ClassGBPlatformTrackVehicleInfo
             Dim enumValue As EnumVehicleStatusInfo
             Dim paras() As String
             For Each str0 As String In str
-                paras = str0.Split(New Char() {":"c, "="c}, StringSplitOptions.RemoveEmptyEntries)
+                paras = str0.Split(New String() {":=", "=", ":"}, 2, StringSplitOptions.RemoveEmptyEntries)
 
                 If paras.Length >= 2 Then
                     enumValue = CType(System.Enum.Parse(GetType(EnumVehicleStatusInfo), paras(0)), EnumVehicleStatusInfo)

@@ -368,7 +368,7 @@ Public Class ClassTaxiNetCallServer
                             Dim tidListSended As List(Of String) = auccm.GetTidListSendCalInfoToDriver(callIndex)
                             Dim qdAckBytes As Byte() = GetQiangDanAckToOther(callIndex, EnumTaxiCallAckResult.失败_订单已被抢)
                             For Each tid As String In tidListSended
-                                SendCommandToTer(EnumAppUdpCmd.通知司机抢单结果, callResultBytes, tid, deviceType, cuserType)
+                                If tid <> tidImei Then SendCommandToTer(EnumAppUdpCmd.通知司机抢单结果, qdAckBytes, tid, deviceType, cuserType)
                             Next
 
 
@@ -1161,7 +1161,7 @@ Public Class ClassTaxiNetCallServer
                 My.Application.Log.WriteEntry("historyRoadInfoManager is nothing")
                 Exit Try
             End If
-            Dim hri As ClassHistoryRoadInfo = historyRoadInfoManager.GetClassByRoadNameTidVehicleno(_databaseStr, callIndex, auccm.callPhone, auccm.ackVno)
+            Dim hri As ClassHistoryRoadInfo = historyRoadInfoManager.GetClassByRoadNameTidVehicleno(_databaseStr, callIndex, auccm.callPhone, auccm.ackTid)
 
             If hri Is Nothing Then
                 hri = New ClassHistoryRoadInfo
@@ -1198,8 +1198,8 @@ Public Class ClassTaxiNetCallServer
                     .roadName = auccm.companyID & "-" & callIndex & "-" & auccm.callPhone
                     .roadPoints = recPointsBytesList
                     .startDate = auccm.startTime
-                    .terminalid = auccm.ackVno
-                    .vehicleno = auccm.ackTid
+                    .terminalid = auccm.ackTid
+                    .vehicleno = auccm.ackVno
                     .send_Company = auccm.companyID
                     .distanceInPrice = auccm.navDistance
                     .set_Price = fee
